@@ -19,7 +19,7 @@ Partial Public Class CLEORGSOR
     Overridable Function ImportaOrdini(ByRef dttRighe As DataTable, ByVal strSort As String) As Boolean
 
 
-        Dim e As SOLNONEXEventArgs = Nothing
+        Dim e As NTSEventArgs = Nothing
         Dim nRiga As Integer = 0
         Dim rows() As DataRow = Nothing
         Dim rowsold() As DataRow = Nothing
@@ -53,7 +53,7 @@ Partial Public Class CLEORGSOR
 
                 ' Grouping on the order key checks each order once, however many of its rows are
                 ' selected. A failed grouping aborts before any row is written.
-                If Not oGr.SOLNONEXGroupBy(dttRighe, dttGrp, "mo_tipork, mo_anno, mo_serie, mo_numord", "", "mo_tipork, mo_anno, mo_serie, mo_numord") Then
+                If Not oGr.NTSGroupBy(dttRighe, dttGrp, "mo_tipork, mo_anno, mo_serie, mo_numord", "", "mo_tipork, mo_anno, mo_serie, mo_numord") Then
                     Return False
                 End If
 
@@ -61,14 +61,14 @@ Partial Public Class CLEORGSOR
                     DocumentLockCheck(dr("mo_tipork").ToString(), CLN__STD.NTSCInt(dr("mo_anno")), dr("mo_serie").ToString(), CLN__STD.NTSCInt(dr("mo_numord")), 0, strLockMsgRet)
                     If Not strLockMsgRet.Trim = "" Then
                         If nControllaConcorrenzaOggetti = -1 Then
-                            ThrowRemoteEvent(New SOLNONEXEventArgs("", strLockMsgRet & ControlChars.NewLine & oApp.Tr(Me, 129179712453710938, _
+                            ThrowRemoteEvent(New NTSEventArgs("", strLockMsgRet & ControlChars.NewLine & oApp.Tr(Me, 129179712453710938, _
                                     "Potrebbe non essere possibile salvare il documento in apertura se il primo operatore apporterà delle modifiche." & ControlChars.NewLine & _
                                     "Diversamente se modifichiamo il documento sarà il primo operatore a perdere il lavoro svolto.")))
                         ElseIf nControllaConcorrenzaOggetti = 1 Then
                             ' This is set before returning so that the document being opened
                             ' cannot be saved.
                             bDocumentLockNoSave = True
-                            ThrowRemoteEvent(New SOLNONEXEventArgs("", strLockMsgRet & ControlChars.NewLine & oApp.Tr(Me, 129179712495869141, _
+                            ThrowRemoteEvent(New NTSEventArgs("", strLockMsgRet & ControlChars.NewLine & oApp.Tr(Me, 129179712495869141, _
                                     "Importazione ordini aperti annullata.")))
                             Return False
                         End If
@@ -138,7 +138,7 @@ Partial Public Class CLEORGSOR
                                 If strMsg1 <> "" Then
                                     strMsg1 = strMsg & strMsg1 & ControlChars.NewLine & oApp.Tr(Me, 128582694846718750, "Forzare l'inserimento dell'|" & strTipoImport & "|?")
 
-                                    e = New SOLNONEXEventArgs("MSG_YESNO", strMsg1)
+                                    e = New NTSEventArgs("MSG_YESNO", strMsg1)
                                     ThrowRemoteEvent(e)
 
                                     ' NO skips only this row. The loop goes on, and the question
@@ -286,7 +286,7 @@ Partial Public Class CLEORGSOR
                                     ' row is still written with the order's discounts.
                                     strMsg1 = strMsg & strMsg1 & ControlChars.NewLine & oApp.Tr(Me, 128582694924218750, "Forzare l'inserimento dell'|" & strTipoImport & "| mantenendo i dati di testata presenti nell'ordine?")
 
-                                    e = New SOLNONEXEventArgs("MSG_YESNO", strMsg1)
+                                    e = New NTSEventArgs("MSG_YESNO", strMsg1)
                                     ThrowRemoteEvent(e)
 
                                     If e.RetValue = "NO" Then
@@ -348,12 +348,12 @@ Partial Public Class CLEORGSOR
             Return True
 
         Catch ex As Exception
-            ' A failure either propagates as SOLNONEXException or is reported through an event,
+            ' A failure either propagates as NTSException or is reported through an event,
             ' depending on GestErrorCallThrow. In the second case the result is False.
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
             End If
             Return False
 

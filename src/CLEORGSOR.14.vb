@@ -87,11 +87,11 @@ Partial Public Class CLEORGSOR
 					' A partial transfer derives the package count from the quantity through the
 					' unit conversion. On failure the method returns before any row is added.
 					If Not oCleComm.ConvQuantUM(strDittaCorrente, .Item("mo_codart").ToString, .Item("mo_ump").ToString, dR_quanta_eva, NTSCDec(.Item("mo_misura1")), NTSCDec(.Item("mo_misura2")), NTSCDec(.Item("mo_misura3")), .Item("mo_unmis").ToString, dR_Colli, sMsg, 3, ".", ".", -1D, ".", -1D, ".", ".") Then
-						If sMsg <> "" Then ThrowRemoteEvent(New SOLNONEXEventArgs("", sMsg))
+						If sMsg <> "" Then ThrowRemoteEvent(New NTSEventArgs("", sMsg))
 						ScriviRigaOrd = False
 						Exit Function
 					Else
-						If sMsg <> "" Then ThrowRemoteEvent(New SOLNONEXEventArgs("", sMsg))
+						If sMsg <> "" Then ThrowRemoteEvent(New NTSEventArgs("", sMsg))
 					End If
 					' The partial case takes the delivered flag from the request row, not a fixed
 					' value.
@@ -368,11 +368,11 @@ Partial Public Class CLEORGSOR
 			If bImportatoTCO Then dttECTC.Rows(dttECTC.Rows.Count - 1).Delete()
 			If GestErrorCallThrow() Then
 				'
-				Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+				Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
 				'
 			Else
 				'
-				ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+				ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
 				' When errors are not rethrown, the message goes out as an event and the function
 				' returns False. The Finally still clears bInImportRigheOrd on every path.
 				Exit Function

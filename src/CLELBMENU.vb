@@ -1,0 +1,24 @@
+''' <summary> The menu object the host hands to Init (oCleComm): shared lookups and conversions </summary>
+Public Class CLELBMENU
+
+    Public Overridable Sub AccconfGetBlocchi(ByVal strDitta As String, ByVal strTipork As String, ByRef dttAccconf As DataTable)
+        Throw New NotImplementedException("AccconfGetBlocchi")
+    End Sub
+
+    Public Overridable Function IsTerzista(ByVal strDitta As String, ByVal nMagaz As Integer) As Boolean
+        Throw New NotImplementedException("IsTerzista")
+    End Function
+
+    Public Overridable Function TrovaCodarfoDaCodart(ByVal strCodart As String, ByVal lConto As Integer, ByVal strDitta As String, ByVal bBD_CodArfo As Boolean, ByVal strMatric As String) As String
+        Throw New NotImplementedException("TrovaCodarfoDaCodart")
+    End Function
+
+    Public Overridable Function ConvQuantUM(ByVal strDitta As String, ByVal strCodart As String, ByVal strUmp As String, ByVal dQuant As Decimal, ByVal dMisura1 As Decimal, ByVal dMisura2 As Decimal, ByVal dMisura3 As Decimal, ByVal strUnmis As String, ByRef dColli As Decimal, ByRef strMsg As String, ByVal nDecimali As Integer, ByVal str12 As String, ByVal str13 As String, ByVal d14 As Decimal, ByVal str15 As String, ByVal d16 As Decimal, ByVal str17 As String, ByVal str18 As String) As Boolean
+        Throw New NotImplementedException("ConvQuantUM")
+    End Function
+
+    Public Overridable Function ConvQuantUMP(ByVal strDitta As String, ByVal strCodart As String, ByVal strUnmis As String, ByVal dColli As Decimal, ByVal dMisura1 As Decimal, ByVal dMisura2 As Decimal, ByVal dMisura3 As Decimal, ByRef dQuant As Decimal, ByVal b9 As Boolean, ByRef strErr As String, ByVal nDecimali As Integer, ByVal str12 As String, ByVal str13 As String, ByVal d14 As Decimal, ByVal str15 As String, ByVal d16 As Decimal, ByVal str17 As String, ByVal str18 As String) As Boolean
+        Throw New NotImplementedException("ConvQuantUMP")
+    End Function
+
+End Class
