@@ -3,11 +3,18 @@ Public Class CLDORGSOR
     Inherits CLD__BASE
 
     Public Overridable Function BloccaEvasione(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal nRiga As Integer, ByRef dtChkEva As DataTable) As Boolean
-        Throw New NotImplementedException("BloccaEvasione")
+        ' the open picking-note rows taken from the order line
+        Return OpenRecordset("SELECT mm_numdoc, mm_serie, mm_anno, mm_riga FROM movmag WHERE codditt = @p0 AND mm_ortipo = @p1 AND mm_oranno = @p2" &
+                             " AND mm_orserie = @p3 AND mm_ornum = @p4 AND mm_orriga = @p5 AND mm_flevas <> 'S' ORDER BY mm_anno, mm_numdoc, mm_riga",
+                             dtChkEva, strDitta, strTipork, nAnno, strSerie, lNumdoc, nRiga)
     End Function
 
     Public Overridable Function BloccaEvasioneY(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal nRiga As Integer, ByRef dtChkEva As DataTable) As Boolean
-        Throw New NotImplementedException("BloccaEvasioneY")
+        ' the open picking-note rows taken from the commitments (Y) linked to the production order line
+        Return OpenRecordset("SELECT mm_numdoc, mm_serie, mm_anno, mm_riga FROM movmag JOIN movord ON movord.codditt = movmag.codditt" &
+                             " AND mo_tipork = mm_ortipo AND mo_anno = mm_oranno AND mo_serie = mm_orserie AND mo_numord = mm_ornum AND mo_riga = mm_orriga" &
+                             " WHERE movmag.codditt = @p0 AND mm_ortipo = 'Y' AND mm_oranno = @p1 AND mm_orserie = @p2 AND mm_ornum = @p3 AND mo_rigaor = @p4" &
+                             " AND mm_flevas <> 'S' ORDER BY mm_anno, mm_numdoc, mm_riga", dtChkEva, strDitta, nAnno, strSerie, lNumdoc, nRiga)
     End Function
 
     Public Overridable Function ApriOrdineGetOfaSalcon(ByVal strDitta As String, ByVal strTipoDoc As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttMO As DataTable) As Boolean
@@ -27,7 +34,63 @@ Public Class CLDORGSOR
     End Sub
 
     Public Overridable Function SalvaOrdine(ByRef ds As DataSet, ByVal strState As String, ByVal bEliminaTestord As Boolean, ByVal bModPM As Boolean, ByVal bModRA As Boolean, ByVal bModTCO As Boolean, ByVal bProgrCambiato As Boolean, ByVal bNuovoDaPrev As Boolean, ByVal strTipoPrev As String, ByVal nAnnoPrev As Integer, ByVal strSeriePrev As String, ByVal lNumPrev As Integer, ByVal bNuovoDaImportExport As Boolean, ByRef strMsgAvviso As String, ByVal strNetProDB As String) As Boolean
-        Throw New NotImplementedException("SalvaOrdine")
+        ' Header, rows, commitments, size rows, activities and resources go in one transaction: the stored
+        ' parts of the order are replaced by those of the DataSet (et_/ec_ written back as td_/mo_).
+        Dim dtrT As DataRow = ds.Tables("TESTA").Rows(0)
+        Dim strDitta As String = NTSCStr(dtrT("codditt"))
+        Dim strTipork As String = NTSCStr(dtrT("et_tipork"))
+        Dim nAnno As Integer = NTSCInt(dtrT("et_anno"))
+        Dim strSerie As String = NTSCStr(dtrT("et_serie"))
+        Dim lNumord As Integer = NTSCInt(dtrT("et_numdoc"))
+        Dim strTipiDoc As String() = If(strTipork = "H", {"H", "Y"}, {strTipork})
+        Using dbConn As Npgsql.NpgsqlConnection = ApriConnessione()
+            Using dbTr As Npgsql.NpgsqlTransaction = dbConn.BeginTransaction()
+                If strState = "N" Then
+                    If NTSCInt(CreaComando(dbConn, "SELECT COUNT(*) FROM testord WHERE codditt = @p0 AND td_tipork = ANY(@p1) AND td_anno = @p2 AND td_serie = @p3 AND td_numord = @p4",
+                                           {strDitta, strTipiDoc, nAnno, strSerie, lNumord}, dbTr).ExecuteScalar()) > 0 Then
+                        Dim lNumUsato As Integer = lNumord
+                        lNumord = NTSCInt(CreaComando(dbConn, "SELECT COALESCE(MAX(td_numord), 0) + 1 FROM testord WHERE codditt = @p0 AND td_tipork = ANY(@p1) AND td_anno = @p2 AND td_serie = @p3",
+                                                      {strDitta, strTipiDoc, nAnno, strSerie}, dbTr).ExecuteScalar())
+                        dtrT("et_numdoc") = lNumord
+                        strMsgAvviso = "*N*" & oApp.Tr(Me, 0, "Il numero |" & lNumUsato & "| è già utilizzato: il documento è stato salvato con il numero |" & lNumord & "|.")
+                    End If
+                Else
+                    AggiornaEvasoOrigine(dbConn, dbTr, strDitta, strTipork, nAnno, strSerie, lNumord, -1)
+                End If
+                Dim oChiave As Object() = {strDitta, strTipiDoc, nAnno, strSerie, lNumord}
+                For Each strTabella As String In {"movord", "movordtc"}
+                    CreaComando(dbConn, "DELETE FROM " & strTabella & " WHERE codditt = @p0 AND mo_tipork = ANY(@p1) AND mo_anno = @p2 AND mo_serie = @p3 AND mo_numord = @p4", oChiave, dbTr).ExecuteNonQuery()
+                Next
+                CreaComando(dbConn, "DELETE FROM attivit WHERE codditt = @p0 AND at_tipork = ANY(@p1) AND at_anno = @p2 AND at_serie = @p3 AND at_numord = @p4", oChiave, dbTr).ExecuteNonQuery()
+                CreaComando(dbConn, "DELETE FROM assris WHERE codditt = @p0 AND as_tipork = ANY(@p1) AND as_anno = @p2 AND as_serie = @p3 AND as_numord = @p4", oChiave, dbTr).ExecuteNonQuery()
+                CreaComando(dbConn, "DELETE FROM proesec WHERE codditt = @p0 AND pe_tipork = ANY(@p1) AND pe_anno = @p2 AND pe_serie = @p3 AND pe_numord = @p4", oChiave, dbTr).ExecuteNonQuery()
+                CreaComando(dbConn, "DELETE FROM testord WHERE codditt = @p0 AND td_tipork = ANY(@p1) AND td_anno = @p2 AND td_serie = @p3 AND td_numord = @p4", oChiave, dbTr).ExecuteNonQuery()
+                If strState <> "D" Then
+                    ' PostgreSQL keeps microseconds: the stamp kept in the DataSet is the stored one
+                    Dim dtUltagg As Date = NTSCDate(dtrT("et_ultagg"))
+                    dtUltagg = dtUltagg.AddTicks(-(dtUltagg.Ticks Mod 10))
+                    dtrT("et_ultagg") = dtUltagg
+                    For Each strTipoDoc As String In strTipiDoc
+                        ScriviRighe(dbConn, dbTr, "testord", ds.Tables("TESTA").Rows.Cast(Of DataRow), strTipoDoc, nAnno, strSerie, lNumord, dtUltagg)
+                    Next
+                    ScriviRighe(dbConn, dbTr, "movord", ds.Tables("CORPO").Rows.Cast(Of DataRow), strTipork, nAnno, strSerie, lNumord, dtUltagg)
+                    ScriviRighe(dbConn, dbTr, "movordtc", ds.Tables("CORPOTC").Rows.Cast(Of DataRow), strTipork, nAnno, strSerie, lNumord, dtUltagg)
+                    If strTipork = "H" Then
+                        ScriviRighe(dbConn, dbTr, "movord", ds.Tables("CORPOIMP").Rows.Cast(Of DataRow), "Y", nAnno, strSerie, lNumord, dtUltagg)
+                        ScriviRighe(dbConn, dbTr, "movordtc", ds.Tables("CORPOIMPTC").Rows.Cast(Of DataRow), "Y", nAnno, strSerie, lNumord, dtUltagg)
+                    End If
+                    ScriviRighe(dbConn, dbTr, "attivit", ds.Tables("ATTIVIT").Rows.Cast(Of DataRow), strTipork, nAnno, strSerie, lNumord, dtUltagg)
+                    ScriviRighe(dbConn, dbTr, "assris", ds.Tables("ASSRIS").Rows.Cast(Of DataRow), strTipork, nAnno, strSerie, lNumord, dtUltagg)
+                    AggiornaEvasoOrigine(dbConn, dbTr, strDitta, strTipork, nAnno, strSerie, lNumord, 1)
+                    CreaComando(dbConn, "INSERT INTO numera (codditt, nu_tipork, nu_serie, nu_anno, nu_numero) VALUES (@p0, @p1, @p2, @p3, @p4)" &
+                                " ON CONFLICT (codditt, nu_tipork, nu_serie, nu_anno) DO UPDATE SET nu_numero = GREATEST(numera.nu_numero, EXCLUDED.nu_numero)",
+                                {strDitta, TipoNumeratore(strTipork), strSerie, nAnno, lNumord}, dbTr).ExecuteNonQuery()
+                End If
+                dbTr.Commit()
+            End Using
+        End Using
+        ds.AcceptChanges()
+        Return True
     End Function
 
     Public Overridable Function SalvaDocumentoTestDataComp(ByVal strDitta As String, ByVal nControp As Integer, ByVal bModulo128 As Boolean, ByRef bRAGGR As Boolean) As Boolean
@@ -35,11 +98,14 @@ Public Class CLDORGSOR
     End Function
 
     Public Overridable Function GetDatdocLastOrd(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String) As Date
-        Throw New NotImplementedException("GetDatdocLastOrd")
+        Return NTSCDate(ExecuteScalar("SELECT MAX(td_datord) FROM testord WHERE codditt = @p0 AND td_tipork = @p1 AND td_anno = @p2 AND td_serie = @p3",
+                                      strDitta, strTipork, nAnno, strSerie))
     End Function
 
     Public Overridable Function CheckOrdInAvlavp(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException("CheckOrdInAvlavp")
+        ' the work phases of the order already started or completed
+        Return OpenRecordset("SELECT lce_orriga, lce_codart, lce_progr FROM avlavp WHERE codditt = @p0 AND lce_tipork = @p1 AND lce_anno = @p2" &
+                             " AND lce_serie = @p3 AND lce_numord = @p4 ORDER BY lce_progr", dttOut, strDitta, strTipork, nAnno, strSerie, lNumord)
     End Function
 
     Public Overridable Function GetTebmagaTerzFormTabcent(ByVal strDitta As String, ByVal nCodcent As Integer, ByRef dttSide As DataTable) As Boolean
@@ -55,7 +121,8 @@ Public Class CLDORGSOR
     End Function
 
     Public Overridable Function CheckRDAcollegate(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer) As Boolean
-        Throw New NotImplementedException("CheckRDAcollegate")
+        Return NTSCInt(ExecuteScalar("SELECT COUNT(*) FROM rdacoll WHERE codditt = @p0 AND rc_tipork = @p1 AND rc_anno = @p2 AND rc_serie = @p3 AND rc_numord = @p4",
+                                     strDitta, strTipork, nAnno, strSerie, lNumord)) > 0
     End Function
 
     Public Overridable Function GetQuaevaOFA(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal strOatipo As String, ByVal nOaanno As Integer, ByVal strOaserie As String, ByVal lOanum As Integer, ByVal nOariga As Integer, ByRef decQuaOFA As Decimal, ByRef decQuaEvasa As Decimal, ByRef decColEvasa As Decimal, ByRef decValEvasa As Decimal, ByRef dttTmp1 As DataTable) As Boolean
@@ -75,7 +142,8 @@ Public Class CLDORGSOR
     End Function
 
     Public Overridable Function GetTimeStampTestord(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer) As Date
-        Throw New NotImplementedException("GetTimeStampTestord")
+        Return NTSCDate(ExecuteScalar("SELECT td_ultagg FROM testord WHERE codditt = @p0 AND td_tipork = @p1 AND td_anno = @p2 AND td_serie = @p3 AND td_numord = @p4",
+                                      strDitta, strTipork, nAnno, strSerie, lNumord))
     End Function
 
     Public Overridable Function ScriviMotransPerCreaNota(ByVal strDitta As String, ByVal lIIMotrans As Integer, ByVal dttEC As DataTable) As Boolean
@@ -113,5 +181,104 @@ Public Class CLDORGSOR
     Public Overridable Function RitornaCodcageAccdito(ByVal strDitta As String) As Integer
         Throw New NotImplementedException("RitornaCodcageAccdito")
     End Function
+
+    ''' <summary> Register of a document type: V orders number in their own register "VV" </summary>
+    Public Function TipoNumeratore(ByVal strTipork As String) As String
+        Return If(strTipork = "V", "VV", strTipork)
+    End Function
+
+    ''' <summary>
+    ''' Loads the stored order (or, with bNuovo, the same empty structure) into ds, in tables named as the
+    ''' stored ones, with the computed xx_/xxo_ columns added. For H orders MOVORDIMP holds the Y commitments.
+    ''' </summary>
+    Public Overridable Function ApriOrdine(ByVal strDitta As String, ByVal bNuovo As Boolean, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByRef ds As DataSet) As Boolean
+        Dim strFiltro As String = If(bNuovo, " AND false", "")
+        Dim strRighe As String = "SELECT m.*, COALESCE(a.ar_codtagl, 0) AS xxo_codtagl, COALESCE(NULLIF(a.ar_gescomm, ' '), 'N')::varchar AS xxo_gescomm," &
+            " NULLIF(a.ar_coddb, '') AS xxo_coddb, COALESCE(NULLIF(a.ar_geslotti, ' '), 'N')::varchar AS xxo_geslotti, ''::varchar AS xxo_codarfo," &
+            " ' '::varchar AS xxo_darave, ' '::varchar AS xxo_destask, 'C'::varchar AS xxo_flevasass, ''::varchar AS xxo_gestcost, 0::numeric AS xxo_pmqtadisda," &
+            " 0::numeric AS xxo_pmqtares, 0::numeric AS xxo_pmqtarim, ''::varchar AS xxo_pmtaskid, 0::numeric AS xxo_pmvaldisda, 0::numeric AS xxo_pmvalres," &
+            " 0::numeric AS xxo_pmvalrim, ''::varchar AS xxo_prevgrup, 0::numeric AS xxo_qtadaass" &
+            " FROM movord m LEFT JOIN artico a ON a.codditt = m.codditt AND a.ar_codart = m.mo_codart" &
+            " WHERE m.codditt = @p0 AND mo_tipork = @p1 AND mo_anno = @p2 AND mo_serie = @p3 AND mo_numord = @p4" & strFiltro & " ORDER BY mo_riga"
+        Dim strTipoImp As String = If(strTipork = "H" And Not bNuovo, "Y", "")
+        Dim oTabelle As String()() = {
+            New String() {"TESTORD", "SELECT *, ''::varchar AS xx_codtes, ''::varchar AS xx_codtes2, ''::varchar AS xx_codtes3, ''::varchar AS xx_codtes4, ''::varchar AS xx_codtes5," &
+                " ''::varchar AS xx_codtes6, ''::varchar AS xx_organig FROM testord WHERE codditt = @p0 AND td_tipork = @p1 AND td_anno = @p2 AND td_serie = @p3 AND td_numord = @p4" & strFiltro, strTipork},
+            New String() {"MOVORD", strRighe, strTipork},
+            New String() {"MOVORDIMP", strRighe, strTipoImp},
+            New String() {"MOVORDTC", "SELECT * FROM movordtc WHERE codditt = @p0 AND mo_tipork = @p1 AND mo_anno = @p2 AND mo_serie = @p3 AND mo_numord = @p4" & strFiltro & " ORDER BY mo_riga", strTipork},
+            New String() {"MOVORDIMPTC", "SELECT * FROM movordtc WHERE codditt = @p0 AND mo_tipork = @p1 AND mo_anno = @p2 AND mo_serie = @p3 AND mo_numord = @p4" & strFiltro & " ORDER BY mo_riga", strTipoImp},
+            New String() {"ATTIVIT", "SELECT * FROM attivit WHERE codditt = @p0 AND at_tipork = @p1 AND at_anno = @p2 AND at_serie = @p3 AND at_numord = @p4" & strFiltro & " ORDER BY at_riga, at_fase", strTipork},
+            New String() {"ASSRIS", "SELECT * FROM assris WHERE codditt = @p0 AND as_tipork = @p1 AND as_anno = @p2 AND as_serie = @p3 AND as_numord = @p4" & strFiltro & " ORDER BY as_riga, as_fase, as_progr", strTipork},
+            New String() {"PROESEC", "SELECT * FROM proesec WHERE codditt = @p0 AND pe_tipork = @p1 AND pe_anno = @p2 AND pe_serie = @p3 AND pe_numord = @p4" & strFiltro, strTipork}}
+        ds = New DataSet
+        For Each oTabella As String() In oTabelle
+            Dim dtt As DataTable = ds.Tables.Add(oTabella(0))
+            OpenRecordset(oTabella(1), dtt, strDitta, oTabella(2), nAnno, strSerie, lNumord)
+        Next
+        Return True
+    End Function
+
+    ''' <summary> Inserts the rows of an entity table into a stored table under the given key, its stored columns only </summary>
+    Protected Sub ScriviRighe(ByVal dbConn As Npgsql.NpgsqlConnection, ByVal dbTr As Npgsql.NpgsqlTransaction, ByVal strTabella As String, ByVal oRighe As IEnumerable(Of DataRow),
+                              ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal dtUltagg As Date)
+        Dim strPrefisso As String = strTabella.Substring(0, 2)
+        Dim dttCol As New DataTable
+        Using dbDa As New Npgsql.NpgsqlDataAdapter(CreaComando(dbConn, "SELECT column_name FROM information_schema.columns WHERE table_schema = current_schema() AND table_name = @p0", {strTabella}, dbTr))
+            dbDa.Fill(dttCol)
+        End Using
+        Dim oColonne As HashSet(Of String) = dttCol.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToHashSet
+        Dim strPrefNum As String = If(strTabella = "testord", "td_", If(strTabella = "attivit", "at_", If(strTabella = "assris", "as_", "mo_")))
+        Dim oChiave As New Dictionary(Of String, Object) From {{"codditt", oApp.Ditta}, {strPrefNum & "tipork", strTipork}, {strPrefNum & "anno", nAnno},
+                                                               {strPrefNum & "serie", strSerie}, {strPrefNum & "numord", lNumord}, {strPrefNum & "ultagg", dtUltagg}}
+        For Each dtr As DataRow In oRighe
+            If dtr.RowState = DataRowState.Deleted Then Continue For
+            Dim oValori As New Dictionary(Of String, Object)
+            For Each dtc As DataColumn In dtr.Table.Columns
+                Dim strNome As String = dtc.ColumnName.ToLower
+                If strNome = "et_numdoc" Then strNome = "td_numord"
+                If strNome = "et_datdoc" Then strNome = "td_datord"
+                If strNome.StartsWith("et_") Then strNome = "td_" & strNome.Substring(3)
+                If strNome.StartsWith("ec_") Then strNome = "mo_" & strNome.Substring(3)
+                If oColonne.Contains(strNome) Then oValori(strNome) = dtr(dtc)
+            Next
+            For Each oCampo As KeyValuePair(Of String, Object) In oChiave
+                If oColonne.Contains(oCampo.Key) Then oValori(oCampo.Key) = oCampo.Value
+            Next
+            Dim strNomi As String() = oValori.Keys.ToArray
+            CreaComando(dbConn, "INSERT INTO " & strTabella & " (" & String.Join(", ", strNomi) & ") VALUES (" &
+                        String.Join(", ", strNomi.Select(Function(n, i) "@p" & i)) & ")", oValori.Values.ToArray, dbTr).ExecuteNonQuery()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Applies to the source rows (ec_oa* links) what the stored rows of this order released: nSegno -1 before
+    ''' the stored rows are replaced or deleted (takes it back), +1 once the new rows are written.
+    ''' </summary>
+    Protected Overridable Sub AggiornaEvasoOrigine(ByVal dbConn As Npgsql.NpgsqlConnection, ByVal dbTr As Npgsql.NpgsqlTransaction, ByVal strDitta As String, ByVal strTipork As String,
+                                                  ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal nSegno As Integer)
+    End Sub
+
+    ''' <summary> Last number used in the register of the type, series and year </summary>
+    Public Overridable Function GetUltimoNumero(ByVal strDitta As String, ByVal strTipork As String, ByVal strSerie As String, ByVal nAnno As Integer) As Integer
+        Return NTSCInt(ExecuteScalar("SELECT nu_numero FROM numera WHERE codditt = @p0 AND nu_tipork = @p1 AND nu_serie = @p2 AND nu_anno = @p3",
+                                     strDitta, TipoNumeratore(strTipork), strSerie, nAnno))
+    End Function
+
+    ''' <summary> The user holding the document's lock, "" when nobody or the user itself holds it </summary>
+    Public Overridable Function GetDocumentLock(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal nVers As Integer, ByVal strUtente As String) As String
+        Return NTSCStr(ExecuteScalar("SELECT dl_utente || ' (' || to_char(dl_data, 'DD/MM/YYYY HH24:MI') || ')' FROM doclock WHERE codditt = @p0 AND dl_tipork = @p1 AND dl_anno = @p2" &
+                                     " AND dl_serie = @p3 AND dl_numord = @p4 AND dl_vers = @p5 AND dl_utente <> @p6", strDitta, strTipork, nAnno, strSerie, lNumord, nVers, strUtente))
+    End Function
+
+    Public Overridable Sub AddDocumentLock(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal nVers As Integer, ByVal strUtente As String)
+        Execute("INSERT INTO doclock (codditt, dl_tipork, dl_anno, dl_serie, dl_numord, dl_vers, dl_utente, dl_data) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7) ON CONFLICT DO NOTHING",
+                strDitta, strTipork, nAnno, strSerie, lNumord, nVers, strUtente, Date.Now)
+    End Sub
+
+    Public Overridable Sub RemoveDocumentLock(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal nVers As Integer, ByVal strUtente As String)
+        Execute("DELETE FROM doclock WHERE codditt = @p0 AND dl_tipork = @p1 AND dl_anno = @p2 AND dl_serie = @p3 AND dl_numord = @p4 AND dl_vers = @p5 AND dl_utente = @p6",
+                strDitta, strTipork, nAnno, strSerie, lNumord, nVers, strUtente)
+    End Sub
 
 End Class

@@ -63,10 +63,11 @@ Public Class CLD__BASE
     ''' </summary>
     Public Overridable Function ValCodiceDb(ByVal strCodice As String, ByVal strDitta As String, ByVal strTabella As String, ByVal strTipo As String, ByRef strDescr As String, Optional ByRef dttOut As DataTable = Nothing, Optional ByVal strPar1 As String = "", Optional ByVal strPar2 As String = "", Optional ByVal strPar3 As String = "") As Boolean
         Dim strCampi As String() = oTabelleCodice(strTabella)
-        Dim oCodice As Object = If(strTipo = "N", CObj(NTSCInt(strCodice)), CObj(strCodice))
-        Dim strSQL As String = "SELECT * FROM " & strTabella.ToLower & " WHERE codditt = @p0 AND " & strCampi(0) & " = @p1"
+        ' the code is compared as text, whatever the key's type: "N" codes are numbers written plainly
+        Dim strChiave As String = If(strTipo = "N", NTSCInt(strCodice).ToString, strCodice)
+        Dim strSQL As String = "SELECT * FROM " & strTabella.ToLower & " WHERE codditt = @p0 AND " & strCampi(0) & "::text = @p1"
         If strTabella.ToUpper = "ARTVAL" Then strSQL &= " AND ax_codling = @p2"
-        OpenRecordset(strSQL, dttOut, strDitta, oCodice, NTSCInt(strPar1))
+        OpenRecordset(strSQL, dttOut, strDitta, strChiave, NTSCInt(strPar1))
         If dttOut.Rows.Count = 0 Then
             strDescr = ""
             Return False

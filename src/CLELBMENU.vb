@@ -1,8 +1,15 @@
 ''' <summary> The menu object the host hands to Init (oCleComm): shared lookups and conversions </summary>
 Public Class CLELBMENU
 
+    ''' <summary> Data access of the menu object, on the connection of the application </summary>
+    Public oCld As New CLD__BASE
+
+    Public Sub New(ByVal oApp As CLE__APP)
+        oCld.Init(oApp)
+    End Sub
+
     Public Overridable Sub AccconfGetBlocchi(ByVal strDitta As String, ByVal strTipork As String, ByRef dttAccconf As DataTable)
-        Throw New NotImplementedException("AccconfGetBlocchi")
+        oCld.OpenRecordset("SELECT * FROM accconf WHERE codditt = @p0 AND ak_tipork = @p1", dttAccconf, strDitta, strTipork)
     End Sub
 
     Public Overridable Function IsTerzista(ByVal strDitta As String, ByVal nMagaz As Integer) As Boolean

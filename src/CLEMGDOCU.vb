@@ -108,6 +108,14 @@ Public Class CLEMGDOCU
     Public bIsCRMUser As Boolean = False
     ''' <summary> The commercial conditions (prices, discounts) are applied to the rows: read by SettaCondCommerciali </summary>
     Public bUsaSettaCondCommerciali As Boolean = True
+    ''' <summary> Total of the document, computed by CalcolaTotali </summary>
+    Public dTotDoc As Decimal = 0
+    ''' <summary> The document as it was opened, for RipristinaDocumento </summary>
+    Protected dsOriginale As DataSet
+    ''' <summary> Locks held by this entity: type, year, series, number, version </summary>
+    Protected oLocks As New List(Of Object())
+    ''' <summary> "TABLE.COLUMN;" of the last edit that changed nothing, so its after-update is skipped </summary>
+    Private strPrevCelValue As String = ""
 
     Public Overridable Function Init(ByRef App As CLE__APP, ByRef oScriptEngine As NS__Script.INT__SCRIPT, ByRef oCleLbmenu As Object, ByVal strTabella As String, ByVal bRemoting As Boolean, ByVal strRemoteServer As String, ByVal strRemotePort As String) As Boolean
         oApp = App
@@ -142,11 +150,13 @@ Public Class CLEMGDOCU
     End Function
 
     Public Overridable Function CorpoBeforeUpdate(ByVal nRow As Integer) As Boolean
-        Throw New NotImplementedException("CorpoBeforeUpdate")
+        ' a row whose manual close is blocked is refused
+        If BloccaEvasione(dttEC.Rows(nRow)) Then Return False
+        Return True
     End Function
 
     Public Overridable Function CorpoAfterUpdate(ByVal nRow As Integer) As Boolean
-        Throw New NotImplementedException("CorpoAfterUpdate")
+        Return True
     End Function
 
     Public Overridable Function CheckAssegnazione(ByVal dtrTmp As DataRow) As Boolean
@@ -154,11 +164,17 @@ Public Class CLEMGDOCU
     End Function
 
     Public Overridable Function BloccaEvasione(ByVal dtrTmp As DataRow) As Boolean
-        Throw New NotImplementedException("BloccaEvasione")
+        Return False
     End Function
 
     Public Overridable Function RipristinaDocumento() As Boolean
-        Throw New NotImplementedException("RipristinaDocumento")
+        ' the document goes back to its state when it was opened
+        For Each dtt As DataTable In dsShared.Tables
+            dtt.Clear()
+            dtt.Merge(dsOriginale.Tables(dtt.TableName))
+        Next
+        dsShared.AcceptChanges()
+        Return True
     End Function
 
     Public Overridable Sub ThrowRemoteEvent(ByVal e As NTSEventArgs)
@@ -179,11 +195,31 @@ Public Class CLEMGDOCU
     End Sub
 
     Public Overridable Sub DocumentLockRemove()
-        Throw New NotImplementedException("DocumentLockRemove")
+        ' the locks this entity holds: the open document and the documents it imported from
+        For Each oLock As Object() In oLocks
+            CType(ocldBase, CLDORGSOR).RemoveDocumentLock(strDittaCorrente, oLock(0), oLock(1), oLock(2), oLock(3), oLock(4), oApp.User.Nome)
+        Next
+        oLocks.Clear()
     End Sub
 
     Public Overridable Sub CambiaNumdoc(ByRef ds As DataSet, ByVal lNumdoc As Integer, Optional ByVal strSerie As String = Nothing, Optional ByVal nAnno As Integer = 0, Optional ByVal bArg5 As Boolean = True)
-        Throw New NotImplementedException("CambiaNumdoc")
+        ' the document's number (and series/year when given) on the header and on every part of the document
+        Dim strSuffissi As String() = {"numord", "serie", "anno"}
+        Dim oValori As Object() = {lNumdoc, strSerie, nAnno}
+        For Each dtt As DataTable In ds.Tables
+            For i As Integer = 0 To 2
+                If i = 1 And strSerie Is Nothing Then Continue For
+                If i = 2 And nAnno = 0 Then Continue For
+                For Each dtc As DataColumn In dtt.Columns
+                    Dim strNome As String = dtc.ColumnName.ToLower
+                    If strNome = If(i = 0, "et_numdoc", "et_" & strSuffissi(i)) OrElse (strNome.Length = 3 + strSuffissi(i).Length AndAlso strNome.EndsWith("_" & strSuffissi(i)) AndAlso Not strNome.StartsWith("et_")) Then
+                        For Each dtr As DataRow In dtt.Rows
+                            dtr(dtc) = oValori(i)
+                        Next
+                    End If
+                Next
+            Next
+        Next
     End Sub
 
     Public Overridable Function BeforeColUpdate_TESTA_et_controp(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
@@ -199,7 +235,7 @@ Public Class CLEMGDOCU
     End Function
 
     Public Overridable Sub GetMemDttArti(ByVal strCodart As String)
-        Throw New NotImplementedException("GetMemDttArti")
+        CType(ocldBase, CLD__BASE).ValCodiceDb(strCodart, strDittaCorrente, "ARTICO", "S", "", dttArti)
     End Sub
 
     Public Overridable Sub SettaCondCommerciali(ByVal bChangedConto1 As Boolean, ByVal bChangedConto2 As Boolean, ByVal bChangedConto3 As Boolean, ByVal dtrRiga As DataRow, ByVal nClascon As Integer, ByVal nClscan As Integer, ByVal bArg7 As Boolean)
@@ -219,7 +255,8 @@ Public Class CLEMGDOCU
     End Sub
 
     Public Overridable Function LegNuma(ByVal strTipork As String, ByVal strSerie As String, ByVal nAnno As Integer) As Integer
-        Throw New NotImplementedException("LegNuma")
+        ' the next number of the register of the type, series and year
+        Return CType(ocldBase, CLDORGSOR).GetUltimoNumero(strDittaCorrente, strTipork, strSerie, nAnno) + 1
     End Function
 
     Public Overridable Sub SettaValoriRiga(ByVal dtrRiga As DataRow)
@@ -239,31 +276,81 @@ Public Class CLEMGDOCU
     End Sub
 
     Public Overridable Function OkTestata() As Boolean
-        Throw New NotImplementedException("OkTestata")
+        ' the header must name an existing account that is not a sub-account
+        Dim dttConto As New DataTable
+        If Not CType(ocldBase, CLD__BASE).ValCodiceDb(NTSCStr(dttET.Rows(0)("et_conto")), strDittaCorrente, "ANAGRA", "N", "", dttConto) Then
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Codice conto |'" & NTSCStr(dttET.Rows(0)("et_conto")) & "'| inesistente")))
+            Return False
+        End If
+        If NTSCStr(dttConto.Rows(0)("an_tipo")) = "S" Then
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Il codice conto non può essere un sottoconto")))
+            Return False
+        End If
+        Return True
     End Function
 
     Public Overridable Function CalcolaTotali() As Boolean
-        Throw New NotImplementedException("CalcolaTotali")
+        ' total of the document: the rows' values and the footer expenses
+        dTotDoc = dttEC.Rows.Cast(Of DataRow).Sum(Function(r) NTSCDec(r("ec_valore"))) + NTSCDec(dttET.Rows(0)("et_speacc")) + NTSCDec(dttET.Rows(0)("et_speimb"))
+        Return True
     End Function
 
     Public Overridable Function CheckAperturaSchetrasp(ByVal bArg1 As Boolean, ByRef bAperturaScheda As Boolean) As Boolean
-        Throw New NotImplementedException("CheckAperturaSchetrasp")
+        ' orders carry no transport data: the transport form is never opened from here
+        bAperturaScheda = False
+        Return False
     End Function
 
     Public Overridable Function CalcolaScadenzeStandard(Optional ByVal bArg1 As Boolean = True) As Boolean
-        Throw New NotImplementedException("CalcolaScadenzeStandard")
+        ' the instalments of the payment code: equal parts of the total, the last taking the rounding
+        Dim dttPaga As New DataTable
+        If bArg1 Then CalcolaTotali()
+        If Not CType(ocldBase, CLD__BASE).ValCodiceDb(NTSCStr(dttET.Rows(0)("et_codpaga")), strDittaCorrente, "TABPAGA", "N", "", dttPaga) Then
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Codice pagamento |'" & NTSCStr(dttET.Rows(0)("et_codpaga")) & "'| inesistente")))
+            Return False
+        End If
+        Dim nRate As Integer = Math.Min(Math.Max(NTSCInt(dttPaga.Rows(0)("tb_nrate")), 1), 8)
+        Dim nDec As Integer = CType(ocldBase, CLD__BASE).TrovaNdec(NTSCInt(dttET.Rows(0)("et_valuta")))
+        Dim dResto As Decimal = dTotDoc
+        For nRata As Integer = 1 To nRate
+            Dim dRata As Decimal = If(nRata = nRate, dResto, ArrDbl(dTotDoc / nRate, nDec))
+            dResto -= dRata
+            dttET.Rows(0)("et_tippaga_" & nRata) = NTSCInt(dttPaga.Rows(0)("tb_tippaga"))
+            dttET.Rows(0)("et_datsca_" & nRata) = NTSCDate(dttET.Rows(0)("et_datdoc")).Date.AddDays(NTSCInt(dttPaga.Rows(0)("tb_ggprima")) + (nRata - 1) * NTSCInt(dttPaga.Rows(0)("tb_ggtrarate")))
+            dttET.Rows(0)("et_impsca_" & nRata) = If(NTSCInt(dttET.Rows(0)("et_valuta")) = 0, dRata, 0)
+            dttET.Rows(0)("et_impscav_" & nRata) = If(NTSCInt(dttET.Rows(0)("et_valuta")) = 0, 0, dRata)
+        Next
+        Return True
     End Function
 
     Public Overridable Sub SettaDatiCreazione()
-        Throw New NotImplementedException("SettaDatiCreazione")
+        dttET.Rows(0)("et_datcrea") = Date.Now
+        dttET.Rows(0)("et_opcrea") = oApp.User.Nome
     End Sub
 
     Public Overridable Sub AlertSottoCosto()
-        Throw New NotImplementedException("AlertSottoCosto")
+        ' the saved rows sold below the article's cost
+        Dim dttArt As New DataTable
+        For Each dtr As DataRow In dttEC.Rows
+            If CType(ocldBase, CLD__BASE).ValCodiceDb(NTSCStr(dtr("ec_codart")), strDittaCorrente, "ARTICO", "S", "", dttArt) AndAlso NTSCDec(dtr("ec_prezzo")) < NTSCDec(dttArt.Rows(0)("ar_costo")) Then
+                ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 0, "Riga |" & NTSCInt(dtr("ec_riga")) & "|: articolo |" & NTSCStr(dtr("ec_codart")) & "| venduto sotto costo")))
+            End If
+        Next
     End Sub
 
     Public Overridable Function TestPreSalvaSTD() As Boolean
-        Throw New NotImplementedException("TestPreSalvaSTD")
+        ' a document needs a date, and each of its rows an article
+        If NTSCDate(dttET.Rows(0)("et_datdoc")).Year <= 1900 Then
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Indicare la data del documento")))
+            Return False
+        End If
+        For Each dtr As DataRow In dttEC.Rows
+            If NTSCStr(dtr("ec_codart")).Trim = "" Then
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Nella riga |" & NTSCInt(dtr("ec_riga")) & "| manca il codice articolo")))
+                Return False
+            End If
+        Next
+        Return True
     End Function
 
     Public Overridable Function DescrBlocco(ByVal strBlocco As String) As String
@@ -275,11 +362,21 @@ Public Class CLEMGDOCU
     End Function
 
     Public Overridable Function TestPreSalvaSTD_CheckEsistFinale() As Boolean
-        Throw New NotImplementedException("TestPreSalvaSTD_CheckEsistFinale")
+        ' orders only commit goods: they move no stock, so the final stock cannot go wrong
+        Return True
     End Function
 
     Public Overridable Function NetProCheckOrdModifCanc(ByVal bArg1 As Boolean) As Boolean
-        Throw New NotImplementedException("NetProCheckOrdModifCanc")
+        ' without a NetPro database there are no child documents to check
+        If strNetProDB = "" Then Return True
+        ' rows of other documents still open that were taken from this order
+        Dim dttFigli As New DataTable
+        CType(ocldBase, CLD__BASE).OpenRecordset("SELECT mo_tipork, mo_anno, mo_serie, mo_numord FROM movord WHERE codditt = @p0 AND mo_oatipo = @p1 AND mo_oaanno = @p2" &
+                                                 " AND mo_oaserie = @p3 AND mo_oanum = @p4 AND mo_flevas = 'C'", dttFigli, strDittaCorrente, NTSCStr(dttET.Rows(0)("et_tipork")),
+                                                 NTSCInt(dttET.Rows(0)("et_anno")), NTSCStr(dttET.Rows(0)("et_serie")), NTSCInt(dttET.Rows(0)("et_numdoc")))
+        If dttFigli.Rows.Count = 0 Then Return True
+        ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Il documento |" & NTSCStr(dttFigli.Rows(0)("mo_tipork")) & " " & NTSCStr(dttFigli.Rows(0)("mo_numord")) & "| collegato a questo ordine è ancora aperto")))
+        Return False
     End Function
 
     Public Overridable Sub CheckFidoInsol(ByVal bEraBloccato As Boolean, ByVal lConto As Integer, ByVal dttET As DataTable, ByRef bRet As Boolean)
@@ -287,7 +384,13 @@ Public Class CLEMGDOCU
     End Sub
 
     Public Overridable Function Accconf_CheckSalvaCancella(ByVal strOperazione As String) As Boolean
-        Throw New NotImplementedException("Accconf_CheckSalvaCancella")
+        ' the blocks of the document type (loaded into dttAccconf) refuse their operation
+        If dttAccconf Is Nothing Then Return True
+        For Each dtr As DataRow In dttAccconf.Select("ak_operazione = " & CStrSQL(strOperazione))
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, NTSCStr(dtr("ak_messaggio")))))
+            Return False
+        Next
+        Return True
     End Function
 
     Public Overridable Function LogStart(ByVal strNomeLog As String) As Boolean
@@ -311,23 +414,148 @@ Public Class CLEMGDOCU
     End Function
 
     Public Overridable Sub DocumentLockCheck(ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal nVers As Integer, ByRef strLockInfo As String)
-        Throw New NotImplementedException("DocumentLockCheck")
+        strLockInfo = CType(ocldBase, CLDORGSOR).GetDocumentLock(strDittaCorrente, strTipork, nAnno, strSerie, lNumord, nVers, oApp.User.Nome)
+        If strLockInfo <> "" Then strLockInfo = oApp.Tr(Me, 0, "Documento |" & strTipork & " " & nAnno & "/" & strSerie.Trim & lNumord & "| in uso dall'operatore |" & strLockInfo & "|")
     End Sub
 
     Public Overridable Sub DocumentLockAdd(ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal nVers As Integer, ByVal bArg6 As Boolean)
-        Throw New NotImplementedException("DocumentLockAdd")
+        CType(ocldBase, CLDORGSOR).AddDocumentLock(strDittaCorrente, strTipork, nAnno, strSerie, lNumord, nVers, oApp.User.Nome)
+        oLocks.Add(New Object() {strTipork, nAnno, strSerie, lNumord, nVers})
     End Sub
 
     Public Overridable Function RecordSalva(ByVal nRow As Integer, ByVal bArg2 As Boolean, ByVal oArg3 As Object) As Boolean
-        Throw New NotImplementedException("RecordSalva")
+        If Not CorpoBeforeUpdate(nRow) Then Return False
+        If Not CorpoAfterUpdate(nRow) Then Return False
+        dttEC.Rows(nRow).AcceptChanges()
+        Return True
     End Function
 
     Public Overridable Function ValoriUguali(ByVal strProposedValue As String, ByVal strCurrentValue As String) As Boolean
-        Throw New NotImplementedException("ValoriUguali")
+        Return strProposedValue = strCurrentValue
     End Function
 
     Public Overridable Function CheckCellaShort(ByVal e As DataColumnChangeEventArgs, ByRef strErr As String) As Boolean
-        Throw New NotImplementedException("CheckCellaShort")
+        ' the proposed value must fit the column's type and length
+        If e.ProposedValue Is Nothing OrElse IsDBNull(e.ProposedValue) Then Return True
+        Try
+            Convert.ChangeType(e.ProposedValue, e.Column.DataType)
+        Catch ex As Exception
+            strErr = oApp.Tr(Me, 0, "Valore |'" & e.ProposedValue.ToString & "'| non valido per la colonna |" & e.Column.ColumnName & "|")
+            Return False
+        End Try
+        If e.Column.DataType Is GetType(String) AndAlso e.Column.MaxLength > 0 AndAlso e.ProposedValue.ToString.Length > e.Column.MaxLength Then
+            strErr = oApp.Tr(Me, 0, "Valore |'" & e.ProposedValue.ToString & "'| troppo lungo per la colonna |" & e.Column.ColumnName & "|")
+            Return False
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Renames the stored tables of ds to the entity's (TESTORD to TESTA, td_ to et_, mo_ to ec_...), points
+    ''' dsShared and the dtt* fields at them and joins the column handlers.
+    ''' </summary>
+    Protected Sub ImpostaDocumento(ByVal ds As DataSet)
+        Dim oNomi As New Dictionary(Of String, String) From {{"TESTORD", "TESTA"}, {"MOVORD", "CORPO"}, {"MOVORDIMP", "CORPOIMP"}, {"MOVORDTC", "CORPOTC"}, {"MOVORDIMPTC", "CORPOIMPTC"}}
+        For Each dtt As DataTable In ds.Tables
+            If oNomi.ContainsKey(dtt.TableName) Then dtt.TableName = oNomi(dtt.TableName)
+            For Each dtc As DataColumn In dtt.Columns
+                If dtc.ColumnName = "td_numord" Then dtc.ColumnName = "et_numdoc"
+                If dtc.ColumnName = "td_datord" Then dtc.ColumnName = "et_datdoc"
+                If dtc.ColumnName.StartsWith("td_") Then dtc.ColumnName = "et_" & dtc.ColumnName.Substring(3)
+                If dtc.ColumnName.StartsWith("mo_") Then dtc.ColumnName = "ec_" & dtc.ColumnName.Substring(3)
+            Next
+        Next
+        dsShared = ds
+        dttET = ds.Tables("TESTA")
+        dttEC = ds.Tables("CORPO")
+        dttECIMP = ds.Tables("CORPOIMP")
+        dttECTC = ds.Tables("CORPOTC")
+        dttECIMPTC = ds.Tables("CORPOIMPTC")
+        dttATTIVIT = ds.Tables("ATTIVIT")
+        dttASSRIS = ds.Tables("ASSRIS")
+        AddHandler dttET.ColumnChanging, AddressOf TestaBeforeColUpdate
+        AddHandler dttET.ColumnChanged, AddressOf TestaAfterColUpdate
+        AddHandler dttEC.ColumnChanging, AddressOf CorpoBeforeColUpdate
+        AddHandler dttEC.ColumnChanged, AddressOf CorpoAfterColUpdate
+        AddHandler dttEC.TableNewRow, AddressOf RigaNuova
+        AddHandler dttECIMP.TableNewRow, AddressOf RigaNuova
+        dsOriginale = ds.Copy
+    End Sub
+
+    ''' <summary> A new row of CORPO or CORPOIMP gets the document key and the next row number </summary>
+    Private Sub RigaNuova(ByVal sender As Object, ByVal e As DataTableNewRowEventArgs)
+        Dim dtt As DataTable = e.Row.Table
+        e.Row("ec_tipork") = If(dtt Is dttECIMP, "Y", dttET.Rows(0)("et_tipork"))
+        e.Row("ec_anno") = dttET.Rows(0)("et_anno")
+        e.Row("ec_serie") = dttET.Rows(0)("et_serie")
+        e.Row("ec_numord") = dttET.Rows(0)("et_numdoc")
+        e.Row("ec_riga") = dtt.Rows.Cast(Of DataRow).Where(Function(r) r.RowState <> DataRowState.Deleted).Select(Function(r) NTSCInt(r("ec_riga"))).DefaultIfEmpty(0).Max + 1
+    End Sub
+
+    Private Sub TestaBeforeColUpdate(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
+        EseguiColUpdate("BeforeColUpdate_TESTA_", sender, e)
+    End Sub
+
+    Private Sub TestaAfterColUpdate(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
+        EseguiColUpdate("AfterColUpdate_TESTA_", sender, e)
+    End Sub
+
+    Private Sub CorpoBeforeColUpdate(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
+        EseguiColUpdate("BeforeColUpdate_CORPO_", sender, e)
+    End Sub
+
+    Private Sub CorpoAfterColUpdate(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
+        EseguiColUpdate("AfterColUpdate_CORPO_", sender, e)
+    End Sub
+
+    ''' <summary>
+    ''' Runs the public handler strPrefisso + column name, the way DemoBeforeColUpdate/DemoAfterColUpdate do:
+    ''' an unchanged value runs no handler, before or after; an incompatible one is refused.
+    ''' </summary>
+    Private Sub EseguiColUpdate(ByVal strPrefisso As String, ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
+        Dim strErr As String = ""
+        Dim strCella As String = e.Column.Table.TableName & "." & e.Column.ColumnName & ";"
+        Try
+            If strPrefisso.StartsWith("Before") Then
+                If ValoriUguali(NTSCStr(e.ProposedValue), NTSCStr(e.Row(e.Column))) Then
+                    strPrevCelValue = strCella
+                    Exit Sub
+                End If
+                If CheckCellaShort(e, strErr) = False Then Throw New NTSException(strErr)
+            ElseIf strPrevCelValue = strCella Then
+                strPrevCelValue = ""
+                Exit Sub
+            End If
+            Dim oMethod As Reflection.MethodInfo = Me.GetType().GetMethod(strPrefisso & e.Column.ColumnName.ToLower)
+            If oMethod IsNot Nothing Then oMethod.Invoke(Me, New Object() {sender, e})
+        Catch ex As Exception
+            If TypeOf ex Is Reflection.TargetInvocationException Then ex = ex.InnerException
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, , oApp.InfoError))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, , oApp.InfoError)))
+        End Try
+    End Sub
+
+    ''' <summary> The article of the row: its unit and what the files read from it; a sized article gets its size row </summary>
+    Public Overridable Function AfterColUpdate_CORPO_ec_codart(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
+        GetMemDttArti(NTSCStr(e.ProposedValue))
+        If dttArti.Rows.Count = 0 Then Return False
+        Dim dtrArt As DataRow = dttArti.Rows(0)
+        If NTSCStr(e.Row("ec_descr")) = "" Then e.Row("ec_descr") = dtrArt("ar_descr")
+        e.Row("ec_unmis") = dtrArt("ar_unmis")
+        e.Row("xxo_codtagl") = NTSCInt(dtrArt("ar_codtagl"))
+        e.Row("xxo_gescomm") = If(NTSCStr(dtrArt("ar_gescomm")).Trim = "", "N", NTSCStr(dtrArt("ar_gescomm")))
+        e.Row("xxo_coddb") = If(NTSCStr(dtrArt("ar_coddb")).Trim = "", DBNull.Value, dtrArt("ar_coddb"))
+        e.Row("xxo_geslotti") = If(NTSCStr(dtrArt("ar_geslotti")).Trim = "", "N", NTSCStr(dtrArt("ar_geslotti")))
+        If bModTCO And NTSCInt(dtrArt("ar_codtagl")) <> 0 And e.Row.Table Is dttEC Then
+            If dttECTC.Select("ec_riga = " & NTSCInt(e.Row("ec_riga"))).Length = 0 Then
+                Dim dtrTC As DataRow = dttECTC.NewRow
+                For Each strCampo As String In {"ec_tipork", "ec_anno", "ec_serie", "ec_numord", "ec_riga"}
+                    dtrTC(strCampo) = e.Row(strCampo)
+                Next
+                dttECTC.Rows.Add(dtrTC)
+            End If
+        End If
+        Return True
     End Function
 
 End Class

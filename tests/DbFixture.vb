@@ -60,7 +60,7 @@ Public MustInherit Class EntityTest
         oApp.User.Nome = "tester"
         Dim oEnt As New CLEORGSOR
         AddHandler oEnt.RemoteEvent, AddressOf Evento
-        Dim oMenu As Object = New CLELBMENU
+        Dim oMenu As Object = New CLELBMENU(oApp)
         oEnt.Init(oApp, Nothing, oMenu, "", False, "", "")
         oEnt.InitExt()
         Return oEnt
