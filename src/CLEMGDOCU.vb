@@ -290,24 +290,57 @@ Public Class CLEMGDOCU
         Throw New NotImplementedException("Accconf_CheckSalvaCancella")
     End Function
 
+    ''' <summary> The log opened by LogStart, written by LogWrite, closed by LogStop </summary>
+    Private swLog As IO.StreamWriter
+
+    ''' <summary>
+    ''' Opens the log strNomeLog: the file "&lt;class&gt;_&lt;user&gt;.log" in the working folder, started anew with
+    ''' the log's name as its heading; nCountLog counts from 0 the lines LogWrite writes. False: the file can't be opened.
+    ''' </summary>
     Public Overridable Function LogStart(ByVal strNomeLog As String) As Boolean
-        Throw New NotImplementedException("LogStart")
+        Try
+            LogStop()
+            nCountLog = 0
+            swLog = New IO.StreamWriter(IO.Path.Combine(Environment.CurrentDirectory, Me.GetType.Name & "_" & oApp.User.Nome & ".log"), False)
+            ' Every line reaches the file at once: the log may be shown before LogStop
+            swLog.AutoFlush = True
+            swLog.WriteLine(strNomeLog)
+            Return True
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+            Return False
+        End Try
     End Function
 
-    Public Overridable Sub LogWrite(ByVal strMsg As String, Optional ByVal bArg2 As Boolean = False)
-        Throw New NotImplementedException("LogWrite")
+    ''' <summary> Appends strMsg to the log and counts it; bNonElaborato marks a "not processed" message </summary>
+    Public Overridable Sub LogWrite(ByVal strMsg As String, Optional ByVal bNonElaborato As Boolean = False)
+        Try
+            If bNonElaborato Then strMsg = oApp.Tr(Me, 129381700118750000, "ERRORE: ") & strMsg
+            swLog.WriteLine(strMsg)
+            nCountLog += 1
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Sub
 
+    ''' <summary> Closes the log, so that it can be shown </summary>
     Public Overridable Sub LogStop()
-        Throw New NotImplementedException("LogStop")
+        If swLog IsNot Nothing Then
+            swLog.Close()
+            swLog = Nothing
+        End If
     End Sub
 
+    ''' <summary> Module bitmask of company strDitta (0 when it has no row) </summary>
     Public Overridable Function ModuliDittaDitt(ByVal strDitta As String) As Integer
-        Throw New NotImplementedException("ModuliDittaDitt")
+        Return NTSCInt(CType(ocldBase, CLD__BASE).ExecuteScalar("SELECT dt_moduli FROM tabditt WHERE codditt = @p0", strDitta))
     End Function
 
+    ''' <summary> Extension-module bitmask of company strDitta (0 when it has no row) </summary>
     Public Overridable Function ModuliExtDittaDitt(ByVal strDitta As String) As Integer
-        Throw New NotImplementedException("ModuliExtDittaDitt")
+        Return NTSCInt(CType(ocldBase, CLD__BASE).ExecuteScalar("SELECT dt_moduliext FROM tabditt WHERE codditt = @p0", strDitta))
     End Function
 
     Public Overridable Sub DocumentLockCheck(ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal nVers As Integer, ByRef strLockInfo As String)

@@ -146,7 +146,7 @@ Partial Public Class CLEORGSOR
                 Return False
             End If
 
-            LogWrite("--> " & Str(Now) & oApp.Tr(Me, 129381688591250000, " chiamata metodo OrdStorna: operazione di storno ordini/impegni"))
+            LogWrite("--> " & CStr(Now) & oApp.Tr(Me, 129381688591250000, " chiamata metodo OrdStorna: operazione di storno ordini/impegni"))
 
             Dim strSI As String = oApp.Tr(Me, 129381689270781250, "vero")
             Dim strNO As String = oApp.Tr(Me, 129381689346562500, "falso")

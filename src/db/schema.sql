@@ -658,3 +658,42 @@ create table avlavp (
     lce_codart varchar(50) default '',
     primary key (codditt, lce_tipork, lce_anno, lce_serie, lce_numord, lce_progr)
 );
+
+-- issue 10
+-- project-management movements on orders (an order that has some can't be recomputed)
+create table movpm (
+    codditt varchar(12) not null,
+    pm_progr integer not null,
+    pm_tipork char(1) not null,
+    pm_anno integer not null,
+    pm_serie varchar(3) not null,
+    pm_numord integer not null,
+    primary key (codditt, pm_progr)
+);
+
+-- associated firms: the firms (ad_codcage) a company is assigned to, first by ad_progr
+create table accdito (
+    codditt varchar(12) not null,
+    ad_progr integer not null,
+    ad_codcage integer default 0,
+    primary key (codditt, ad_progr)
+);
+
+-- transit rows: order rows with a quantity to assign, under the key mt_ii, that a picking note is made from
+create table motrans (
+    codditt varchar(12) not null,
+    mt_ii integer not null,
+    mt_tipork char(1) not null,
+    mt_anno integer not null,
+    mt_serie varchar(3) not null,
+    mt_numord integer not null,
+    mt_riga integer not null,
+    mt_codart varchar(50) default ' ',
+    mt_fase integer default 0,
+    mt_magaz integer default 0,
+    mt_unmis varchar(3) default '',
+    mt_lotto integer default 0,
+    mt_quant numeric(18,6) default 0,
+    mt_flevas char(1) default 'C',
+    primary key (codditt, mt_ii, mt_tipork, mt_anno, mt_serie, mt_numord, mt_riga)
+);
