@@ -145,7 +145,8 @@ Public Class CLDORGSOR
     ''' "S", else "C") when one of them closed it (mo_oasalcon "S") or all its quantity is delivered, the header
     ''' (td_flevas "S", else "N") when it has rows and all are closed; td_ultagg is renewed. With bExt (the links
     ''' extension) the links of those rows (mo_oaqtadis, mo_oacoldis) are first set back to the rows' own quantity
-    ''' and packages. False, with the reason in strMsg, when the order is missing or the database refuses.
+    ''' and packages. False, with the reason in strMsg, when the order is missing, another user holds it open or the
+    ''' database refuses.
     ''' </summary>
     Public Overridable Function OrdStornaImportExport(ByVal strDitta As String, ByVal bExt As Boolean, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByRef strMsg As String) As Boolean
         Dim oChiave As Object() = {strDitta, strTipork, nAnno, strSerie, lNumord, Now}
@@ -159,6 +160,12 @@ Public Class CLDORGSOR
                 Try
                     If NTSCInt(CreaComando(dbConn, "SELECT COUNT(*) FROM testord WHERE codditt = @p0 AND td_tipork = @p1 AND td_anno = @p2 AND td_serie = @p3 AND td_numord = @p4", oChiave, dbTr).ExecuteScalar()) = 0 Then
                         strMsg = oApp.Tr(Me, 129381701250468750, "Ordine/impegno da stornare inesistente: storno non effettuato.")
+                        Return False
+                    End If
+                    ' Another user's changes would overwrite the recomputed values
+                    Dim strLock As String = GetDocumentLock(strDitta, strTipork, nAnno, strSerie, lNumord, 0, oApp.User.Nome)
+                    If strLock <> "" Then
+                        strMsg = oApp.Tr(Me, 129381701250546875, "Ordine/impegno in uso da |" & strLock & "|: storno non effettuato.")
                         Return False
                     End If
 

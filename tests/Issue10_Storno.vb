@@ -59,7 +59,7 @@ Public Class Issue10_Storno
     End Sub
 
     <Fact>
-    Public Sub ConAgganciRiportaIlegamiAlleRighe()
+    Public Sub ConAgganciRiallineaILegami()
         ' The importing row was changed to 3 after the import of 4: with the links extension the link follows it
         Ordine(3, "N", "1, 3, 0, 0, 'C'")
         Ordine(4, "N")
@@ -105,13 +105,17 @@ Public Class Issue10_Storno
     End Sub
 
     <Fact>
-    Public Sub OrdineInesistenteOSenzaRigheRifiutato()
+    Public Sub OrdineInesistenteSenzaRigheOInUsoRifiutato()
         Ordine(5, "N")
         Dim oEnt As CLEORGSOR = NuovaEntity()
         Assert.False(oEnt.OrdStornaImportExport("PROVA", "R", 2010, " ", 999, False))
         Assert.Contains("numero: 999 inesistente.", LeggiLog())
         Assert.False(oEnt.OrdStornaImportExport("PROVA", "R", 2010, " ", 5, False))
         Assert.Contains("non possiede righe nel corpo.", LeggiLog())
+        Ordine(7, "N", "1, 10, 0, 0, 'C'")
+        Db.Esegui("insert into doclock (codditt, dl_tipork, dl_anno, dl_serie, dl_numord, dl_vers, dl_utente, dl_data) values ('PROVA', 'R', 2010, ' ', 7, 0, 'altro', '2010-01-10')")
+        Assert.False(oEnt.OrdStornaImportExport("PROVA", "R", 2010, " ", 7, False))
+        Assert.Contains("Ordine/impegno in uso da altro (10/01/2010 00:00): storno non effettuato.", LeggiLog())
     End Sub
 
     <Fact>

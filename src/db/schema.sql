@@ -659,6 +659,30 @@ create table avlavp (
     primary key (codditt, lce_tipork, lce_anno, lce_serie, lce_numord, lce_progr)
 );
 
+-- issue 3
+alter table testord add column td_datcrea timestamp;
+alter table testord add column td_opcrea varchar(60) default '';
+
+-- blocks of a document type: a row refuses that operation ('CANC' delete, 'SALVA' save) with its message
+create table accconf (
+    codditt varchar(12) not null,
+    ak_tipork char(1) not null,
+    ak_operazione varchar(10) not null,
+    ak_messaggio varchar(255) default '',
+    primary key (codditt, ak_tipork, ak_operazione)
+);
+
+-- requests for quotation linked to an order
+create table rdacoll (
+    codditt varchar(12) not null,
+    rc_tipork char(1) not null,
+    rc_anno integer not null,
+    rc_serie varchar(3) not null,
+    rc_numord integer not null,
+    rc_numrda integer not null,
+    primary key (codditt, rc_tipork, rc_anno, rc_serie, rc_numord, rc_numrda)
+);
+
 -- issue 10
 -- project-management movements on orders (an order that has some can't be recomputed)
 create table movpm (
@@ -696,26 +720,4 @@ create table motrans (
     mt_quant numeric(18,6) default 0,
     mt_flevas char(1) default 'C',
     primary key (codditt, mt_ii, mt_tipork, mt_anno, mt_serie, mt_numord, mt_riga)
--- issue 3
-alter table testord add column td_datcrea timestamp;
-alter table testord add column td_opcrea varchar(60) default '';
-
--- blocks of a document type: a row refuses that operation ('CANC' delete, 'SALVA' save) with its message
-create table accconf (
-    codditt varchar(12) not null,
-    ak_tipork char(1) not null,
-    ak_operazione varchar(10) not null,
-    ak_messaggio varchar(255) default '',
-    primary key (codditt, ak_tipork, ak_operazione)
-);
-
--- requests for quotation linked to an order
-create table rdacoll (
-    codditt varchar(12) not null,
-    rc_tipork char(1) not null,
-    rc_anno integer not null,
-    rc_serie varchar(3) not null,
-    rc_numord integer not null,
-    rc_numrda integer not null,
-    primary key (codditt, rc_tipork, rc_anno, rc_serie, rc_numord, rc_numrda)
 );
