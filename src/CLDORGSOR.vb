@@ -93,8 +93,16 @@ Public Class CLDORGSOR
         Return True
     End Function
 
+    ''' <summary>
+    ''' bRAGGR True when counterpart nControp posts to an account that requires a valid accrual period (ac_accperi
+    ''' "S"): its GL account, and with analytic accounting (module bit 128) its CA account too
+    ''' </summary>
     Public Overridable Function SalvaDocumentoTestDataComp(ByVal strDitta As String, ByVal nControp As Integer, ByVal bModulo128 As Boolean, ByRef bRAGGR As Boolean) As Boolean
-        Throw New NotImplementedException("SalvaDocumentoTestDataComp")
+        bRAGGR = NTSCInt(ExecuteScalar("SELECT COUNT(*) FROM tabcove t JOIN anagca a ON a.codditt = t.codditt" &
+                                       " AND (a.ac_conto = t.tb_concove OR (@p2 AND a.ac_conto = t.tb_concova))" &
+                                       " WHERE t.codditt = @p0 AND t.tb_codcove = @p1 AND a.ac_conto <> 0 AND a.ac_accperi = 'S'",
+                                       strDitta, nControp, bModulo128)) > 0
+        Return True
     End Function
 
     Public Overridable Function GetDatdocLastOrd(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String) As Date

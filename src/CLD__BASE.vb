@@ -107,4 +107,18 @@ Public Class CLD__BASE
         Return NTSCInt(ExecuteScalar("SELECT tb_ndec FROM tabvalu WHERE codditt = @p0 AND tb_codvalu = @p1", oApp.Ditta, nValuta))
     End Function
 
+    ''' <summary>
+    ''' Exposure of account lConto: the value still to deliver of the open rows of its R and # orders other than
+    ''' the one given, plus its unpaid items
+    ''' </summary>
+    Public Overridable Function GetEsposizioneConto(ByVal strDitta As String, ByVal lConto As Integer, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer) As Decimal
+        Return NTSCDec(ExecuteScalar("SELECT COALESCE((SELECT SUM(CASE WHEN m.mo_quant <> 0 THEN m.mo_valore * (m.mo_quant - m.mo_quaeva) / m.mo_quant ELSE m.mo_valore END)" &
+                                     " FROM testord t JOIN movord m ON m.codditt = t.codditt AND m.mo_tipork = t.td_tipork AND m.mo_anno = t.td_anno" &
+                                     " AND m.mo_serie = t.td_serie AND m.mo_numord = t.td_numord" &
+                                     " WHERE t.codditt = @p0 AND t.td_conto = @p1 AND t.td_tipork IN ('R', '#') AND m.mo_flevas = 'C'" &
+                                     " AND NOT (t.td_tipork = @p2 AND t.td_anno = @p3 AND t.td_serie = @p4 AND t.td_numord = @p5)), 0)" &
+                                     " + COALESCE((SELECT SUM(sc_impsca) FROM scaden WHERE codditt = @p0 AND sc_conto = @p1 AND sc_flsaldato <> 'S'), 0)",
+                                     strDitta, lConto, strTipork, nAnno, strSerie, lNumord))
+    End Function
+
 End Class

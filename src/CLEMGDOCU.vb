@@ -353,12 +353,81 @@ Public Class CLEMGDOCU
         Return True
     End Function
 
+    ''' <summary> Description of an account's block code (an_blocco): N none, B blocked, F over its credit, I insolvent; any other code is returned as it is </summary>
     Public Overridable Function DescrBlocco(ByVal strBlocco As String) As String
-        Throw New NotImplementedException("DescrBlocco")
+        Select Case strBlocco
+            Case "N" : Return oApp.Tr(Me, 134004000000000001, "nessuno")
+            Case "B" : Return oApp.Tr(Me, 134004000000000002, "bloccato")
+            Case "F" : Return oApp.Tr(Me, 134004000000000003, "fuori fido")
+            Case "I" : Return oApp.Tr(Me, 134004000000000004, "insolvente")
+            Case Else : Return strBlocco
+        End Select
     End Function
 
+    ''' <summary>
+    ''' Under-cost test of row nRiga: its net unit price against the article's cost of kind strTestSottoCostoTipo
+    ''' raised by the minimum mark-up. strCampo tells what an under-cost row does: A warns and goes on, B blocks,
+    ''' P blocks unless the user types the password strTestSottoPWD. False stops the save.
+    ''' </summary>
     Public Overridable Function TestSottoCostoSTD(ByVal strCodart As String, ByVal nFase As Integer, ByVal dQuant As Decimal, ByVal dPrezzo As Decimal, ByVal dtDatdoc As Date, ByVal nValuta As Integer, ByVal dScont1 As Decimal, ByVal dScont2 As Decimal, ByVal dScont3 As Decimal, ByVal dScont4 As Decimal, ByVal dScont5 As Decimal, ByVal dScont6 As Decimal, ByVal dScontTesta1 As Decimal, ByVal dScontTesta2 As Decimal, ByVal dScopag As Decimal, ByVal strFlkit As String, ByVal strTestSottoPWD As String, ByVal strCampo As String, ByVal strTestSottoCostoTipo As String, ByVal strTestSottoCostoZero As String, ByVal strTestSottoCostoQuando As String, ByVal bArg22 As Boolean, ByVal dTestSottoCostoRicaricoMinimo As Decimal, ByVal bTestSottoCostoOscuraCosto As Boolean, ByVal nRiga As Integer, ByVal nCodtpro As Integer, ByVal strFlprznet As String) As Boolean
-        Throw New NotImplementedException("TestSottoCostoSTD")
+        Dim dttArt As New DataTable
+        Dim dCosto As Decimal = 0
+        Dim dPrezzoNetto As Decimal = 0
+        Dim strMsg As String = ""
+        Dim NTSMsg As NTSEventArgs = Nothing
+        Try
+            ' Rows whose article is not in the table (descriptive rows) have no cost to test.
+            If Not CType(ocldBase, CLD__BASE).ValCodiceDb(strCodart, strDittaCorrente, "ARTICO", "S", "", dttArt) Then Return True
+
+            ' The kind of cost: U last cost, M average cost, any other the standard cost.
+            Select Case strTestSottoCostoTipo
+                Case "U" : dCosto = NTSCDec(dttArt.Rows(0)("ar_ultcos"))
+                Case "M" : dCosto = NTSCDec(dttArt.Rows(0)("ar_cosmed"))
+                Case Else : dCosto = NTSCDec(dttArt.Rows(0)("ar_costo"))
+            End Select
+
+            ' An article without cost is skipped, unless the option makes it count as under cost.
+            If dCosto = 0 Then
+                If strTestSottoCostoZero <> "S" Then Return True
+                strMsg = oApp.Tr(Me, 134004000000000010, "Riga |" & nRiga.ToString & "|: l'articolo |" & strCodart & "| non ha un costo con cui verificare il prezzo")
+            Else
+                ' Row discounts, then (unless the price is net) header and payment discounts, one after the other.
+                dPrezzoNetto = dPrezzo * (100 - dScont1) / 100 * (100 - dScont2) / 100 * (100 - dScont3) / 100 _
+                                       * (100 - dScont4) / 100 * (100 - dScont5) / 100 * (100 - dScont6) / 100
+                If strFlprznet <> "S" Then
+                    dPrezzoNetto = dPrezzoNetto * (100 - dScontTesta1) / 100 * (100 - dScontTesta2) / 100 * (100 - dScopag) / 100
+                End If
+                ' The cost raised by the minimum mark-up (a percentage) is the lowest price allowed.
+                If dPrezzoNetto >= dCosto * (100 + dTestSottoCostoRicaricoMinimo) / 100 Then Return True
+
+                strMsg = oApp.Tr(Me, 134004000000000011, "Riga |" & nRiga.ToString & "|: il prezzo netto |" & dPrezzoNetto.ToString("0.00####") & _
+                                 "| dell'articolo |" & strCodart & "| è sotto costo")
+                If Not bTestSottoCostoOscuraCosto Then
+                    strMsg &= oApp.Tr(Me, 134004000000000012, " (costo |" & dCosto.ToString("0.00####") & "|, ricarico minimo |" & _
+                                      dTestSottoCostoRicaricoMinimo.ToString("0.##") & "|%)")
+                End If
+            End If
+
+            Select Case strCampo
+                Case "A"
+                    ThrowRemoteEvent(New NTSEventArgs("", strMsg))
+                    Return True
+                Case "P"
+                    ' The host asks the user for the password and puts what was typed in RetValue.
+                    NTSMsg = New NTSEventArgs("MSG_PASSWORD", strMsg & vbCrLf & oApp.Tr(Me, 134004000000000013, "Per salvare ugualmente digitare la password"))
+                    ThrowRemoteEvent(NTSMsg)
+                    If UCase(NTSCStr(NTSMsg.RetValue)) = strTestSottoPWD Then Return True
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134004000000000014, "Password errata. ") & strMsg))
+                    Return False
+                Case Else
+                    ThrowRemoteEvent(New NTSEventArgs("", strMsg))
+                    Return False
+            End Select
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+            Return False
+        End Try
     End Function
 
     Public Overridable Function TestPreSalvaSTD_CheckEsistFinale() As Boolean
@@ -379,8 +448,48 @@ Public Class CLEMGDOCU
         Return False
     End Function
 
+    ''' <summary>
+    ''' Credit check of account lConto for the order in dttET: bRet becomes True when the account carries a block
+    ''' code, or when it has a credit limit (an_fido, 0 = none) that its exposure exceeds: what is still to deliver
+    ''' of its other open orders, its unpaid items and this order's total (dTotDoc, from CalcolaTotali). The reason
+    ''' is told only when no earlier save was refused (bEraBloccato False).
+    ''' </summary>
     Public Overridable Sub CheckFidoInsol(ByVal bEraBloccato As Boolean, ByVal lConto As Integer, ByVal dttET As DataTable, ByRef bRet As Boolean)
-        Throw New NotImplementedException("CheckFidoInsol")
+        Dim oCld As CLD__BASE = CType(ocldBase, CLD__BASE)
+        Dim dttAnagra As New DataTable
+        Dim strBlocco As String = ""
+        Dim dFido As Decimal = 0
+        Dim dEsposizione As Decimal = 0
+        Try
+            bRet = False
+            If Not oCld.ValCodiceDb(lConto.ToString, strDittaCorrente, "ANAGRA", "N", "", dttAnagra) Then Return
+
+            strBlocco = NTSCStr(dttAnagra.Rows(0)("an_blocco")).Trim
+            If strBlocco <> "" And strBlocco <> "N" Then
+                If Not bEraBloccato Then
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134004000000000020, "Il cliente |" & lConto.ToString & "| ha in anagrafica il blocco |" & DescrBlocco(strBlocco) & "|")))
+                End If
+                bRet = True
+                Return
+            End If
+
+            dFido = NTSCDec(dttAnagra.Rows(0)("an_fido"))
+            If dFido = 0 Then Return
+
+            dEsposizione = oCld.GetEsposizioneConto(strDittaCorrente, lConto, NTSCStr(dttET.Rows(0)("et_tipork")), NTSCInt(dttET.Rows(0)("et_anno")), _
+                                                    NTSCStr(dttET.Rows(0)("et_serie")), NTSCInt(dttET.Rows(0)("et_numdoc"))) _
+                           + dTotDoc
+            If dEsposizione > dFido Then
+                If Not bEraBloccato Then
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134004000000000021, "Il cliente |" & lConto.ToString & "| supera il fido: esposizione |" & _
+                                                                  dEsposizione.ToString("0.00") & "| (ordini aperti, partite non saldate e questo ordine), fido |" & dFido.ToString("0.00") & "|")))
+                End If
+                bRet = True
+            End If
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Sub
 
     Public Overridable Function Accconf_CheckSalvaCancella(ByVal strOperazione As String) As Boolean

@@ -2,10 +2,10 @@
 Public Class NTSEventArgs
     Inherits EventArgs
 
-    ''' <summary> "", "MSG_YESNO", "MSG_NOYES", "MSG_INFO", "SCHEDATRAS:", "GRIAGG" </summary>
+    ''' <summary> "", "MSG_YESNO", "MSG_NOYES", "MSG_INFO", "MSG_PASSWORD", "SCHEDATRAS:", "GRIAGG" </summary>
     Public strTipo As String
     Public strMsg As String
-    ''' <summary> The caller's answer to a question: "YES" or "NO" </summary>
+    ''' <summary> The caller's answer to a question: "YES" or "NO"; for MSG_PASSWORD the text the user typed </summary>
     Public RetValue As String = ""
 
     Public Sub New(ByVal strTipo As String, ByVal strMsg As String)

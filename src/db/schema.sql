@@ -721,3 +721,18 @@ create table motrans (
     mt_flevas char(1) default 'C',
     primary key (codditt, mt_ii, mt_tipork, mt_anno, mt_serie, mt_numord, mt_riga)
 );
+
+-- issue 4
+-- costs of an article for the under-cost test: ar_costo standard, ar_ultcos last, ar_cosmed average
+alter table artico add column ar_ultcos numeric(18,6) default 0;
+alter table artico add column ar_cosmed numeric(18,6) default 0;
+
+-- open items of an account (sc_flsaldato 'S' = settled); the unpaid ones count in its credit exposure
+create table scaden (
+    codditt varchar(12) not null,
+    sc_progr integer not null,
+    sc_conto integer default 0,
+    sc_impsca numeric(18,6) default 0,
+    sc_flsaldato char(1) default 'N',
+    primary key (codditt, sc_progr)
+);
