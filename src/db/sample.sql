@@ -8,10 +8,10 @@ insert into tabvalu (codditt, tb_codvalu, tb_desvalu, tb_ndec) values
     ('PROVA', 1, 'Dollaro', 2);
 
 insert into anagra (codditt, an_conto, an_descr1, an_descr2, an_tipo, an_blocco, an_codling, an_codpag, an_listino, an_fido) values
-    ('PROVA', 1001, 'Rossi Mario Spa', '', 'C', ' ', 0, 1, 0, 0),
-    ('PROVA', 1002, 'Bianchi Srl', '', 'C', ' ', 0, 0, 0, 0),
-    ('PROVA', 2001, 'Fornitori Riuniti Srl', '', 'F', ' ', 0, 0, 0, 0),
-    ('PROVA', 1999, 'Sottoconto clienti', '', 'S', ' ', 0, 0, 0, 0);
+    ('PROVA', 1001, 'Rossi Mario Spa', '', 'C', 'N', 0, 1, 0, 0),
+    ('PROVA', 1002, 'Bianchi Srl', '', 'C', 'N', 0, 0, 0, 0),
+    ('PROVA', 2001, 'Fornitori Riuniti Srl', '', 'F', 'N', 0, 0, 0, 0),
+    ('PROVA', 1999, 'Sottoconto clienti', '', 'S', 'N', 0, 0, 0, 0);
 
 insert into tabtpbf (codditt, tb_codtpbf, tb_destpbf, tb_tmagimp, tb_tcaumag, tb_tcauscap) values
     ('PROVA', 1, 'Ordine cliente', 1, 0, 0),

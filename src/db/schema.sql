@@ -458,7 +458,7 @@ create table anagra (
     an_descr1 varchar(255) default '',
     an_descr2 varchar(255) default '',
     an_tipo char(1) default ' ',
-    an_blocco char(1) default ' ',
+    an_blocco char(1) default 'N',
     an_codling integer default 0,
     an_codpag integer default 0,
     an_listino integer default 0,
