@@ -3,8 +3,10 @@ Public Class CLELBMENU
 
     ''' <summary> Data access of the menu object, on the connection of the application </summary>
     Public oCld As New CLD__BASE
+    Protected oApp As CLE__APP
 
     Public Sub New(ByVal oApp As CLE__APP)
+        Me.oApp = oApp
         oCld.Init(oApp)
     End Sub
 
@@ -24,8 +26,37 @@ Public Class CLELBMENU
         Throw New NotImplementedException("ConvQuantUM")
     End Function
 
+    ''' <summary>
+    ''' Converts dColli packages of article strCodart into dQuant, the quantity in the row's unit strUnmis,
+    ''' rounded to nDecimali: a package is one of the article's second unit (ar_unmis2) and is worth
+    ''' ar_conver of its main unit (ar_unmis), or one main unit when there is no factor. The conversion
+    ''' uses only the article's units and factor. False, with the reason in strErr, when the article or
+    ''' the unit is not known.
+    ''' </summary>
     Public Overridable Function ConvQuantUMP(ByVal strDitta As String, ByVal strCodart As String, ByVal strUnmis As String, ByVal dColli As Decimal, ByVal dMisura1 As Decimal, ByVal dMisura2 As Decimal, ByVal dMisura3 As Decimal, ByRef dQuant As Decimal, ByVal b9 As Boolean, ByRef strErr As String, ByVal nDecimali As Integer, ByVal str12 As String, ByVal str13 As String, ByVal d14 As Decimal, ByVal str15 As String, ByVal d16 As Decimal, ByVal str17 As String, ByVal str18 As String) As Boolean
-        Throw New NotImplementedException("ConvQuantUMP")
+        Dim dttArt As New DataTable
+        Dim dConver As Decimal = 0
+
+        strErr = ""
+        oCld.OpenRecordset("SELECT ar_unmis, ar_unmis2, ar_conver FROM artico WHERE codditt = @p0 AND ar_codart = @p1", dttArt, strDitta, strCodart)
+        If dttArt.Rows.Count = 0 Then
+            strErr = oApp.Tr(Me, 134186410000000005, "Articolo |" & strCodart & "| inesistente")
+            Return False
+        End If
+
+        With dttArt.Rows(0)
+            dConver = NTSCDec(.Item("ar_conver"))
+            If NTSCStr(.Item("ar_unmis2")).Trim <> "" And strUnmis.Trim = NTSCStr(.Item("ar_unmis2")).Trim Then
+                dQuant = dColli
+            ElseIf strUnmis.Trim = NTSCStr(.Item("ar_unmis")).Trim Then
+                dQuant = If(dConver = 0, dColli, dColli * dConver)
+            Else
+                strErr = oApp.Tr(Me, 134186410000000006, "Unità di misura |" & strUnmis & "| non prevista per l'articolo |" & strCodart & "|")
+                Return False
+            End If
+        End With
+        dQuant = ArrDbl(dQuant, nDecimali)
+        Return True
     End Function
 
 End Class

@@ -116,6 +116,8 @@ Public Class CLEMGDOCU
     Protected oLocks As New List(Of Object())
     ''' <summary> "TABLE.COLUMN;" of the last edit that changed nothing, so its after-update is skipped </summary>
     Private strPrevCelValue As String = ""
+    ''' <summary> The customer's contracts and promotions valid at the promotion date and time: loaded by CaricaContrattiCliente </summary>
+    Public dttContrattiCliente As DataTable
 
     Public Overridable Function Init(ByRef App As CLE__APP, ByRef oScriptEngine As NS__Script.INT__SCRIPT, ByRef oCleLbmenu As Object, ByVal strTabella As String, ByVal bRemoting As Boolean, ByVal strRemoteServer As String, ByVal strRemotePort As String) As Boolean
         oApp = App
@@ -185,8 +187,24 @@ Public Class CLEMGDOCU
         Throw New NotImplementedException("AggImpegniDatcons")
     End Sub
 
-    Public Overridable Function TestSerieMaxLen(ByVal strSerie As String, Optional ByVal bArg2 As Boolean = True) As String
-        Throw New NotImplementedException("TestSerieMaxLen")
+    ''' <summary>
+    ''' The series cut to the longest one the documents allow, the stored length of the series (td_serie);
+    ''' with bAvvisa the cut is reported
+    ''' </summary>
+    Public Overridable Function TestSerieMaxLen(ByVal strSerie As String, Optional ByVal bAvvisa As Boolean = True) As String
+        Dim nMaxLen As Integer = 0
+        Try
+            nMaxLen = NTSCInt(CType(ocldBase, CLD__BASE).ExecuteScalar("SELECT character_maximum_length FROM information_schema.columns WHERE table_schema = current_schema() AND table_name = @p0 AND column_name = @p1", "testord", "td_serie"))
+            If strSerie.Length <= nMaxLen Then Return strSerie
+
+            If bAvvisa Then ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134186410000000001, "La serie può essere lunga al massimo |" & nMaxLen.ToString & "| caratteri: viene ridotta a '|" & strSerie.Substring(0, nMaxLen) & "|'")))
+            Return strSerie.Substring(0, nMaxLen)
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+            Return strSerie
+        End Try
     End Function
 
     Public Overridable Sub VerificaUsoSettaCondCommerciali()
@@ -263,16 +281,104 @@ Public Class CLEMGDOCU
         Throw New NotImplementedException("SettaValoriRiga")
     End Sub
 
-    Public Overridable Sub CambioDatiTestataInGriglia(ByVal n1 As Integer, ByVal n2 As Integer, ByVal n3 As Integer, ByVal n4 As Integer, ByVal n5 As Integer, ByVal n6 As Integer, ByVal str7 As String, ByVal strDatcons As String, ByVal str9 As String)
-        Throw New NotImplementedException("CambioDatiTestataInGriglia")
+    ''' <summary>
+    ''' Pushes the header values given (codes other than 0, texts not empty) to every row, and for "H"
+    ''' orders to the rows of the production commitments too. The rows' own column handlers run.
+    ''' </summary>
+    Public Overridable Sub CambioDatiTestataInGriglia(ByVal nMagaz As Integer, ByVal nMagaz2 As Integer, ByVal nControp As Integer, ByVal nCodiva As Integer, ByVal nCodcena As Integer, ByVal lCommeca As Integer, ByVal strSubcommeca As String, ByVal strDatcons As String, ByVal strCodcfam As String)
+        Dim dttRighe As New List(Of DataTable)
+        Try
+            dttRighe.Add(dttEC)
+            If dttET.Rows(0).Item("et_tipork").ToString = "H" Then dttRighe.Add(dttECIMP)
+
+            For Each dtt As DataTable In dttRighe
+                For Each dtr As DataRow In dtt.Rows
+                    If dtr.RowState = DataRowState.Deleted Then Continue For
+                    If nMagaz <> 0 Then dtr.Item("ec_magaz") = nMagaz
+                    If nMagaz2 <> 0 Then dtr.Item("ec_magaz2") = nMagaz2
+                    If nControp <> 0 Then dtr.Item("ec_controp") = nControp
+                    If nCodiva <> 0 Then dtr.Item("ec_codiva") = nCodiva
+                    If nCodcena <> 0 Then dtr.Item("ec_codcena") = nCodcena
+                    If lCommeca <> 0 Then dtr.Item("ec_commeca") = lCommeca
+                    If strSubcommeca <> "" Then dtr.Item("ec_subcommeca") = strSubcommeca
+                    If strDatcons <> "" Then dtr.Item("ec_datcons") = NTSCDate(strDatcons)
+                    If strCodcfam <> "" Then dtr.Item("ec_codcfam") = strCodcfam
+                Next
+            Next
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Sub
 
+    ''' <summary>
+    ''' Checks contract nCodice for the header column strCampo: it must exist, belong to the document's
+    ''' account and be valid at the document date. An accepted code (or 0) sets the description column
+    ''' strCampoDescr; a refused one is reported. Returns the value to keep: the code when accepted,
+    ''' the column's current value otherwise.
+    ''' </summary>
     Public Overridable Function ValidaContratto(ByVal dtrTesta As DataRow, ByVal nCodice As Integer, ByVal strCampo As String, ByVal strCampoDescr As String) As Integer
-        Throw New NotImplementedException("ValidaContratto")
+        Dim dttContr As New DataTable
+        Dim dtDatdoc As Date
+        Try
+            If nCodice = 0 Then
+                dtrTesta.Item(strCampoDescr) = ""
+                Return 0
+            End If
+
+            CType(ocldBase, CLD__BASE).OpenRecordset("SELECT * FROM contrcli WHERE codditt = @p0 AND cc_codice = @p1", dttContr, strDittaCorrente, nCodice)
+            If dttContr.Rows.Count = 0 Then
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134186410000000002, "Contratto |" & nCodice.ToString & "| inesistente")))
+                Return NTSCInt(dtrTesta.Item(strCampo))
+            End If
+
+            With dttContr.Rows(0)
+                If NTSCInt(.Item("cc_conto")) <> NTSCInt(dtrTesta.Item("et_conto")) Then
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134186410000000003, "Il contratto |" & nCodice.ToString & "| appartiene a un altro cliente/fornitore")))
+                    Return NTSCInt(dtrTesta.Item(strCampo))
+                End If
+
+                dtDatdoc = NTSCDate(dtrTesta.Item("et_datdoc")).Date
+                If (Not IsDBNull(.Item("cc_datini")) AndAlso CDate(.Item("cc_datini")).Date > dtDatdoc) OrElse (Not IsDBNull(.Item("cc_datfin")) AndAlso CDate(.Item("cc_datfin")).Date < dtDatdoc) Then
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134186410000000004, "Il contratto |" & nCodice.ToString & "| non è valido alla data del documento")))
+                    Return NTSCInt(dtrTesta.Item(strCampo))
+                End If
+
+                dtrTesta.Item(strCampoDescr) = NTSCStr(.Item("cc_descr"))
+            End With
+            Return nCodice
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+            Return NTSCInt(dtrTesta.Item(strCampo))
+        End Try
     End Function
 
+    ''' <summary>
+    ''' With the contracts module (bModCCC) reloads into dttContrattiCliente the contracts and promotions
+    ''' of the document's customer valid at the promotion date (et_datpromo) and, for those with a time
+    ''' band, at the promotion time (et_orpromo, when given); the ones loaded before are dropped.
+    ''' </summary>
     Public Overridable Sub CaricaContrattiCliente()
-        Throw New NotImplementedException("CaricaContrattiCliente")
+        Dim strSQL As String
+        Try
+            If bModCCC = False Then Exit Sub
+
+            With dttET.Rows(0)
+                strSQL = "SELECT * FROM contrcli WHERE codditt = @p0 AND cc_conto = @p1" &
+                         " AND (cc_datini IS NULL OR cc_datini::date <= @p2) AND (cc_datfin IS NULL OR cc_datfin::date >= @p2)"
+                If Not IsDBNull(.Item("et_orpromo")) Then
+                    strSQL &= " AND (cc_oraini IS NULL OR cc_oraini::time <= @p3::time) AND (cc_orafin IS NULL OR cc_orafin::time >= @p3::time)"
+                End If
+                CType(ocldBase, CLD__BASE).OpenRecordset(strSQL & " ORDER BY cc_codice", dttContrattiCliente, strDittaCorrente, NTSCInt(.Item("et_conto")), NTSCDate(.Item("et_datpromo")).Date, .Item("et_orpromo"))
+            End With
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Sub
 
     Public Overridable Function OkTestata() As Boolean

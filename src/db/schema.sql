@@ -721,3 +721,18 @@ create table motrans (
     mt_flevas char(1) default 'C',
     primary key (codditt, mt_ii, mt_tipork, mt_anno, mt_serie, mt_numord, mt_riga)
 );
+
+-- issue 5
+-- customer contracts and promotions (the header's et_codtes..et_codtes6); a promotion also has a time
+-- band, cc_oraini..cc_orafin (their time of day)
+create table contrcli (
+    codditt varchar(12) not null,
+    cc_codice integer not null,
+    cc_conto integer default 0,
+    cc_descr varchar(255) default '',
+    cc_datini timestamp,
+    cc_datfin timestamp,
+    cc_oraini timestamp,
+    cc_orafin timestamp,
+    primary key (codditt, cc_codice)
+);
