@@ -736,3 +736,18 @@ create table scaden (
     sc_flsaldato char(1) default 'N',
     primary key (codditt, sc_progr)
 );
+
+-- issue 5
+-- customer contracts and promotions (the header's et_codtes..et_codtes6); a promotion also has a time
+-- band, cc_oraini..cc_orafin (their time of day)
+create table contrcli (
+    codditt varchar(12) not null,
+    cc_codice integer not null,
+    cc_conto integer default 0,
+    cc_descr varchar(255) default '',
+    cc_datini timestamp,
+    cc_datfin timestamp,
+    cc_oraini timestamp,
+    cc_orafin timestamp,
+    primary key (codditt, cc_codice)
+);
