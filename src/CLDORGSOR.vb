@@ -120,12 +120,18 @@ Public Class CLDORGSOR
         Throw New NotImplementedException("GetTebmagaTerzFormTabcent")
     End Function
 
+    ''' <summary> True when the CA fiscal year that holds the date (a short date of the current culture) is kept in CA2 </summary>
     Public Overridable Function CheckEsercizioInCa2(ByVal strDitta As String, ByVal strData As String) As Boolean
-        Throw New NotImplementedException("CheckEsercizioInCa2")
+        Dim dtData As Date = Date.Parse(strData, Globalization.CultureInfo.CurrentCulture).Date
+        Return NTSCInt(ExecuteScalar("SELECT COUNT(*) FROM tabesca WHERE codditt = @p0 AND tb_flca2 = 'S' AND @p1 BETWEEN tb_datini AND tb_datfin",
+                                     strDitta, dtData)) > 0
     End Function
 
+    ''' <summary> Type of the CA2 cost centre nCodcena ("P" principal); "*" when the centre is not in the table, so no type to check </summary>
     Public Overridable Function GetTipcenaCa2(ByVal strDitta As String, ByVal nCodcena As Integer) As String
-        Throw New NotImplementedException("GetTipcenaCa2")
+        Dim oTipo As Object = ExecuteScalar("SELECT tb_tipcena FROM tabcena WHERE codditt = @p0 AND tb_codcena = @p1", strDitta, nCodcena)
+        If oTipo Is Nothing OrElse IsDBNull(oTipo) Then Return "*"
+        Return oTipo.ToString.ToUpper
     End Function
 
     Public Overridable Function CheckRDAcollegate(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer) As Boolean

@@ -217,7 +217,7 @@ Partial Public Class CLEORGSOR
           If (dttCosrica.Rows(0).Item("ac_richcli").ToString.ToUpper = "S" _
               Or dttCosricr.Rows(0).Item("ac_richcli").ToString.ToUpper = "S") _
              And CLN__STD.NTSCInt(dttET.Rows(0).Item("et_codcli")) = 0 Then
-            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129271271822451172, "ATTENZIONE. la gestione della 'contabilità analitica duplice contabile' richiede l'indicazione del cliente di CA in testata documento (il dato è richiesto dalla contropartita di CA indicata sulla riga |" + rowLav_rec.Item("lce_riga").ToString + "|.")))
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129271271822451172, "ATTENZIONE. la gestione della 'contabilità analitica duplice contabile' richiede l'indicazione del cliente di CA in testata documento (il dato è richiesto dalla contropartita di CA indicata sulla riga |" + rowLav_rec.Item("as_riga").ToString + "|.")))
             Return False
           End If
 

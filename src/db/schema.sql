@@ -736,3 +736,30 @@ create table scaden (
     sc_flsaldato char(1) default 'N',
     primary key (codditt, sc_progr)
 );
+
+-- issue 9
+-- CA fiscal years; tb_flca2 'S': the year is kept in CA2 (dual analytic accounting)
+create table tabesca (
+    codditt varchar(12) not null,
+    tb_codesca integer not null,
+    tb_desesca varchar(255) default '',
+    tb_datini timestamp,
+    tb_datfin timestamp,
+    tb_flca2 char(1) default 'N',
+    primary key (codditt, tb_codesca)
+);
+
+-- CA2 cost/revenue centres; tb_tipcena 'P' principal, another letter another kind
+create table tabcena (
+    codditt varchar(12) not null,
+    tb_codcena integer not null,
+    tb_descena varchar(255) default '',
+    tb_tipcena char(1) default 'P',
+    primary key (codditt, tb_codcena)
+);
+
+-- counterparts (TABCOVE codes) of the footer expenses et_speacc and et_speimb
+alter table pecx add column if not exists tb_covespeacc integer default 0;
+alter table pecx add column if not exists tb_covespeimb integer default 0;
+-- the header's division, CA dimension of the footer expenses
+alter table testord add column if not exists td_coddivi integer default 0;
