@@ -778,3 +778,15 @@ alter table pecx add column if not exists tb_covespeacc integer default 0;
 alter table pecx add column if not exists tb_covespeimb integer default 0;
 -- the header's division, CA dimension of the footer expenses
 alter table testord add column if not exists td_coddivi integer default 0;
+
+-- issue 6
+-- bill of materials: the components of bill db_coddb (artico.ar_coddb), db_quant of each per unit made.
+-- tabmaga.tb_flclavo tells whose the warehouse is: ' ' own, 'C' customers' goods worked in house,
+-- 'T' a subcontractor's; tabcent.tb_magterz is the warehouse of the work centre.
+create table diba (
+    codditt varchar(12) not null,
+    db_coddb varchar(50) not null,
+    db_codcomp varchar(50) not null,
+    db_quant numeric(18,6) default 0,
+    primary key (codditt, db_coddb, db_codcomp)
+);
