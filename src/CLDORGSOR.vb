@@ -18,7 +18,11 @@ Public Class CLDORGSOR
     End Function
 
     Public Overridable Function ApriOrdineGetOfaSalcon(ByVal strDitta As String, ByVal strTipoDoc As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttMO As DataTable) As Boolean
-        Throw New NotImplementedException("ApriOrdineGetOfaSalcon")
+        ' Each row of the order that comes from an open order, with the fulfilment state of its source line
+        Return OpenRecordset("SELECT m.mo_riga, o.mo_flevas FROM movord m INNER JOIN movord o ON o.codditt = m.codditt AND o.mo_tipork = m.mo_oatipo" &
+                             " AND o.mo_anno = m.mo_oaanno AND o.mo_serie = m.mo_oaserie AND o.mo_numord = m.mo_oanum AND o.mo_riga = m.mo_oariga" &
+                             " WHERE m.codditt = @p0 AND m.mo_tipork = @p1 AND m.mo_anno = @p2 AND m.mo_serie = @p3 AND m.mo_numord = @p4 AND m.mo_oanum <> 0" &
+                             " ORDER BY m.mo_riga", dttMO, strDitta, strTipoDoc, nAnno, strSerie, lNumdoc)
     End Function
 
     Public Overridable Function EsisteOrdine(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer) As Boolean
@@ -141,15 +145,48 @@ Public Class CLDORGSOR
                                      strDitta, strTipork, nAnno, strSerie, lNumord)) > 0
     End Function
 
+    ''' <summary> Parameters @p0..@p9 of the released-quantity lookups: the source line (o), and the stored rows (m) of this order linked to it </summary>
+    Private Const strRigaOrigine As String = "o.codditt = @p0 AND o.mo_tipork = @p5 AND o.mo_anno = @p6 AND o.mo_serie = @p7 AND o.mo_numord = @p8 AND o.mo_riga = @p9"
+    Private Const strRigheLegate As String = "m.codditt = @p0 AND m.mo_tipork = @p1 AND m.mo_anno = @p2 AND m.mo_serie = @p3 AND m.mo_numord = @p4" &
+        " AND m.mo_oatipo = @p5 AND m.mo_oaanno = @p6 AND m.mo_oaserie = @p7 AND m.mo_oanum = @p8 AND m.mo_oariga = @p9"
+
     Public Overridable Function GetQuaevaOFA(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal strOatipo As String, ByVal nOaanno As Integer, ByVal strOaserie As String, ByVal lOanum As Integer, ByVal nOariga As Integer, ByRef decQuaOFA As Decimal, ByRef decQuaEvasa As Decimal, ByRef decColEvasa As Decimal, ByRef decValEvasa As Decimal, ByRef dttTmp1 As DataTable) As Boolean
-        Throw New NotImplementedException("GetQuaevaOFA")
+        ' The source line's residual (quantity, packages, value) and, beside it, what the stored rows of this
+        ' order already released from it (nothing for a new order, lNumord 0)
+        OpenRecordset("SELECT o.mo_flevas, o.mo_quant, o.mo_quant - o.mo_quaeva AS ""QuaDiff"", o.mo_colli - o.mo_coleva AS ""ColDiff""," &
+                      " o.mo_valore - o.mo_valeva AS mo_valore, e.* FROM movord o CROSS JOIN (SELECT COALESCE(SUM(m.mo_oaqtadis), 0) AS xx_quaevasa," &
+                      " COALESCE(SUM(m.mo_oacoldis), 0) AS xx_colevasa, COALESCE(SUM(m.mo_oavaldis), 0) AS xx_valevasa FROM movord m WHERE " & strRigheLegate & ") e" &
+                      " WHERE " & strRigaOrigine, dttTmp1, strDitta, strTipork, nAnno, strSerie, lNumord, strOatipo, nOaanno, strOaserie, lOanum, nOariga)
+        decQuaOFA = 0 : decQuaEvasa = 0 : decColEvasa = 0 : decValEvasa = 0
+        If dttTmp1.Rows.Count > 0 Then
+            decQuaOFA = NTSCDec(dttTmp1.Rows(0)("mo_quant"))
+            decQuaEvasa = NTSCDec(dttTmp1.Rows(0)("xx_quaevasa"))
+            decColEvasa = NTSCDec(dttTmp1.Rows(0)("xx_colevasa"))
+            decValEvasa = NTSCDec(dttTmp1.Rows(0)("xx_valevasa"))
+        End If
+        Return True
     End Function
 
     Public Overridable Function GetQuaevaOFAtc(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal strOatipo As String, ByVal nOaanno As Integer, ByVal strOaserie As String, ByVal lOanum As Integer, ByVal nOariga As Integer, ByRef decScar() As Decimal, ByRef dttRows As DataTable) As Boolean
-        Throw New NotImplementedException("GetQuaevaOFAtc")
+        ' Per size: the source line's residual (QuaDiff01..24) and its state (FLEVAS); into decScar(1..24) what the
+        ' stored rows of this order already released from it
+        Dim dttScar As New DataTable
+        Dim strResidui As String = ""
+        Dim strScar As String = ""
+        For i As Integer = 1 To 24
+            strResidui &= ", t.mo_quant" & i.ToString("00") & " - t.mo_quaeva" & i.ToString("00") & " AS ""QuaDiff" & i.ToString("00") & """"
+            strScar &= IIf(i = 1, "", ", ").ToString & "COALESCE(SUM(t.mo_qtadis" & i.ToString("00") & "), 0) AS xx_scar" & i.ToString("00")
+        Next
+        OpenRecordset("SELECT o.mo_flevas AS ""FLEVAS""" & strResidui & " FROM movord o INNER JOIN movordtc t USING (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga)" &
+                      " WHERE " & strRigaOrigine, dttRows, strDitta, strTipork, nAnno, strSerie, lNumord, strOatipo, nOaanno, strOaserie, lOanum, nOariga)
+        OpenRecordset("SELECT " & strScar & " FROM movord m INNER JOIN movordtc t USING (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga)" &
+                      " WHERE " & strRigheLegate, dttScar, strDitta, strTipork, nAnno, strSerie, lNumord, strOatipo, nOaanno, strOaserie, lOanum, nOariga)
+        For i As Integer = 1 To 24
+            decScar(i) = NTSCDec(dttScar.Rows(0)("xx_scar" & i.ToString("00")))
+        Next
+        Return True
     End Function
 
-    ''' <summary> Fills dtt with one row whose column Records counts the project-management movements of the order </summary>
     Public Overridable Function CheckPM(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByRef dtt As DataTable) As Boolean
         Return OpenRecordset("SELECT COUNT(*) AS Records FROM movpm WHERE codditt = @p0 AND pm_tipork = @p1 AND pm_anno = @p2 AND pm_serie = @p3 AND pm_numord = @p4",
                              dtt, strDitta, strTipork, nAnno, strSerie, lNumord)
@@ -236,27 +273,42 @@ Public Class CLDORGSOR
     End Function
 
     Public Overridable Function GetWhereHlof(ByVal strDitta As String, ByVal lContoLead As Integer, ByVal nValuta As Integer) As String
-        Throw New NotImplementedException("GetWhereHlof")
+        ' The quotes of the lead account in the currency (SQL text on testord for the caller's lookup)
+        Return "testord.codditt = " & CStrSQL(strDitta) & " AND td_tipork = 'Q' AND td_conto = " & CDblSQL(lContoLead) & " AND td_valuta = " & CDblSQL(nValuta)
     End Function
 
     Public Overridable Function GetNnchiam(ByVal strDitta As String, ByVal nCodchia As Integer, ByRef dttCHIAM As DataTable) As Boolean
-        Throw New NotImplementedException("GetNnchiam")
+        Return OpenRecordset("SELECT * FROM nnchiam WHERE codditt = @p0 AND op_codchia = @p1", dttCHIAM, strDitta, nCodchia)
     End Function
 
     Public Overridable Function GetMovoff(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal nVers As Integer, ByVal strSoloConfermate As String, ByRef dttMovOf As DataTable) As Boolean
-        Throw New NotImplementedException("GetMovoff")
+        ' The rows of the quote's version; with strSoloConfermate "S" only the confirmed ones
+        Return OpenRecordset("SELECT * FROM movord WHERE codditt = @p0 AND mo_tipork = @p1 AND mo_anno = @p2 AND mo_serie = @p3 AND mo_numord = @p4" &
+                             " AND mo_vers = @p5" & IIf(strSoloConfermate = "S", " AND mo_confermato = 'S'", "").ToString & " ORDER BY mo_riga",
+                             dttMovOf, strDitta, strTipork, nAnno, strSerie, lNumord, nVers)
     End Function
 
     Public Overridable Function GetFirstTabcove(ByVal strDitta As String) As Integer
-        Throw New NotImplementedException("GetFirstTabcove")
+        Return NTSCInt(ExecuteScalar("SELECT MIN(tb_codcove) FROM tabcove WHERE codditt = @p0", strDitta))
     End Function
 
     Public Overridable Function GetWhereHlmoOfa(ByVal strDitta As String, ByVal strTipork As String, ByVal bScorpo As Boolean, ByVal fSelContoDiv As Boolean, ByVal lConto As Integer, ByVal nValuta As Integer, ByVal bVisPrecOrd As Boolean) As String
-        Throw New NotImplementedException("GetWhereHlmoOfa")
+        ' The open rows (not closed) of the open orders a document of type strTipork imports: open supplier
+        ' orders ($) for a supplier order, open customer commitments (V) otherwise; their header in the
+        ' document's currency and VAT-included mode and, unless fSelContoDiv, of its account; orders of
+        ' earlier years only with bVisPrecOrd (SQL text on movord for the caller's lookup)
+        Dim strWhere As String = "movord.codditt = " & CStrSQL(strDitta) & " AND mo_tipork = " & CStrSQL(IIf(strTipork = "O", "$", "V")) & " AND mo_flevas <> 'S'" &
+            " AND EXISTS (SELECT 1 FROM testord WHERE testord.codditt = movord.codditt AND td_tipork = mo_tipork AND td_anno = mo_anno" &
+            " AND td_serie = mo_serie AND td_numord = mo_numord AND td_valuta = " & CDblSQL(nValuta) & " AND td_scorpo " & IIf(bScorpo, "= 'S'", "<> 'S'").ToString
+        If Not fSelContoDiv Then strWhere &= " AND td_conto = " & CDblSQL(lConto)
+        strWhere &= ")"
+        If Not bVisPrecOrd Then strWhere &= " AND mo_anno >= " & CDblSQL(Now.Year)
+        Return strWhere
     End Function
 
     Public Overridable Function GetTestord(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByRef dttTmp As DataTable) As Boolean
-        Throw New NotImplementedException("GetTestord")
+        Return OpenRecordset("SELECT * FROM testord WHERE codditt = @p0 AND td_tipork = @p1 AND td_anno = @p2 AND td_serie = @p3 AND td_numord = @p4",
+                             dttTmp, strDitta, strTipork, nAnno, strSerie, lNumord)
     End Function
 
     ''' <summary>
@@ -379,6 +431,28 @@ Public Class CLDORGSOR
     ''' </summary>
     Protected Overridable Sub AggiornaEvasoOrigine(ByVal dbConn As Npgsql.NpgsqlConnection, ByVal dbTr As Npgsql.NpgsqlTransaction, ByVal strDitta As String, ByVal strTipork As String,
                                                   ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal nSegno As Integer)
+        ' per source line: the released quantity, packages and value (and per size the released quantities)
+        ' of the stored rows linked to it; a row closing it (mo_oasalcon 'S') closes it, and taking it back reopens it
+        Dim oParams As Object() = {strDitta, strTipork, nAnno, strSerie, lNumord, nSegno}
+        ' the sums r (columns strCampi over the rows m, and t for sizes) of each source line o
+        Dim Legami = Function(strCampi As String, strRighe As String) As String
+                         Return " FROM (SELECT m.codditt, m.mo_oatipo, m.mo_oaanno, m.mo_oaserie, m.mo_oanum, m.mo_oariga" & strCampi & " FROM " & strRighe &
+                                " WHERE m.codditt = @p0 AND m.mo_tipork = @p1 AND m.mo_anno = @p2 AND m.mo_serie = @p3 AND m.mo_numord = @p4 AND m.mo_oanum <> 0" &
+                                " GROUP BY m.codditt, m.mo_oatipo, m.mo_oaanno, m.mo_oaserie, m.mo_oanum, m.mo_oariga) r WHERE o.codditt = r.codditt AND o.mo_tipork = r.mo_oatipo" &
+                                " AND o.mo_anno = r.mo_oaanno AND o.mo_serie = r.mo_oaserie AND o.mo_numord = r.mo_oanum AND o.mo_riga = r.mo_oariga"
+                     End Function
+        CreaComando(dbConn, "UPDATE movord o SET mo_quaeva = o.mo_quaeva + @p5 * r.xx_qta, mo_coleva = o.mo_coleva + @p5 * r.xx_col, mo_valeva = o.mo_valeva + @p5 * r.xx_val," &
+                    " mo_flevas = CASE WHEN NOT r.xx_saldo THEN o.mo_flevas WHEN @p5 > 0 THEN 'S' ELSE 'C' END" &
+                    Legami(", SUM(m.mo_oaqtadis) AS xx_qta, SUM(m.mo_oacoldis) AS xx_col, SUM(m.mo_oavaldis) AS xx_val, bool_or(m.mo_oasalcon = 'S') AS xx_saldo", "movord m"),
+                    oParams, dbTr).ExecuteNonQuery()
+        Dim strSet As String = ""
+        Dim strSomme As String = ""
+        For i As Integer = 1 To 24
+            strSet &= IIf(i = 1, "", ", ").ToString & "mo_quaeva" & i.ToString("00") & " = o.mo_quaeva" & i.ToString("00") & " + @p5 * r.xx_qta" & i.ToString("00")
+            strSomme &= ", SUM(t.mo_qtadis" & i.ToString("00") & ") AS xx_qta" & i.ToString("00")
+        Next
+        CreaComando(dbConn, "UPDATE movordtc o SET " & strSet & Legami(strSomme, "movord m INNER JOIN movordtc t USING (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga)"),
+                    oParams, dbTr).ExecuteNonQuery()
     End Sub
 
     ''' <summary> Last number used in the register of the type, series and year </summary>

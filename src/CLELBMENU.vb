@@ -24,7 +24,27 @@ Public Class CLELBMENU
     End Function
 
     Public Overridable Function ConvQuantUM(ByVal strDitta As String, ByVal strCodart As String, ByVal strUmp As String, ByVal dQuant As Decimal, ByVal dMisura1 As Decimal, ByVal dMisura2 As Decimal, ByVal dMisura3 As Decimal, ByVal strUnmis As String, ByRef dColli As Decimal, ByRef strMsg As String, ByVal nDecimali As Integer, ByVal str12 As String, ByVal str13 As String, ByVal d14 As Decimal, ByVal str15 As String, ByVal d16 As Decimal, ByVal str17 As String, ByVal str18 As String) As Boolean
-        Throw New NotImplementedException("ConvQuantUM")
+        ' The inverse of ConvQuantUMP: dQuant, in the row's unit strUnmis, as packages (one of the article's second
+        ' unit, worth ar_conver of its main unit, or one main unit when there is no factor)
+        Dim dttArt As New DataTable
+        Dim dConver As Decimal = 0
+        strMsg = ""
+        If Not oCld.ValCodiceDb(strCodart, strDitta, "ARTICO", "S", "", dttArt) Then
+            strMsg = oApp.Tr(Me, 0, "Articolo |" & strCodart & "| inesistente: impossibile calcolare i colli")
+            Return False
+        End If
+        With dttArt.Rows(0)
+            dConver = NTSCDec(.Item("ar_conver"))
+            If NTSCStr(.Item("ar_unmis2")).Trim <> "" And strUnmis.Trim = NTSCStr(.Item("ar_unmis2")).Trim Then
+                dColli = ArrDbl(dQuant, nDecimali)
+            ElseIf strUnmis.Trim = NTSCStr(.Item("ar_unmis")).Trim Then
+                dColli = ArrDbl(If(dConver = 0, dQuant, dQuant / dConver), nDecimali)
+            Else
+                strMsg = oApp.Tr(Me, 0, "Unità di misura |" & strUnmis & "| non prevista per l'articolo |" & strCodart & "|: impossibile calcolare i colli")
+                Return False
+            End If
+        End With
+        Return True
     End Function
 
     ''' <summary>

@@ -276,7 +276,23 @@ Partial Public Class CLEORGSOR
         End Try
     End Function
 
+    ''' <summary>
+    ''' Extension point, called with the new order row and its source open-order row. Returning False
+    ''' discards the new row.
+    ''' </summary>
     Public Overridable Function ScriviRigaOrd_Pers(ByRef dtrNew As DataRow, ByRef dtrMo As DataRow) As Boolean
-        Throw New NotImplementedException("ScriviRigaOrd_Pers")
+
+        Try
+
+            Return True
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then
+                Throw New NTSException(GestError(ex, Me, , oApp.InfoError))
+            Else
+                Me.ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, , oApp.InfoError)))
+            End If
+        End Try
+
     End Function
 End Class

@@ -790,3 +790,17 @@ create table diba (
     db_quant numeric(18,6) default 0,
     primary key (codditt, db_coddb, db_codcomp)
 );
+
+-- issue 7
+-- calls (a quote's td_codchia)
+create table nnchiam (
+    codditt varchar(12) not null,
+    op_codchia integer not null,
+    op_commeca integer default 0,
+    op_codcena integer default 0,
+    op_codcfam varchar(50) default ' ',
+    primary key (codditt, op_codchia)
+);
+
+-- released value of a source line (mo_quaeva/mo_coleva hold its released quantity and packages)
+alter table movord add column mo_valeva numeric(18,6) default 0;
