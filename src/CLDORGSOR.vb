@@ -21,17 +21,40 @@ Public Class CLDORGSOR
         Throw New NotImplementedException("ApriOrdineGetOfaSalcon")
     End Function
 
+    ''' <summary> True when a document of that type, year, series and number is stored </summary>
     Public Overridable Function EsisteOrdine(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer) As Boolean
-        Throw New NotImplementedException("EsisteOrdine")
+        Return NTSCInt(ExecuteScalar("SELECT COUNT(*) FROM testord WHERE codditt = @p0 AND td_tipork = @p1 AND td_anno = @p2 AND td_serie = @p3 AND td_numord = @p4",
+                                     strDitta, strTipork, nAnno, strSerie, lNumord)) > 0
     End Function
 
+    ''' <summary>
+    ''' Copies the attachments of the source document to the new one. False when the database refuses
+    ''' the copy (the new key already holds attachments): the caller then removes the new key's ones.
+    ''' </summary>
     Public Overridable Function DuplicaDocAllole(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal strNewTipork As String, ByVal nNewAnno As Integer, ByVal strNewSerie As String, ByVal lNewNumord As Integer) As Boolean
-        Throw New NotImplementedException("DuplicaDocAllole")
+        Try
+            Execute("INSERT INTO allole (codditt, ao_tipork, ao_anno, ao_serie, ao_numord, ao_progr, ao_nomfile, ao_descr)" &
+                    " SELECT codditt, @p5, @p6, @p7, @p8, ao_progr, ao_nomfile, ao_descr FROM allole" &
+                    " WHERE codditt = @p0 AND ao_tipork = @p1 AND ao_anno = @p2 AND ao_serie = @p3 AND ao_numord = @p4",
+                    strDitta, strTipork, nAnno, strSerie, lNumord, strNewTipork, nNewAnno, strNewSerie, lNewNumord)
+            Return True
+        Catch ex As Npgsql.PostgresException
+            Return False
+        End Try
     End Function
 
+    ''' <summary> Removes the attachments of the document </summary>
     Public Overridable Sub DeleteDocAllole(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal bArg6 As Boolean, ByVal oArg7 As Object)
-        Throw New NotImplementedException("DeleteDocAllole")
+        Execute("DELETE FROM allole WHERE codditt = @p0 AND ao_tipork = @p1 AND ao_anno = @p2 AND ao_serie = @p3 AND ao_numord = @p4",
+                strDitta, strTipork, nAnno, strSerie, lNumord)
     End Sub
+
+    ''' <summary> Fills dttRegistro with the register of the documents of type strTipork, the latest first </summary>
+    Public Overridable Function GetRegistroDoc(ByVal strDitta As String, ByVal strTipork As String, ByRef dttRegistro As DataTable) As Boolean
+        Return OpenRecordset("SELECT t.td_tipork, t.td_anno, t.td_serie, t.td_numord, t.td_datord, t.td_conto, a.an_descr1" &
+                             " FROM testord t LEFT JOIN anagra a ON a.codditt = t.codditt AND a.an_conto = t.td_conto" &
+                             " WHERE t.codditt = @p0 AND t.td_tipork = @p1 ORDER BY t.td_anno DESC, t.td_numord DESC", dttRegistro, strDitta, strTipork)
+    End Function
 
     Public Overridable Function SalvaOrdine(ByRef ds As DataSet, ByVal strState As String, ByVal bEliminaTestord As Boolean, ByVal bModPM As Boolean, ByVal bModRA As Boolean, ByVal bModTCO As Boolean, ByVal bProgrCambiato As Boolean, ByVal bNuovoDaPrev As Boolean, ByVal strTipoPrev As String, ByVal nAnnoPrev As Integer, ByVal strSeriePrev As String, ByVal lNumPrev As Integer, ByVal bNuovoDaImportExport As Boolean, ByRef strMsgAvviso As String, ByVal strNetProDB As String) As Boolean
         ' Header, rows, commitments, size rows, activities and resources go in one transaction: the stored
@@ -70,6 +93,13 @@ Public Class CLDORGSOR
                     Dim dtUltagg As Date = NTSCDate(dtrT("et_ultagg"))
                     dtUltagg = dtUltagg.AddTicks(-(dtUltagg.Ticks Mod 10))
                     dtrT("et_ultagg") = dtUltagg
+                    If bNuovoDaPrev And strState = "N" Then
+                        ' the quote the new order was made from: the orders born from a quote are read through it
+                        dtrT("et_tipoprev") = strTipoPrev
+                        dtrT("et_annoprev") = nAnnoPrev
+                        dtrT("et_serieprev") = strSeriePrev
+                        dtrT("et_numprev") = lNumPrev
+                    End If
                     For Each strTipoDoc As String In strTipiDoc
                         ScriviRighe(dbConn, dbTr, "testord", ds.Tables("TESTA").Rows.Cast(Of DataRow), strTipoDoc, nAnno, strSerie, lNumord, dtUltagg)
                     Next

@@ -12,7 +12,8 @@ Public Class CLD__BASE
         {"ORGANIG", {"og_progr", "og_descont"}}, {"ANADITAC", {"ac_codditt", "ac_codditt"}},
         {"TABCENT", {"tb_codcent", "tb_descent"}}, {"TABCAUM", {"tb_codcaum", "tb_descaum"}},
         {"ANAGCA", {"ac_conto", "ac_descr"}}, {"TABPAGA", {"tb_codpaga", "tb_despaga"}},
-        {"TABCACA", {"tb_codcaca", "tb_descaca"}}}
+        {"TABCACA", {"tb_codcaca", "tb_descaca"}},
+        {"TABLIST", {"tb_codlist", "tb_deslist"}}, {"TABCIVA", {"tb_codciva", "tb_desciva"}}}
 
     Public Overridable Sub Init(ByVal oApp As CLE__APP)
         Me.oApp = oApp
@@ -100,6 +101,19 @@ Public Class CLD__BASE
                                            strDitta, strProgramma, strSezione, strSottosezione, strChiave)
         If oVal Is Nothing OrElse IsDBNull(oVal) Then Return strDefault
         Return oVal.ToString
+    End Function
+
+    ''' <summary> The price of article strCodart in price list nListino into dPrezzo; False when the list lacks it </summary>
+    Public Overridable Function GetPrezzoListino(ByVal strDitta As String, ByVal nListino As Integer, ByVal strCodart As String, ByRef dPrezzo As Decimal) As Boolean
+        Dim oPrezzo As Object = ExecuteScalar("SELECT lc_prezzo FROM listini WHERE codditt = @p0 AND lc_listino = @p1 AND lc_codart = @p2", strDitta, nListino, strCodart)
+        If oPrezzo Is Nothing Then Return False
+        dPrezzo = NTSCDec(oPrezzo)
+        Return True
+    End Function
+
+    ''' <summary> Fills dttSconti with the discounts of customer class nClscan on article class nClascon (no row: none) </summary>
+    Public Overridable Function GetScontiClassi(ByVal strDitta As String, ByVal nClscan As Integer, ByVal nClascon As Integer, ByRef dttSconti As DataTable) As Boolean
+        Return OpenRecordset("SELECT * FROM sconti WHERE codditt = @p0 AND sc_clscan = @p1 AND sc_clascon = @p2", dttSconti, strDitta, nClscan, nClascon)
     End Function
 
     ''' <summary> Decimals of currency nValuta (0 = the company's currency) </summary>

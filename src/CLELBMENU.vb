@@ -16,8 +16,9 @@ Public Class CLELBMENU
         Throw New NotImplementedException("IsTerzista")
     End Function
 
+    ''' <summary> The account's own code of the article, "" when the account has none for it </summary>
     Public Overridable Function TrovaCodarfoDaCodart(ByVal strCodart As String, ByVal lConto As Integer, ByVal strDitta As String, ByVal bBD_CodArfo As Boolean, ByVal strMatric As String) As String
-        Throw New NotImplementedException("TrovaCodarfoDaCodart")
+        Return NTSCStr(oCld.ExecuteScalar("SELECT caf_codarfo FROM codarfo WHERE codditt = @p0 AND caf_codart = @p1 AND caf_conto = @p2", strDitta, strCodart, lConto))
     End Function
 
     Public Overridable Function ConvQuantUM(ByVal strDitta As String, ByVal strCodart As String, ByVal strUmp As String, ByVal dQuant As Decimal, ByVal dMisura1 As Decimal, ByVal dMisura2 As Decimal, ByVal dMisura3 As Decimal, ByVal strUnmis As String, ByRef dColli As Decimal, ByRef strMsg As String, ByVal nDecimali As Integer, ByVal str12 As String, ByVal str13 As String, ByVal d14 As Decimal, ByVal str15 As String, ByVal d16 As Decimal, ByVal str17 As String, ByVal str18 As String) As Boolean

@@ -222,28 +222,151 @@ Public Class CLEMGDOCU
         Next
     End Sub
 
+    ''' <summary>
+    ''' A zero counterpart is accepted and leaves the rows theirs. An unknown one brings a message and
+    ''' puts back the current value; a known one goes to every row.
+    ''' </summary>
     Public Overridable Function BeforeColUpdate_TESTA_et_controp(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
-        Throw New NotImplementedException("BeforeColUpdate_TESTA_et_controp")
+        BeforeColUpdate_TESTA_et_controp = False
+
+        Try
+            Dim nControp As Integer = NTSCInt(e.ProposedValue)
+            If nControp = 0 Then Return True
+
+            If dsTabcove.Tables("TABCOVE").Select("tb_codcove = " & nControp.ToString).Length = 0 Then
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134418540130000000, "Contropartita |" & nControp.ToString & "| inesistente")))
+                e.ProposedValue = e.Row.Item("et_controp")
+                Exit Function
+            End If
+
+            For Each dtrRiga As DataRow In dttEC.Select()
+                dtrRiga.Item("ec_controp") = nControp
+            Next
+            Return True
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Function
 
+    ''' <summary>
+    ''' The exemption code is a VAT code. Zero (no exemption) is accepted and leaves the rows their VAT
+    ''' codes. An unknown code brings a message and puts back the current value; a known one becomes the
+    ''' VAT code of every row.
+    ''' </summary>
     Public Overridable Function BeforeColUpdate_TESTA_et_codese(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
-        Throw New NotImplementedException("BeforeColUpdate_TESTA_et_codese")
+        BeforeColUpdate_TESTA_et_codese = False
+
+        Try
+            Dim nCodese As Integer = NTSCInt(e.ProposedValue)
+            Dim strDescr As String = ""
+            If nCodese = 0 Then Return True
+
+            If Not CType(ocldBase, CLD__BASE).ValCodiceDb(nCodese.ToString, strDittaCorrente, "TABCIVA", "N", strDescr) Then
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134418540730073104, "Codice esenzione |" & nCodese.ToString & "| inesistente")))
+                e.ProposedValue = e.Row.Item("et_codese")
+                Exit Function
+            End If
+
+            For Each dtrRiga As DataRow In dttEC.Select()
+                dtrRiga.Item("ec_codiva") = nCodese
+            Next
+            Return True
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Function
 
+    ''' <summary>
+    ''' Zero (no price list) is accepted and leaves the prices. An unknown list brings a message and puts
+    ''' back the current value. With a known one, each row whose article the list prices takes that price
+    ''' (also as list price) and its values are computed again; the other rows keep theirs.
+    ''' </summary>
     Public Overridable Function BeforeColUpdate_TESTA_et_listino(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
-        Throw New NotImplementedException("BeforeColUpdate_TESTA_et_listino")
+        BeforeColUpdate_TESTA_et_listino = False
+
+        Try
+            Dim oCld As CLD__BASE = CType(ocldBase, CLD__BASE)
+            Dim nListino As Integer = NTSCInt(e.ProposedValue)
+            Dim strDescr As String = ""
+            Dim dPrezzo As Decimal = 0
+            If nListino = 0 Then Return True
+
+            If Not oCld.ValCodiceDb(nListino.ToString, strDittaCorrente, "TABLIST", "N", strDescr) Then
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134418541330146192, "Listino |" & nListino.ToString & "| inesistente")))
+                e.ProposedValue = e.Row.Item("et_listino")
+                Exit Function
+            End If
+
+            For Each dtrRiga As DataRow In dttEC.Select()
+                If oCld.GetPrezzoListino(strDittaCorrente, nListino, NTSCStr(dtrRiga.Item("ec_codart")), dPrezzo) Then
+                    dtrRiga.Item("ec_prelist") = dPrezzo
+                    dtrRiga.Item("ec_prezzo") = dPrezzo
+                    SettaValoriRiga(dtrRiga)
+                End If
+            Next
+            Return True
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Function
 
     Public Overridable Sub GetMemDttArti(ByVal strCodart As String)
         CType(ocldBase, CLD__BASE).ValCodiceDb(strCodart, strDittaCorrente, "ARTICO", "S", "", dttArti)
     End Sub
 
+    ''' <summary>
+    ''' Applies again to the row the commercial conditions that came from the old account, unless the
+    ''' company turned them off (bUsaSettaCondCommerciali). The price (bChangedConto1) is the one of the
+    ''' header's price list, 0 when the list lacks the article; the discounts (bChangedConto2) are the
+    ''' ones of the customer's discount class nClscan on the article's class nClascon, none when there
+    ''' are none; the commissions (bChangedConto3) are dropped.
+    ''' </summary>
     Public Overridable Sub SettaCondCommerciali(ByVal bChangedConto1 As Boolean, ByVal bChangedConto2 As Boolean, ByVal bChangedConto3 As Boolean, ByVal dtrRiga As DataRow, ByVal nClascon As Integer, ByVal nClscan As Integer, ByVal bArg7 As Boolean)
-        Throw New NotImplementedException("SettaCondCommerciali")
+        Dim oCld As CLD__BASE = CType(ocldBase, CLD__BASE)
+        Dim dttSconti As New DataTable
+        Dim dPrezzo As Decimal = 0
+
+        Try
+            If Not bUsaSettaCondCommerciali Then Exit Sub
+
+            If bChangedConto1 Then
+                oCld.GetPrezzoListino(strDittaCorrente, NTSCInt(dttET.Rows(0).Item("et_listino")), NTSCStr(dtrRiga.Item("ec_codart")), dPrezzo)
+                dtrRiga.Item("ec_prelist") = dPrezzo
+                dtrRiga.Item("ec_prezzo") = dPrezzo
+            End If
+
+            If bChangedConto2 Then
+                oCld.GetScontiClassi(strDittaCorrente, nClscan, nClascon, dttSconti)
+                For i As Integer = 1 To 6
+                    dtrRiga.Item("ec_scont" & i.ToString) = If(dttSconti.Rows.Count = 0, 0D, NTSCDec(dttSconti.Rows(0).Item("sc_scont" & i.ToString)))
+                Next
+            End If
+
+            If bChangedConto3 Then
+                dtrRiga.Item("ec_provv") = 0
+                dtrRiga.Item("ec_provv2") = 0
+            End If
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Sub
 
+    ''' <summary> Only rows of lot-managed articles (xxo_geslotti "S") keep a lot; the others' is cleared </summary>
     Public Overridable Sub CalcolaLottox(ByVal dtrRiga As DataRow)
-        Throw New NotImplementedException("CalcolaLottox")
+        Try
+            If NTSCStr(dtrRiga.Item("xxo_geslotti")) <> "S" Then dtrRiga.Item("ec_lotto") = 0
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Sub
 
     Public Overridable Sub ScriviRigheDaDiba(ByVal dtrRiga As DataRow, ByVal strCodart As String, ByVal nFase As Integer, ByVal dQuant As Decimal, ByVal lConto As Integer, ByVal lCommeca As Integer, ByVal strSubcommeca As String, ByVal nCodcena As Integer, ByVal dtDatcons As Date, ByVal strCodcfam As String, ByVal nPerqta As Integer, ByVal strUmprz As String, ByVal strUnmis As String, ByVal strUmp As String, ByVal dColli As Decimal, ByVal bArg16 As Boolean)
@@ -259,8 +382,38 @@ Public Class CLEMGDOCU
         Return CType(ocldBase, CLDORGSOR).GetUltimoNumero(strDittaCorrente, strTipork, strSerie, nAnno) + 1
     End Function
 
+    ''' <summary>
+    ''' The row's values as ScriviRigaOrd computes them: price times quantity (packages when the price is
+    ''' per package, ec_umprz "S") over ec_perqta, less the row's percent discounts and its value
+    ''' discount, rounded; less the header and payment discounts, rounded again. The currency value only
+    ''' for a foreign-currency header; the commission amounts leave the payment discount out.
+    ''' </summary>
     Public Overridable Sub SettaValoriRiga(ByVal dtrRiga As DataRow)
-        Throw New NotImplementedException("SettaValoriRiga")
+        Dim oCld As CLD__BASE = CType(ocldBase, CLD__BASE)
+        Dim dtrTesta As DataRow = dttET.Rows(0)
+
+        Try
+            Dim dQuant As Decimal = NTSCDec(dtrRiga.Item(If(NTSCStr(dtrRiga.Item("ec_umprz")) = "S", "ec_colli", "ec_quant")))
+            Dim dScontiRiga As Decimal = 1
+            For Each strSconto As String In {"ec_scont1", "ec_scont2", "ec_scont3", "ec_scont4", "ec_scont5", "ec_scont6", "ec_scontp"}
+                dScontiRiga = dScontiRiga * (100 - NTSCDec(dtrRiga.Item(strSconto))) / 100
+            Next
+            Dim dScontiTesta As Decimal = (100 - NTSCDec(dtrTesta.Item("et_scont1"))) / 100 * (100 - NTSCDec(dtrTesta.Item("et_scont2"))) / 100 * (100 - NTSCDec(dtrTesta.Item("et_scopag"))) / 100
+            Dim Valore As Func(Of Decimal, Integer, Decimal) = Function(dPrezzo, nDecimali) ArrDbl(ArrDbl(dPrezzo * dQuant / NTSCDec(dtrRiga.Item("ec_perqta")) * dScontiRiga - NTSCDec(dtrRiga.Item("ec_scontv")), nDecimali) * dScontiTesta, nDecimali)
+            Dim nDec As Integer = oCld.TrovaNdec(0)
+            Dim nValuta As Integer = NTSCInt(dtrTesta.Item("et_valuta"))
+            Dim dValore As Decimal = Valore(NTSCDec(dtrRiga.Item("ec_prezzo")), nDec)
+
+            dtrRiga.Item("ec_valore") = dValore
+            dtrRiga.Item("ec_valoremm") = dValore
+            dtrRiga.Item("ec_valorev") = If(nValuta = 0, 0D, Valore(NTSCDec(dtrRiga.Item("ec_prezvalc")), oCld.TrovaNdec(nValuta)))
+            dtrRiga.Item("ec_vprovv") = ArrDbl(dValore * NTSCDec(dtrRiga.Item("ec_provv")) / 100 * 100 / (100 - NTSCDec(dtrTesta.Item("et_scopag"))), nDec)
+            dtrRiga.Item("ec_vprovv2") = ArrDbl(dValore * NTSCDec(dtrRiga.Item("ec_provv2")) / 100 * 100 / (100 - NTSCDec(dtrTesta.Item("et_scopag"))), nDec)
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Sub
 
     Public Overridable Sub CambioDatiTestataInGriglia(ByVal n1 As Integer, ByVal n2 As Integer, ByVal n3 As Integer, ByVal n4 As Integer, ByVal n5 As Integer, ByVal n6 As Integer, ByVal str7 As String, ByVal strDatcons As String, ByVal str9 As String)

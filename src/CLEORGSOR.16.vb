@@ -1,7 +1,21 @@
 Partial Public Class CLEORGSOR
 
+    ''' <summary> The register of the documents of type strLastTiporkRegistroDoc, filled by LeggiRegistroDoc </summary>
+    Public dttRegistro As New DataTable
+
+    ''' <summary>
+    ''' Reads the register of the documents of type strTipork (the latest first, as grglast shows it)
+    ''' into dttRegistro; strLastTiporkRegistroDoc tells whose register it is.
+    ''' </summary>
     Public Overridable Sub LeggiRegistroDoc(ByVal strTipork As String)
-        Throw New NotImplementedException("LeggiRegistroDoc")
+        Try
+            oCldGsor.GetRegistroDoc(strDittaCorrente, strTipork, dttRegistro)
+            strLastTiporkRegistroDoc = strTipork
+            lLettoRegistro = True
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+        End Try
     End Sub
 
     Public Overridable Function TestPreSalvaTestord_CheckEvasioneSaldo() As Boolean
@@ -57,6 +71,7 @@ Partial Public Class CLEORGSOR
             End If
             ImpostaDocumento(ds)
             bNew = bNuovo
+            bNuovoDaPrev = False
             bDocumentLockNoSave = False
             oCleComm.AccconfGetBlocchi(strDitta, strTipork, dttAccconf)
             If strTipork = "H" Then dtTimeStampDocY = oCldGsor.GetTimeStampTestord(strDitta, "Y", nAnno, strSerie, lNumord)

@@ -682,3 +682,70 @@ create table rdacoll (
     rc_numrda integer not null,
     primary key (codditt, rc_tipork, rc_anno, rc_serie, rc_numord, rc_numrda)
 );
+
+-- issue 8
+-- price lists (et_listino) and the price of each article in them
+create table tablist (
+    codditt varchar(12) not null,
+    tb_codlist integer not null,
+    tb_deslist varchar(255) default '',
+    primary key (codditt, tb_codlist)
+);
+
+create table listini (
+    codditt varchar(12) not null,
+    lc_listino integer not null,
+    lc_codart varchar(50) not null,
+    lc_prezzo numeric(18,6) default 0,
+    primary key (codditt, lc_listino, lc_codart)
+);
+
+-- discounts of a customer discount class (sc_clscan) on an article discount class (ar_clascon)
+create table sconti (
+    codditt varchar(12) not null,
+    sc_clscan integer not null,
+    sc_clascon integer not null,
+    sc_scont1 numeric(18,6) default 0,
+    sc_scont2 numeric(18,6) default 0,
+    sc_scont3 numeric(18,6) default 0,
+    sc_scont4 numeric(18,6) default 0,
+    sc_scont5 numeric(18,6) default 0,
+    sc_scont6 numeric(18,6) default 0,
+    primary key (codditt, sc_clscan, sc_clascon)
+);
+
+-- VAT codes; the header's exemption code (et_codese) is one of them
+create table tabciva (
+    codditt varchar(12) not null,
+    tb_codciva integer not null,
+    tb_desciva varchar(255) default '',
+    primary key (codditt, tb_codciva)
+);
+
+-- the account's own code of an article (supplier's or customer's article code)
+create table codarfo (
+    codditt varchar(12) not null,
+    caf_codart varchar(50) not null,
+    caf_conto integer not null,
+    caf_codarfo varchar(50) default '',
+    primary key (codditt, caf_codart, caf_conto)
+);
+
+-- attachments of a document
+create table allole (
+    codditt varchar(12) not null,
+    ao_tipork char(1) not null,
+    ao_anno integer not null,
+    ao_serie varchar(3) not null,
+    ao_numord integer not null,
+    ao_progr integer not null,
+    ao_nomfile varchar(255) default '',
+    ao_descr varchar(255) default '',
+    primary key (codditt, ao_tipork, ao_anno, ao_serie, ao_numord, ao_progr)
+);
+
+-- the quote an order was made from (DuplicaDoc from a Q)
+alter table testord add column td_tipoprev char(1) default ' ';
+alter table testord add column td_annoprev integer default 0;
+alter table testord add column td_serieprev varchar(3) default ' ';
+alter table testord add column td_numprev integer default 0;
