@@ -183,4 +183,24 @@ Public Class Issue8_DuplicaDocTests
             Assert.Contains(strAtteso, Messaggi.Last)
         Next
     End Sub
+
+    <Fact>
+    Public Sub RaHEsplodeLaDistintaNegliImpegni()
+        Db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_coddb) VALUES ('PROVA', 'I8_P', 'Prodotto', 'PZ', 'I8_P') ON CONFLICT DO NOTHING;" &
+                  "INSERT INTO diba VALUES ('PROVA', 'I8_P', 'ART2', 3) ON CONFLICT DO NOTHING")
+        Dim lNum As Integer = Salvato("R", 1001, "I8_P", 2, 50, "ART1", 1, 10)
+        Db.Esegui("UPDATE movord SET mo_flevapre = 'S' WHERE mo_tipork = 'R' AND mo_numord = " & lNum & " AND mo_riga = 2")
+        Dim oEnt As CLEORGSOR = Riapri("R", lNum)
+        oEnt.bDuplicaR2HSoloNonPrenot = True
+        Assert.True(oEnt.DuplicaDoc("H", Today.Year, " ", Libero("H"), 0, 1), String.Join("; ", Messaggi))
+        ' the reserved row is left out; the product's component, 2 x 3, is committed for its row
+        Assert.Equal("I8_P", CStr(oEnt.dttEC.Rows.Cast(Of DataRow).Single()("ec_codart")))
+        With oEnt.dttECIMP.Rows.Cast(Of DataRow).Single()
+            Assert.Equal("ART2", CStr(.Item("ec_codart")))
+            Assert.Equal(6D, CDec(.Item("ec_quant")))
+            Assert.Equal(CInt(oEnt.dttEC.Rows(0)("ec_riga")), CInt(.Item("ec_rigaor")))
+        End With
+        Assert.True(oEnt.SalvaOrdine("N"), String.Join("; ", Messaggi))
+        Assert.Equal(1L, Conta("movord WHERE mo_tipork = 'Y' AND mo_codart = 'ART2' AND mo_numord = " & Numero(oEnt)))
+    End Sub
 End Class
