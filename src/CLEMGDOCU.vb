@@ -116,6 +116,8 @@ Public Class CLEMGDOCU
     Protected oLocks As New List(Of Object())
     ''' <summary> "TABLE.COLUMN;" of the last edit that changed nothing, so its after-update is skipped </summary>
     Private strPrevCelValue As String = ""
+    ''' <summary> The customer's contracts and promotions valid at the promotion date and time: loaded by CaricaContrattiCliente </summary>
+    Public dttContrattiCliente As DataTable
 
     Public Overridable Function Init(ByRef App As CLE__APP, ByRef oScriptEngine As NS__Script.INT__SCRIPT, ByRef oCleLbmenu As Object, ByVal strTabella As String, ByVal bRemoting As Boolean, ByVal strRemoteServer As String, ByVal strRemotePort As String) As Boolean
         oApp = App
@@ -185,8 +187,24 @@ Public Class CLEMGDOCU
         Throw New NotImplementedException("AggImpegniDatcons")
     End Sub
 
-    Public Overridable Function TestSerieMaxLen(ByVal strSerie As String, Optional ByVal bArg2 As Boolean = True) As String
-        Throw New NotImplementedException("TestSerieMaxLen")
+    ''' <summary>
+    ''' The series cut to the longest one the documents allow, the stored length of the series (td_serie);
+    ''' with bAvvisa the cut is reported
+    ''' </summary>
+    Public Overridable Function TestSerieMaxLen(ByVal strSerie As String, Optional ByVal bAvvisa As Boolean = True) As String
+        Dim nMaxLen As Integer = 0
+        Try
+            nMaxLen = NTSCInt(CType(ocldBase, CLD__BASE).ExecuteScalar("SELECT character_maximum_length FROM information_schema.columns WHERE table_schema = current_schema() AND table_name = @p0 AND column_name = @p1", "testord", "td_serie"))
+            If strSerie.Length <= nMaxLen Then Return strSerie
+
+            If bAvvisa Then ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134186410000000001, "La serie può essere lunga al massimo |" & nMaxLen.ToString & "| caratteri: viene ridotta a '|" & strSerie.Substring(0, nMaxLen) & "|'")))
+            Return strSerie.Substring(0, nMaxLen)
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+            Return strSerie
+        End Try
     End Function
 
     Public Overridable Sub VerificaUsoSettaCondCommerciali()
@@ -416,16 +434,104 @@ Public Class CLEMGDOCU
         End Try
     End Sub
 
-    Public Overridable Sub CambioDatiTestataInGriglia(ByVal n1 As Integer, ByVal n2 As Integer, ByVal n3 As Integer, ByVal n4 As Integer, ByVal n5 As Integer, ByVal n6 As Integer, ByVal str7 As String, ByVal strDatcons As String, ByVal str9 As String)
-        Throw New NotImplementedException("CambioDatiTestataInGriglia")
+    ''' <summary>
+    ''' Pushes the header values given (codes other than 0, texts not empty) to every row, and for "H"
+    ''' orders to the rows of the production commitments too. The rows' own column handlers run.
+    ''' </summary>
+    Public Overridable Sub CambioDatiTestataInGriglia(ByVal nMagaz As Integer, ByVal nMagaz2 As Integer, ByVal nControp As Integer, ByVal nCodiva As Integer, ByVal nCodcena As Integer, ByVal lCommeca As Integer, ByVal strSubcommeca As String, ByVal strDatcons As String, ByVal strCodcfam As String)
+        Dim dttRighe As New List(Of DataTable)
+        Try
+            dttRighe.Add(dttEC)
+            If dttET.Rows(0).Item("et_tipork").ToString = "H" Then dttRighe.Add(dttECIMP)
+
+            For Each dtt As DataTable In dttRighe
+                For Each dtr As DataRow In dtt.Rows
+                    If dtr.RowState = DataRowState.Deleted Then Continue For
+                    If nMagaz <> 0 Then dtr.Item("ec_magaz") = nMagaz
+                    If nMagaz2 <> 0 Then dtr.Item("ec_magaz2") = nMagaz2
+                    If nControp <> 0 Then dtr.Item("ec_controp") = nControp
+                    If nCodiva <> 0 Then dtr.Item("ec_codiva") = nCodiva
+                    If nCodcena <> 0 Then dtr.Item("ec_codcena") = nCodcena
+                    If lCommeca <> 0 Then dtr.Item("ec_commeca") = lCommeca
+                    If strSubcommeca <> "" Then dtr.Item("ec_subcommeca") = strSubcommeca
+                    If strDatcons <> "" Then dtr.Item("ec_datcons") = NTSCDate(strDatcons)
+                    If strCodcfam <> "" Then dtr.Item("ec_codcfam") = strCodcfam
+                Next
+            Next
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Sub
 
+    ''' <summary>
+    ''' Checks contract nCodice for the header column strCampo: it must exist, belong to the document's
+    ''' account and be valid at the document date. An accepted code (or 0) sets the description column
+    ''' strCampoDescr; a refused one is reported. Returns the value to keep: the code when accepted,
+    ''' the column's current value otherwise.
+    ''' </summary>
     Public Overridable Function ValidaContratto(ByVal dtrTesta As DataRow, ByVal nCodice As Integer, ByVal strCampo As String, ByVal strCampoDescr As String) As Integer
-        Throw New NotImplementedException("ValidaContratto")
+        Dim dttContr As New DataTable
+        Dim dtDatdoc As Date
+        Try
+            If nCodice = 0 Then
+                dtrTesta.Item(strCampoDescr) = ""
+                Return 0
+            End If
+
+            CType(ocldBase, CLD__BASE).OpenRecordset("SELECT * FROM contrcli WHERE codditt = @p0 AND cc_codice = @p1", dttContr, strDittaCorrente, nCodice)
+            If dttContr.Rows.Count = 0 Then
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134186410000000002, "Contratto |" & nCodice.ToString & "| inesistente")))
+                Return NTSCInt(dtrTesta.Item(strCampo))
+            End If
+
+            With dttContr.Rows(0)
+                If NTSCInt(.Item("cc_conto")) <> NTSCInt(dtrTesta.Item("et_conto")) Then
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134186410000000003, "Il contratto |" & nCodice.ToString & "| appartiene a un altro cliente/fornitore")))
+                    Return NTSCInt(dtrTesta.Item(strCampo))
+                End If
+
+                dtDatdoc = NTSCDate(dtrTesta.Item("et_datdoc")).Date
+                If (Not IsDBNull(.Item("cc_datini")) AndAlso CDate(.Item("cc_datini")).Date > dtDatdoc) OrElse (Not IsDBNull(.Item("cc_datfin")) AndAlso CDate(.Item("cc_datfin")).Date < dtDatdoc) Then
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134186410000000004, "Il contratto |" & nCodice.ToString & "| non è valido alla data del documento")))
+                    Return NTSCInt(dtrTesta.Item(strCampo))
+                End If
+
+                dtrTesta.Item(strCampoDescr) = NTSCStr(.Item("cc_descr"))
+            End With
+            Return nCodice
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+            Return NTSCInt(dtrTesta.Item(strCampo))
+        End Try
     End Function
 
+    ''' <summary>
+    ''' With the contracts module (bModCCC) reloads into dttContrattiCliente the contracts and promotions
+    ''' of the document's customer valid at the promotion date (et_datpromo) and, for those with a time
+    ''' band, at the promotion time (et_orpromo, when given); the ones loaded before are dropped.
+    ''' </summary>
     Public Overridable Sub CaricaContrattiCliente()
-        Throw New NotImplementedException("CaricaContrattiCliente")
+        Dim strSQL As String
+        Try
+            If bModCCC = False Then Exit Sub
+
+            With dttET.Rows(0)
+                strSQL = "SELECT * FROM contrcli WHERE codditt = @p0 AND cc_conto = @p1" &
+                         " AND (cc_datini IS NULL OR cc_datini::date <= @p2) AND (cc_datfin IS NULL OR cc_datfin::date >= @p2)"
+                If Not IsDBNull(.Item("et_orpromo")) Then
+                    strSQL &= " AND (cc_oraini IS NULL OR cc_oraini::time <= @p3::time) AND (cc_orafin IS NULL OR cc_orafin::time >= @p3::time)"
+                End If
+                CType(ocldBase, CLD__BASE).OpenRecordset(strSQL & " ORDER BY cc_codice", dttContrattiCliente, strDittaCorrente, NTSCInt(.Item("et_conto")), NTSCDate(.Item("et_datpromo")).Date, .Item("et_orpromo"))
+            End With
+
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Sub
 
     Public Overridable Function OkTestata() As Boolean
@@ -506,12 +612,81 @@ Public Class CLEMGDOCU
         Return True
     End Function
 
+    ''' <summary> Description of an account's block code (an_blocco): N none, B blocked, F over its credit, I insolvent; any other code is returned as it is </summary>
     Public Overridable Function DescrBlocco(ByVal strBlocco As String) As String
-        Throw New NotImplementedException("DescrBlocco")
+        Select Case strBlocco
+            Case "N" : Return oApp.Tr(Me, 134004000000000001, "nessuno")
+            Case "B" : Return oApp.Tr(Me, 134004000000000002, "bloccato")
+            Case "F" : Return oApp.Tr(Me, 134004000000000003, "fuori fido")
+            Case "I" : Return oApp.Tr(Me, 134004000000000004, "insolvente")
+            Case Else : Return strBlocco
+        End Select
     End Function
 
+    ''' <summary>
+    ''' Under-cost test of row nRiga: its net unit price against the article's cost of kind strTestSottoCostoTipo
+    ''' raised by the minimum mark-up. strCampo tells what an under-cost row does: A warns and goes on, B blocks,
+    ''' P blocks unless the user types the password strTestSottoPWD. False stops the save.
+    ''' </summary>
     Public Overridable Function TestSottoCostoSTD(ByVal strCodart As String, ByVal nFase As Integer, ByVal dQuant As Decimal, ByVal dPrezzo As Decimal, ByVal dtDatdoc As Date, ByVal nValuta As Integer, ByVal dScont1 As Decimal, ByVal dScont2 As Decimal, ByVal dScont3 As Decimal, ByVal dScont4 As Decimal, ByVal dScont5 As Decimal, ByVal dScont6 As Decimal, ByVal dScontTesta1 As Decimal, ByVal dScontTesta2 As Decimal, ByVal dScopag As Decimal, ByVal strFlkit As String, ByVal strTestSottoPWD As String, ByVal strCampo As String, ByVal strTestSottoCostoTipo As String, ByVal strTestSottoCostoZero As String, ByVal strTestSottoCostoQuando As String, ByVal bArg22 As Boolean, ByVal dTestSottoCostoRicaricoMinimo As Decimal, ByVal bTestSottoCostoOscuraCosto As Boolean, ByVal nRiga As Integer, ByVal nCodtpro As Integer, ByVal strFlprznet As String) As Boolean
-        Throw New NotImplementedException("TestSottoCostoSTD")
+        Dim dttArt As New DataTable
+        Dim dCosto As Decimal = 0
+        Dim dPrezzoNetto As Decimal = 0
+        Dim strMsg As String = ""
+        Dim NTSMsg As NTSEventArgs = Nothing
+        Try
+            ' Rows whose article is not in the table (descriptive rows) have no cost to test.
+            If Not CType(ocldBase, CLD__BASE).ValCodiceDb(strCodart, strDittaCorrente, "ARTICO", "S", "", dttArt) Then Return True
+
+            ' The kind of cost: U last cost, M average cost, any other the standard cost.
+            Select Case strTestSottoCostoTipo
+                Case "U" : dCosto = NTSCDec(dttArt.Rows(0)("ar_ultcos"))
+                Case "M" : dCosto = NTSCDec(dttArt.Rows(0)("ar_cosmed"))
+                Case Else : dCosto = NTSCDec(dttArt.Rows(0)("ar_costo"))
+            End Select
+
+            ' An article without cost is skipped, unless the option makes it count as under cost.
+            If dCosto = 0 Then
+                If strTestSottoCostoZero <> "S" Then Return True
+                strMsg = oApp.Tr(Me, 134004000000000010, "Riga |" & nRiga.ToString & "|: l'articolo |" & strCodart & "| non ha un costo con cui verificare il prezzo")
+            Else
+                ' Row discounts, then (unless the price is net) header and payment discounts, one after the other.
+                dPrezzoNetto = dPrezzo * (100 - dScont1) / 100 * (100 - dScont2) / 100 * (100 - dScont3) / 100 _
+                                       * (100 - dScont4) / 100 * (100 - dScont5) / 100 * (100 - dScont6) / 100
+                If strFlprznet <> "S" Then
+                    dPrezzoNetto = dPrezzoNetto * (100 - dScontTesta1) / 100 * (100 - dScontTesta2) / 100 * (100 - dScopag) / 100
+                End If
+                ' The cost raised by the minimum mark-up (a percentage) is the lowest price allowed.
+                If dPrezzoNetto >= dCosto * (100 + dTestSottoCostoRicaricoMinimo) / 100 Then Return True
+
+                strMsg = oApp.Tr(Me, 134004000000000011, "Riga |" & nRiga.ToString & "|: il prezzo netto |" & dPrezzoNetto.ToString("0.00####") & _
+                                 "| dell'articolo |" & strCodart & "| è sotto costo")
+                If Not bTestSottoCostoOscuraCosto Then
+                    strMsg &= oApp.Tr(Me, 134004000000000012, " (costo |" & dCosto.ToString("0.00####") & "|, ricarico minimo |" & _
+                                      dTestSottoCostoRicaricoMinimo.ToString("0.##") & "|%)")
+                End If
+            End If
+
+            Select Case strCampo
+                Case "A"
+                    ThrowRemoteEvent(New NTSEventArgs("", strMsg))
+                    Return True
+                Case "P"
+                    ' The host asks the user for the password and puts what was typed in RetValue.
+                    NTSMsg = New NTSEventArgs("MSG_PASSWORD", strMsg & vbCrLf & oApp.Tr(Me, 134004000000000013, "Per salvare ugualmente digitare la password"))
+                    ThrowRemoteEvent(NTSMsg)
+                    If UCase(NTSCStr(NTSMsg.RetValue)) = strTestSottoPWD Then Return True
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134004000000000014, "Password errata. ") & strMsg))
+                    Return False
+                Case Else
+                    ThrowRemoteEvent(New NTSEventArgs("", strMsg))
+                    Return False
+            End Select
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+            Return False
+        End Try
     End Function
 
     Public Overridable Function TestPreSalvaSTD_CheckEsistFinale() As Boolean
@@ -532,8 +707,48 @@ Public Class CLEMGDOCU
         Return False
     End Function
 
+    ''' <summary>
+    ''' Credit check of account lConto for the order in dttET: bRet becomes True when the account carries a block
+    ''' code, or when it has a credit limit (an_fido, 0 = none) that its exposure exceeds: what is still to deliver
+    ''' of its other open orders, its unpaid items and this order's total (dTotDoc, from CalcolaTotali). The reason
+    ''' is told only when no earlier save was refused (bEraBloccato False).
+    ''' </summary>
     Public Overridable Sub CheckFidoInsol(ByVal bEraBloccato As Boolean, ByVal lConto As Integer, ByVal dttET As DataTable, ByRef bRet As Boolean)
-        Throw New NotImplementedException("CheckFidoInsol")
+        Dim oCld As CLD__BASE = CType(ocldBase, CLD__BASE)
+        Dim dttAnagra As New DataTable
+        Dim strBlocco As String = ""
+        Dim dFido As Decimal = 0
+        Dim dEsposizione As Decimal = 0
+        Try
+            bRet = False
+            If Not oCld.ValCodiceDb(lConto.ToString, strDittaCorrente, "ANAGRA", "N", "", dttAnagra) Then Return
+
+            strBlocco = NTSCStr(dttAnagra.Rows(0)("an_blocco")).Trim
+            If strBlocco <> "" And strBlocco <> "N" Then
+                If Not bEraBloccato Then
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134004000000000020, "Il cliente |" & lConto.ToString & "| ha in anagrafica il blocco |" & DescrBlocco(strBlocco) & "|")))
+                End If
+                bRet = True
+                Return
+            End If
+
+            dFido = NTSCDec(dttAnagra.Rows(0)("an_fido"))
+            If dFido = 0 Then Return
+
+            dEsposizione = oCld.GetEsposizioneConto(strDittaCorrente, lConto, NTSCStr(dttET.Rows(0)("et_tipork")), NTSCInt(dttET.Rows(0)("et_anno")), _
+                                                    NTSCStr(dttET.Rows(0)("et_serie")), NTSCInt(dttET.Rows(0)("et_numdoc"))) _
+                           + dTotDoc
+            If dEsposizione > dFido Then
+                If Not bEraBloccato Then
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134004000000000021, "Il cliente |" & lConto.ToString & "| supera il fido: esposizione |" & _
+                                                                  dEsposizione.ToString("0.00") & "| (ordini aperti, partite non saldate e questo ordine), fido |" & dFido.ToString("0.00") & "|")))
+                End If
+                bRet = True
+            End If
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me)))
+        End Try
     End Sub
 
     Public Overridable Function Accconf_CheckSalvaCancella(ByVal strOperazione As String) As Boolean

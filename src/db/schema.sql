@@ -458,7 +458,7 @@ create table anagra (
     an_descr1 varchar(255) default '',
     an_descr2 varchar(255) default '',
     an_tipo char(1) default ' ',
-    an_blocco char(1) default ' ',
+    an_blocco char(1) default 'N',
     an_codling integer default 0,
     an_codpag integer default 0,
     an_listino integer default 0,
@@ -786,4 +786,34 @@ create table motrans (
     mt_quant numeric(18,6) default 0,
     mt_flevas char(1) default 'C',
     primary key (codditt, mt_ii, mt_tipork, mt_anno, mt_serie, mt_numord, mt_riga)
+);
+
+-- issue 4
+-- costs of an article for the under-cost test: ar_costo standard, ar_ultcos last, ar_cosmed average
+alter table artico add column ar_ultcos numeric(18,6) default 0;
+alter table artico add column ar_cosmed numeric(18,6) default 0;
+
+-- open items of an account (sc_flsaldato 'S' = settled); the unpaid ones count in its credit exposure
+create table scaden (
+    codditt varchar(12) not null,
+    sc_progr integer not null,
+    sc_conto integer default 0,
+    sc_impsca numeric(18,6) default 0,
+    sc_flsaldato char(1) default 'N',
+    primary key (codditt, sc_progr)
+);
+
+-- issue 5
+-- customer contracts and promotions (the header's et_codtes..et_codtes6); a promotion also has a time
+-- band, cc_oraini..cc_orafin (their time of day)
+create table contrcli (
+    codditt varchar(12) not null,
+    cc_codice integer not null,
+    cc_conto integer default 0,
+    cc_descr varchar(255) default '',
+    cc_datini timestamp,
+    cc_datfin timestamp,
+    cc_oraini timestamp,
+    cc_orafin timestamp,
+    primary key (codditt, cc_codice)
 );
