@@ -116,8 +116,10 @@ Public Class CLDORGSOR
                              " AND lce_serie = @p3 AND lce_numord = @p4 ORDER BY lce_progr", dttOut, strDitta, strTipork, nAnno, strSerie, lNumord)
     End Function
 
+    ''' <summary> Fills dttSide with the record of the warehouse of work centre nCodcent (no row when there is none) </summary>
     Public Overridable Function GetTebmagaTerzFormTabcent(ByVal strDitta As String, ByVal nCodcent As Integer, ByRef dttSide As DataTable) As Boolean
-        Throw New NotImplementedException("GetTebmagaTerzFormTabcent")
+        Return OpenRecordset("SELECT tabmaga.* FROM tabcent INNER JOIN tabmaga ON tabmaga.codditt = tabcent.codditt AND tabmaga.tb_codmaga = tabcent.tb_magterz" &
+                             " WHERE tabcent.codditt = @p0 AND tabcent.tb_codcent = @p1", dttSide, strDitta, nCodcent)
     End Function
 
     Public Overridable Function CheckEsercizioInCa2(ByVal strDitta As String, ByVal strData As String) As Boolean

@@ -14,8 +14,9 @@ Public Class CLELBMENU
         oCld.OpenRecordset("SELECT * FROM accconf WHERE codditt = @p0 AND ak_tipork = @p1", dttAccconf, strDitta, strTipork)
     End Sub
 
+    ''' <summary> True when warehouse nMagaz is a subcontractor's (tb_flclavo "T") </summary>
     Public Overridable Function IsTerzista(ByVal strDitta As String, ByVal nMagaz As Integer) As Boolean
-        Throw New NotImplementedException("IsTerzista")
+        Return NTSCStr(oCld.ExecuteScalar("SELECT tb_flclavo FROM tabmaga WHERE codditt = @p0 AND tb_codmaga = @p1", strDitta, nMagaz)) = "T"
     End Function
 
     Public Overridable Function TrovaCodarfoDaCodart(ByVal strCodart As String, ByVal lConto As Integer, ByVal strDitta As String, ByVal bBD_CodArfo As Boolean, ByVal strMatric As String) As String

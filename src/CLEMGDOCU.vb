@@ -184,7 +184,15 @@ Public Class CLEMGDOCU
     End Sub
 
     Public Overridable Sub AggImpegniDatcons(ByVal lDiffDatcons As Integer, ByVal dtr As DataRow)
-        Throw New NotImplementedException("AggImpegniDatcons")
+        Try
+            ' the commitments of the row (ec_rigaor) move their delivery date by the same days as the row
+            For Each dtrImp As DataRow In dttECIMP.Select("ec_rigaor = " & NTSCInt(dtr("ec_riga")).ToString)
+                If Not IsDBNull(dtrImp("ec_datcons")) Then dtrImp("ec_datcons") = NTSCDate(dtrImp("ec_datcons")).AddDays(lDiffDatcons)
+            Next
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+        End Try
     End Sub
 
     ''' <summary>
@@ -264,13 +272,74 @@ Public Class CLEMGDOCU
         Throw New NotImplementedException("CalcolaLottox")
     End Sub
 
+    ''' <summary>
+    ''' Writes the commitments (CORPOIMP, type Y) of production row dtrRiga from the bill of materials of
+    ''' strCodart, replacing those the row had: one per component, its quantity per unit times dQuant,
+    ''' with the row's job, cost centre, family and delivery date.
+    ''' </summary>
     Public Overridable Sub ScriviRigheDaDiba(ByVal dtrRiga As DataRow, ByVal strCodart As String, ByVal nFase As Integer, ByVal dQuant As Decimal, ByVal lConto As Integer, ByVal lCommeca As Integer, ByVal strSubcommeca As String, ByVal nCodcena As Integer, ByVal dtDatcons As Date, ByVal strCodcfam As String, ByVal nPerqta As Integer, ByVal strUmprz As String, ByVal strUnmis As String, ByVal strUmp As String, ByVal dColli As Decimal, ByVal bArg16 As Boolean)
-        Throw New NotImplementedException("ScriviRigheDaDiba")
+        Dim dtrImp As DataRow = Nothing
+        Try
+            ' the save writes the document whole, so the rows replaced are just taken away
+            For Each dtrImp In dttECIMP.Select("ec_rigaor = " & NTSCInt(dtrRiga("ec_riga")).ToString)
+                For Each dtrTC As DataRow In dttECIMPTC.Select("ec_riga = " & NTSCInt(dtrImp("ec_riga")).ToString)
+                    dttECIMPTC.Rows.Remove(dtrTC)
+                Next
+                dttECIMP.Rows.Remove(dtrImp)
+            Next
+
+            For Each dtrDiba As DataRow In LeggiDiba(strCodart).Rows
+                ' the new row gets the key and its number (type Y) when created, its unit and the rest from its article
+                dtrImp = dttECIMP.NewRow
+                dttECIMP.Rows.Add(dtrImp)
+                dtrImp("ec_rigaor") = dtrRiga("ec_riga")
+                dtrImp("ec_codart") = dtrDiba("db_codcomp")
+                AfterColUpdate_CORPO_ec_codart(dttECIMP, New DataColumnChangeEventArgs(dtrImp, dttECIMP.Columns("ec_codart"), dtrDiba("db_codcomp")))
+                dtrImp("ec_magaz") = dttET.Rows(0)("et_magimp")
+                dtrImp("ec_quant") = ArrDbl(NTSCDec(dtrDiba("db_quant")) * dQuant, oApp.NDecQta)
+                dtrImp("ec_commeca") = lCommeca
+                dtrImp("ec_subcommeca") = strSubcommeca
+                dtrImp("ec_codcena") = nCodcena
+                dtrImp("ec_codcfam") = strCodcfam
+                dtrImp("ec_datcons") = dtDatcons
+            Next
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+        End Try
     End Sub
 
+    ''' <summary>
+    ''' Brings the production of row dtrRiga in step with its quantity: every activity of the row plans it
+    ''' (at_qtapr) and the commitments of its bill-of-materials components are their quantity per unit times it.
+    ''' </summary>
     Public Overridable Sub ValorizzaProduzione(ByVal dtrRiga As DataRow)
-        Throw New NotImplementedException("ValorizzaProduzione")
+        Dim dQuant As Decimal = 0
+        Dim strRiga As String = ""
+        Try
+            dQuant = NTSCDec(dtrRiga("ec_quant"))
+            strRiga = NTSCInt(dtrRiga("ec_riga")).ToString
+            For Each dtrAttiv As DataRow In dttATTIVIT.Select("at_riga = " & strRiga)
+                dtrAttiv("at_qtapr") = dQuant
+            Next
+            For Each dtrDiba As DataRow In LeggiDiba(NTSCStr(dtrRiga("ec_codart"))).Rows
+                For Each dtrImp As DataRow In dttECIMP.Select("ec_rigaor = " & strRiga & " AND ec_codart = " & CStrSQL(dtrDiba("db_codcomp")))
+                    dtrImp("ec_quant") = ArrDbl(NTSCDec(dtrDiba("db_quant")) * dQuant, oApp.NDecQta)
+                Next
+            Next
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+        End Try
     End Sub
+
+    ''' <summary> The components (db_codcomp) of the bill of materials of article strCodart, with their quantity per unit (db_quant) </summary>
+    Protected Function LeggiDiba(ByVal strCodart As String) As DataTable
+        Dim dttDiba As New DataTable
+        CType(ocldBase, CLD__BASE).OpenRecordset("SELECT diba.db_codcomp, diba.db_quant FROM artico INNER JOIN diba ON diba.codditt = artico.codditt AND diba.db_coddb = artico.ar_coddb" &
+            " WHERE artico.codditt = @p0 AND artico.ar_codart = @p1 ORDER BY diba.db_codcomp", dttDiba, strDittaCorrente, strCodart)
+        Return dttDiba
+    End Function
 
     Public Overridable Function LegNuma(ByVal strTipork As String, ByVal strSerie As String, ByVal nAnno As Integer) As Integer
         ' the next number of the register of the type, series and year

@@ -751,3 +751,15 @@ create table contrcli (
     cc_orafin timestamp,
     primary key (codditt, cc_codice)
 );
+
+-- issue 6
+-- bill of materials: the components of bill db_coddb (artico.ar_coddb), db_quant of each per unit made.
+-- tabmaga.tb_flclavo tells whose the warehouse is: ' ' own, 'C' customers' goods worked in house,
+-- 'T' a subcontractor's; tabcent.tb_magterz is the warehouse of the work centre.
+create table diba (
+    codditt varchar(12) not null,
+    db_coddb varchar(50) not null,
+    db_codcomp varchar(50) not null,
+    db_quant numeric(18,6) default 0,
+    primary key (codditt, db_coddb, db_codcomp)
+);
