@@ -189,7 +189,8 @@ Public Class Issue8_DuplicaDocTests
         Db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_coddb) VALUES ('PROVA', 'I8_P', 'Prodotto', 'PZ', 'I8_P') ON CONFLICT DO NOTHING;" &
                   "INSERT INTO diba VALUES ('PROVA', 'I8_P', 'ART2', 3) ON CONFLICT DO NOTHING")
         Dim lNum As Integer = Salvato("R", 1001, "I8_P", 2, 50, "ART1", 1, 10)
-        Db.Esegui("UPDATE movord SET mo_flevapre = 'S' WHERE mo_tipork = 'R' AND mo_numord = " & lNum & " AND mo_riga = 2")
+        Db.Esegui("UPDATE movord SET mo_flevapre = 'S' WHERE mo_tipork = 'R' AND mo_numord = " & lNum & " AND mo_riga = 2;" &
+                  "UPDATE testord SET td_magimp = 1 WHERE td_tipork = 'R' AND td_numord = " & lNum)
         Dim oEnt As CLEORGSOR = Riapri("R", lNum)
         oEnt.bDuplicaR2HSoloNonPrenot = True
         Assert.True(oEnt.DuplicaDoc("H", Today.Year, " ", Libero("H"), 0, 1), String.Join("; ", Messaggi))
