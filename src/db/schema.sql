@@ -683,72 +683,6 @@ create table rdacoll (
     primary key (codditt, rc_tipork, rc_anno, rc_serie, rc_numord, rc_numrda)
 );
 
--- issue 8
--- price lists (et_listino) and the price of each article in them
-create table tablist (
-    codditt varchar(12) not null,
-    tb_codlist integer not null,
-    tb_deslist varchar(255) default '',
-    primary key (codditt, tb_codlist)
-);
-
-create table listini (
-    codditt varchar(12) not null,
-    lc_listino integer not null,
-    lc_codart varchar(50) not null,
-    lc_prezzo numeric(18,6) default 0,
-    primary key (codditt, lc_listino, lc_codart)
-);
-
--- discounts of a customer discount class (sc_clscan) on an article discount class (ar_clascon)
-create table sconti (
-    codditt varchar(12) not null,
-    sc_clscan integer not null,
-    sc_clascon integer not null,
-    sc_scont1 numeric(18,6) default 0,
-    sc_scont2 numeric(18,6) default 0,
-    sc_scont3 numeric(18,6) default 0,
-    sc_scont4 numeric(18,6) default 0,
-    sc_scont5 numeric(18,6) default 0,
-    sc_scont6 numeric(18,6) default 0,
-    primary key (codditt, sc_clscan, sc_clascon)
-);
-
--- VAT codes; the header's exemption code (et_codese) is one of them
-create table tabciva (
-    codditt varchar(12) not null,
-    tb_codciva integer not null,
-    tb_desciva varchar(255) default '',
-    primary key (codditt, tb_codciva)
-);
-
--- the account's own code of an article (supplier's or customer's article code)
-create table codarfo (
-    codditt varchar(12) not null,
-    caf_codart varchar(50) not null,
-    caf_conto integer not null,
-    caf_codarfo varchar(50) default '',
-    primary key (codditt, caf_codart, caf_conto)
-);
-
--- attachments of a document
-create table allole (
-    codditt varchar(12) not null,
-    ao_tipork char(1) not null,
-    ao_anno integer not null,
-    ao_serie varchar(3) not null,
-    ao_numord integer not null,
-    ao_progr integer not null,
-    ao_nomfile varchar(255) default '',
-    ao_descr varchar(255) default '',
-    primary key (codditt, ao_tipork, ao_anno, ao_serie, ao_numord, ao_progr)
-);
-
--- the quote an order was made from (DuplicaDoc from a Q)
-alter table testord add column td_tipoprev char(1) default ' ';
-alter table testord add column td_annoprev integer default 0;
-alter table testord add column td_serieprev varchar(3) default ' ';
-alter table testord add column td_numprev integer default 0;
 -- issue 10
 -- project-management movements on orders (an order that has some can't be recomputed)
 create table movpm (
@@ -818,6 +752,33 @@ create table contrcli (
     primary key (codditt, cc_codice)
 );
 
+-- issue 9
+-- CA fiscal years; tb_flca2 'S': the year is kept in CA2 (dual analytic accounting)
+create table tabesca (
+    codditt varchar(12) not null,
+    tb_codesca integer not null,
+    tb_desesca varchar(255) default '',
+    tb_datini timestamp,
+    tb_datfin timestamp,
+    tb_flca2 char(1) default 'N',
+    primary key (codditt, tb_codesca)
+);
+
+-- CA2 cost/revenue centres; tb_tipcena 'P' principal, another letter another kind
+create table tabcena (
+    codditt varchar(12) not null,
+    tb_codcena integer not null,
+    tb_descena varchar(255) default '',
+    tb_tipcena char(1) default 'P',
+    primary key (codditt, tb_codcena)
+);
+
+-- counterparts (TABCOVE codes) of the footer expenses et_speacc and et_speimb
+alter table pecx add column if not exists tb_covespeacc integer default 0;
+alter table pecx add column if not exists tb_covespeimb integer default 0;
+-- the header's division, CA dimension of the footer expenses
+alter table testord add column if not exists td_coddivi integer default 0;
+
 -- issue 6
 -- bill of materials: the components of bill db_coddb (artico.ar_coddb), db_quant of each per unit made.
 -- tabmaga.tb_flclavo tells whose the warehouse is: ' ' own, 'C' customers' goods worked in house,
@@ -829,3 +790,70 @@ create table diba (
     db_quant numeric(18,6) default 0,
     primary key (codditt, db_coddb, db_codcomp)
 );
+
+-- issue 8
+-- price lists (et_listino) and the price of each article in them
+create table tablist (
+    codditt varchar(12) not null,
+    tb_codlist integer not null,
+    tb_deslist varchar(255) default '',
+    primary key (codditt, tb_codlist)
+);
+
+create table listini (
+    codditt varchar(12) not null,
+    lc_listino integer not null,
+    lc_codart varchar(50) not null,
+    lc_prezzo numeric(18,6) default 0,
+    primary key (codditt, lc_listino, lc_codart)
+);
+
+-- discounts of a customer discount class (sc_clscan) on an article discount class (ar_clascon)
+create table sconti (
+    codditt varchar(12) not null,
+    sc_clscan integer not null,
+    sc_clascon integer not null,
+    sc_scont1 numeric(18,6) default 0,
+    sc_scont2 numeric(18,6) default 0,
+    sc_scont3 numeric(18,6) default 0,
+    sc_scont4 numeric(18,6) default 0,
+    sc_scont5 numeric(18,6) default 0,
+    sc_scont6 numeric(18,6) default 0,
+    primary key (codditt, sc_clscan, sc_clascon)
+);
+
+-- VAT codes; the header's exemption code (et_codese) is one of them
+create table tabciva (
+    codditt varchar(12) not null,
+    tb_codciva integer not null,
+    tb_desciva varchar(255) default '',
+    primary key (codditt, tb_codciva)
+);
+
+-- the account's own code of an article (supplier's or customer's article code)
+create table codarfo (
+    codditt varchar(12) not null,
+    caf_codart varchar(50) not null,
+    caf_conto integer not null,
+    caf_codarfo varchar(50) default '',
+    primary key (codditt, caf_codart, caf_conto)
+);
+
+-- attachments of a document
+create table allole (
+    codditt varchar(12) not null,
+    ao_tipork char(1) not null,
+    ao_anno integer not null,
+    ao_serie varchar(3) not null,
+    ao_numord integer not null,
+    ao_progr integer not null,
+    ao_nomfile varchar(255) default '',
+    ao_descr varchar(255) default '',
+    primary key (codditt, ao_tipork, ao_anno, ao_serie, ao_numord, ao_progr)
+);
+
+-- the quote an order was made from (DuplicaDoc from a Q)
+alter table testord add column td_tipoprev char(1) default ' ';
+alter table testord add column td_annoprev integer default 0;
+alter table testord add column td_serieprev varchar(3) default ' ';
+alter table testord add column td_numprev integer default 0;
