@@ -272,6 +272,8 @@ Partial Public Class CLEORGSOR
             bDocumentLockNoSave = False
             oCleComm.AccconfGetBlocchi(strDitta, strTipork, dttAccconf)
             If strTipork = "H" Then dtTimeStampDocY = oCldGsor.GetTimeStampTestord(strDitta, "Y", nAnno, strSerie, lNumord)
+            ' a production order whose commitments warehouse is a subcontractor's is a subcontracting order
+            bTerzista = strTipork = "H" AndAlso dttET.Rows.Count > 0 AndAlso oCleComm.IsTerzista(strDitta, NTSCInt(dttET.Rows(0)("et_magimp")))
             If Not bNuovo And dttET.Rows.Count > 0 Then
                 ' another user's open document can only be looked at
                 DocumentLockCheck(strTipork, nAnno, strSerie, lNumord, 0, strLockInfo)

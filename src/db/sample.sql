@@ -19,7 +19,7 @@ insert into tabtpbf (codditt, tb_codtpbf, tb_destpbf, tb_tmagimp, tb_tcaumag, tb
 
 insert into tabmaga (codditt, tb_codmaga, tb_desmaga, tb_codstab, tb_flclavo, tb_conto) values
     ('PROVA', 1, 'Magazzino sede', 1, ' ', 0),
-    ('PROVA', 2, 'Magazzino terzista', 0, 'C', 0);
+    ('PROVA', 2, 'Magazzino terzista', 0, 'T', 0);
 
 insert into tabcove (codditt, tb_codcove, tb_descove, tb_concove, tb_concova, tb_concova2, tb_concovag) values
     ('PROVA', 1, 'Vendite', 0, 0, 0, 0),
