@@ -345,7 +345,7 @@ Public Class CLDORGSOR
     ''' The order search: table TESTORD with the stored headers of company strDitta, type strTipork, year nAnno and
     ''' series strSerie, with the account's name an_descr1, that match: accounts lContoDa..lContoA (not for a CRM
     ''' user with the CRM module on: their search leaves out the customer/supplier filter); order and delivery dates
-    ''' in the ranges given (dd/MM/yyyy, "" = no bound); fulfilled strEvaso, blocked strBlocco, suspended strSospeso
+    ''' in the ranges given (dates as the current culture writes them, "" = no bound); fulfilled strEvaso, blocked strBlocco, suspended strSospeso
     ''' ("*" = any); a reference holding strRiferim ("" = any); agent nSedoCodageAccdito (0 = any); the caller's SQL
     ''' conditions on the header (strWhereFiltriEstesi) and on its rows (strWhereFiltriEstesiRighe, "" = none).
     ''' </summary>

@@ -31,8 +31,9 @@ Public Module CLN__STD
         If IsVuoto(oValue) Then Return dtNullDate
         If TypeOf oValue Is Date Then Return CDate(oValue)
         Dim dtRet As Date
-        If Date.TryParseExact(oValue.ToString.Trim, {"dd/MM/yyyy", "dd/MM/yyyy HH:mm:ss", "d/M/yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtRet) Then Return dtRet
+        ' strings come from Date.ToString/ToShortDateString, so the current culture first, then the dd/MM/yyyy of IntSetDate
         If Date.TryParse(oValue.ToString, dtRet) Then Return dtRet
+        If Date.TryParseExact(oValue.ToString.Trim, {"dd/MM/yyyy", "dd/MM/yyyy HH:mm:ss", "d/M/yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtRet) Then Return dtRet
         Return dtNullDate
     End Function
 

@@ -34,8 +34,8 @@ Public Class Issue10_Zoom
     <Fact>
     Public Sub ZoomFiltri()
         Dim oEnt As CLEORGSOR = NuovaEntity()
-        Assert.Equal("2,3", Numeri(oEnt.ZoomSeor("R", 2011, " ", 10001, 10003, "01/03/2011", "31/05/2011", "", "", "*", "", "PROVA")))
-        Assert.Equal("1", Numeri(oEnt.ZoomSeor("R", 2011, " ", 10001, 10003, "", "", "", "15/03/2011", "*", "", "PROVA")))
+        Assert.Equal("2,3", Numeri(oEnt.ZoomSeor("R", 2011, " ", 10001, 10003, New Date(2011, 3, 1).ToShortDateString, New Date(2011, 5, 31).ToShortDateString, "", "", "*", "", "PROVA")))
+        Assert.Equal("1", Numeri(oEnt.ZoomSeor("R", 2011, " ", 10001, 10003, "", "", "", New Date(2011, 3, 15).ToShortDateString, "*", "", "PROVA")))
         Assert.Equal("1,3", Numeri(oEnt.ZoomSeor("R", 2011, " ", 10001, 10003, "", "", "", "", "N", "", "PROVA")))
         Assert.Equal("3", Numeri(oEnt.ZoomSeor("R", 2011, " ", 10001, 10003, "", "", "", "", "*", "", "PROVA", "", "mo_codart = 'ART2'")))
         Assert.Equal("2", Numeri(oEnt.ZoomSeor("R", 2011, " ", 10001, 10003, "", "", "", "", "*", "", "PROVA", "td_conto = 10002", "")))

@@ -50,11 +50,12 @@ Public Class Issue8_DuplicaDocTests
                   "INSERT INTO settings VALUES ('PROVA', 'BSORGSOR', 'OPZIONI', '.', 'UsaDataOdiernaSuDuplica', '1')")
         Dim oEnt As CLEORGSOR = Riapri("R", lNum)
         Dim lNuovo As Integer = Libero("R")
+        Dim oCultura As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
         Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("it-IT")
         Try
             Assert.True(oEnt.DuplicaDoc("R", Today.Year, " ", lNuovo, 0, 0), String.Join("; ", Messaggi))
         Finally
-            Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+            Globalization.CultureInfo.CurrentCulture = oCultura
             Db.Esegui("DELETE FROM settings WHERE st_chiave = 'UsaDataOdiernaSuDuplica'")
         End Try
         Assert.Equal(Today, CDate(oEnt.dttET.Rows(0)("et_datdoc")))
