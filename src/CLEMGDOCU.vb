@@ -516,6 +516,7 @@ Public Class CLEMGDOCU
             For Each dtt As DataTable In dttRighe
                 For Each dtr As DataRow In dtt.Rows
                     If dtr.RowState = DataRowState.Deleted Then Continue For
+                    Dim bRigaConfermata As Boolean = dtr.RowState = DataRowState.Unchanged
                     If nMagaz <> 0 Then dtr.Item("ec_magaz") = nMagaz
                     If nMagaz2 <> 0 Then dtr.Item("ec_magaz2") = nMagaz2
                     If nControp <> 0 Then dtr.Item("ec_controp") = nControp
@@ -525,6 +526,9 @@ Public Class CLEMGDOCU
                     If strSubcommeca <> "" Then dtr.Item("ec_subcommeca") = strSubcommeca
                     If strDatcons <> "" Then dtr.Item("ec_datcons") = NTSCDate(strDatcons)
                     If strCodcfam <> "" Then dtr.Item("ec_codcfam") = strCodcfam
+                    ' a committed row takes the pushed date as its own, as the commitments already have it:
+                    ' committing the row again does not shift them a second time
+                    If bRigaConfermata And strDatcons <> "" Then dtr.AcceptChanges()
                 Next
             Next
 

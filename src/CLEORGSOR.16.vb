@@ -291,6 +291,12 @@ Partial Public Class CLEORGSOR
         End Try
     End Function
 
+    ''' <summary> A production order whose commitments warehouse becomes a subcontractor's is a subcontracting order, as ApriOrdine sets it </summary>
+    Public Overridable Function AfterColUpdate_TESTA_et_magimp(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
+        bTerzista = NTSCStr(e.Row("et_tipork")) = "H" AndAlso oCleComm.IsTerzista(strDittaCorrente, NTSCInt(e.Row("et_magimp")))
+        Return True
+    End Function
+
     ''' <summary>
     ''' Extension point, called with the new order row and its source open-order row. Returning False
     ''' discards the new row.

@@ -401,6 +401,8 @@ Partial Public Class CLEORGSOR
 
             ' bHasChangesET is cleared only when storage reports success.
             If bRes = True Then bHasChangesET = False
+            ' the Y document of a production order is stored with the header's stamp: a later save checks against it
+            If bRes = True And strTipoOP = "H" Then dtTimeStampDocY = NTSCDate(dttET.Rows(0).Item("et_ultagg"))
 
             ' On failure the header and every row get their previous stamp and operator back, so
             ' they keep matching what is still stored.

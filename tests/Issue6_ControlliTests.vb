@@ -8,21 +8,6 @@ Public Class Issue6_ControlliTests
         MyBase.New(db)
     End Sub
 
-    ''' <summary> An activity of the row (planning its quantity) on the work centre </summary>
-    Private Sub Fase(ByVal oEnt As CLEORGSOR, ByVal nRiga As Integer, ByVal nFase As Integer, ByVal nCodcent As Integer)
-        Dim dtrAtt As DataRow = oEnt.dttATTIVIT.NewRow
-        dtrAtt("at_riga") = nRiga
-        dtrAtt("at_fase") = nFase
-        oEnt.dttATTIVIT.Rows.Add(dtrAtt)
-        Dim dtrRis As DataRow = oEnt.dttASSRIS.NewRow
-        dtrRis("as_riga") = nRiga
-        dtrRis("as_fase") = nFase
-        dtrRis("as_progr") = 1
-        dtrRis("as_codcent") = nCodcent
-        oEnt.dttASSRIS.Rows.Add(dtrRis)
-        oEnt.ValorizzaProduzione(oEnt.dttEC.Select("ec_riga = " & nRiga)(0))
-    End Sub
-
     Private Sub Rifiutato(ByVal oEnt As CLEORGSOR, ByVal strMsg As String)
         Assert.False(oEnt.SalvaOrdine("U"))
         Assert.Contains(strMsg, Messaggi.Last)

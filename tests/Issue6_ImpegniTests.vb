@@ -43,6 +43,21 @@ Public MustInherit Class Issue6_Base
         Return oAperto
     End Function
 
+    ''' <summary> An activity of the row (planning its quantity) on the work centre </summary>
+    Protected Sub Fase(ByVal oEnt As CLEORGSOR, ByVal nRiga As Integer, ByVal nFase As Integer, ByVal nCodcent As Integer)
+        Dim dtrAtt As DataRow = oEnt.dttATTIVIT.NewRow
+        dtrAtt("at_riga") = nRiga
+        dtrAtt("at_fase") = nFase
+        oEnt.dttATTIVIT.Rows.Add(dtrAtt)
+        Dim dtrRis As DataRow = oEnt.dttASSRIS.NewRow
+        dtrRis("as_riga") = nRiga
+        dtrRis("as_fase") = nFase
+        dtrRis("as_progr") = 1
+        dtrRis("as_codcent") = nCodcent
+        oEnt.dttASSRIS.Rows.Add(dtrRis)
+        oEnt.ValorizzaProduzione(oEnt.dttEC.Select("ec_riga = " & nRiga)(0))
+    End Sub
+
     Protected Function Impegni(ByVal oEnt As CLEORGSOR, ByVal nRiga As Integer) As DataRow()
         Return oEnt.dttECIMP.Select("ec_rigaor = " & nRiga, "ec_codart")
     End Function
