@@ -634,9 +634,9 @@ Public Class CLEMGDOCU
     End Function
 
     Public Overridable Function CalcolaScadenzeStandard(Optional ByVal bArg1 As Boolean = True) As Boolean
-        ' the instalments of the payment code: equal parts of the total, the last taking the rounding
+        ' the instalments of the payment code: equal parts of the document's current total, the last taking the rounding
         Dim dttPaga As New DataTable
-        If bArg1 Then CalcolaTotali()
+        CalcolaTotali()
         If Not CType(ocldBase, CLD__BASE).ValCodiceDb(NTSCStr(dttET.Rows(0)("et_codpaga")), strDittaCorrente, "TABPAGA", "N", "", dttPaga) Then
             ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Codice pagamento |'" & NTSCStr(dttET.Rows(0)("et_codpaga")) & "'| inesistente")))
             Return False
@@ -651,6 +651,13 @@ Public Class CLEMGDOCU
             dttET.Rows(0)("et_datsca_" & nRata) = NTSCDate(dttET.Rows(0)("et_datdoc")).Date.AddDays(NTSCInt(dttPaga.Rows(0)("tb_ggprima")) + (nRata - 1) * NTSCInt(dttPaga.Rows(0)("tb_ggtrarate")))
             dttET.Rows(0)("et_impsca_" & nRata) = If(NTSCInt(dttET.Rows(0)("et_valuta")) = 0, dRata, 0)
             dttET.Rows(0)("et_impscav_" & nRata) = If(NTSCInt(dttET.Rows(0)("et_valuta")) = 0, 0, dRata)
+        Next
+        ' the slots past the payment code's instalments hold none
+        For nRata As Integer = nRate + 1 To 8
+            dttET.Rows(0)("et_tippaga_" & nRata) = 0
+            dttET.Rows(0)("et_datsca_" & nRata) = DBNull.Value
+            dttET.Rows(0)("et_impsca_" & nRata) = 0
+            dttET.Rows(0)("et_impscav_" & nRata) = 0
         Next
         Return True
     End Function

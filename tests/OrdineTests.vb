@@ -156,6 +156,26 @@ Public Class Issue3_OrdineTests
     End Sub
 
     <Fact>
+    Public Sub ApriScadenzeMostraLeRateDelDocumentoCorrente()
+        Dim oEnt As CLEORGSOR = NuovaEntity()
+        Db.Esegui("INSERT INTO tabpaga (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_nrate, tb_ggprima, tb_ggtrarate) VALUES ('PROVA', 3, '30-60', 1, 2, 30, 30)," &
+                  " ('PROVA', 4, '30-60-90', 1, 3, 30, 30) ON CONFLICT DO NOTHING")
+        NuovoOrdine(oEnt, "R", 1001)
+        AggiungiRiga(oEnt, "ART1", 3, 10)
+        AggiungiRiga(oEnt, "ART2", 2, 5)
+        oEnt.dttET.Rows(0)("et_codpaga") = 4
+        Assert.True(oEnt.ApriScadenze())
+        Assert.NotEqual(0D, CDec(oEnt.dttET.Rows(0)("et_impsca_3")))
+
+        oEnt.dttET.Rows(0)("et_codpaga") = 3
+        Assert.True(oEnt.ApriScadenze())
+        With oEnt.dttET.Rows(0)
+            Assert.Equal({20D, 20D, 0D}, {CDec(.Item("et_impsca_1")), CDec(.Item("et_impsca_2")), CDec(.Item("et_impsca_3"))})
+            Assert.True(IsDBNull(.Item("et_datsca_3")))
+        End With
+    End Sub
+
+    <Fact>
     Public Sub DocumentoInUsoDaAltroUtenteESolaLettura()
         Dim oEnt As CLEORGSOR = NuovaEntity()
         NuovoOrdine(oEnt, "R", 1001)
