@@ -405,9 +405,11 @@ Public Class CLDORGSOR
             " FROM movord m LEFT JOIN artico a ON a.codditt = m.codditt AND a.ar_codart = m.mo_codart" &
             " WHERE m.codditt = @p0 AND mo_tipork = @p1 AND mo_anno = @p2 AND mo_serie = @p3 AND mo_numord = @p4" & strFiltro & " ORDER BY mo_riga"
         Dim strTipoImp As String = If(strTipork = "H" And Not bNuovo, "Y", "")
+        ' the descriptions of the header's contracts and person, as their handlers set them
+        Dim strDescrContratti As String = String.Concat({"", "2", "3", "4", "5", "6"}.Select(Function(n) ", COALESCE((SELECT cc_descr FROM contrcli c WHERE c.codditt = t.codditt AND c.cc_codice = t.td_codtes" & n & "), '')::varchar AS xx_codtes" & n))
         Dim oTabelle As String()() = {
-            New String() {"TESTORD", "SELECT *, ''::varchar AS xx_codtes, ''::varchar AS xx_codtes2, ''::varchar AS xx_codtes3, ''::varchar AS xx_codtes4, ''::varchar AS xx_codtes5," &
-                " ''::varchar AS xx_codtes6, ''::varchar AS xx_organig FROM testord WHERE codditt = @p0 AND td_tipork = @p1 AND td_anno = @p2 AND td_serie = @p3 AND td_numord = @p4" & strFiltro, strTipork},
+            New String() {"TESTORD", "SELECT t.*" & strDescrContratti & ", COALESCE((SELECT TRIM(concat(og_descont, ' ', og_descont2)) FROM organig o WHERE o.codditt = t.codditt AND o.og_progr = t.td_organig), '')::varchar AS xx_organig" &
+                " FROM testord t WHERE codditt = @p0 AND td_tipork = @p1 AND td_anno = @p2 AND td_serie = @p3 AND td_numord = @p4" & strFiltro, strTipork},
             New String() {"MOVORD", strRighe, strTipork},
             New String() {"MOVORDIMP", strRighe, strTipoImp},
             New String() {"MOVORDTC", "SELECT * FROM movordtc WHERE codditt = @p0 AND mo_tipork = @p1 AND mo_anno = @p2 AND mo_serie = @p3 AND mo_numord = @p4" & strFiltro & " ORDER BY mo_riga", strTipork},
@@ -419,6 +421,14 @@ Public Class CLDORGSOR
         For Each oTabella As String() In oTabelle
             Dim dtt As DataTable = ds.Tables.Add(oTabella(0))
             OpenRecordset(oTabella(1), dtt, strDitta, oTabella(2), nAnno, strSerie, lNumord)
+        Next
+        ' the text columns know their stored lengths, so that a longer value is refused before the save
+        Dim dttLunghezze As New DataTable
+        OpenRecordset("SELECT table_name, column_name, character_maximum_length FROM information_schema.columns WHERE table_schema = current_schema() AND character_maximum_length IS NOT NULL", dttLunghezze)
+        For Each dtt As DataTable In ds.Tables
+            For Each dtrLun As DataRow In dttLunghezze.Select("table_name = '" & dtt.TableName.Replace("IMP", "").ToLower & "'")
+                If dtt.Columns.Contains(dtrLun("column_name").ToString) Then dtt.Columns(dtrLun("column_name").ToString).MaxLength = NTSCInt(dtrLun("character_maximum_length"))
+            Next
         Next
         Return True
     End Function

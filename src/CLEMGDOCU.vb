@@ -1002,7 +1002,13 @@ Public Class CLEMGDOCU
                     strPrevCelValue = strCella
                     Exit Sub
                 End If
-                If CheckCellaShort(e, strErr) = False Then Throw New NTSException(strErr)
+                If CheckCellaShort(e, strErr) = False Then
+                    ' a refused value is not stored: the column keeps its own and runs no after-update
+                    ' (with GestErrorCallThrow the set is given up, and no after-update comes)
+                    e.ProposedValue = e.Row(e.Column)
+                    If Not GestErrorCallThrow() Then strPrevCelValue = strCella
+                    Throw New NTSException(strErr)
+                End If
             ElseIf strPrevCelValue = strCella Then
                 strPrevCelValue = ""
                 Exit Sub
@@ -1016,12 +1022,12 @@ Public Class CLEMGDOCU
         End Try
     End Sub
 
-    ''' <summary> The article of the row: its unit and what the files read from it; a sized article gets its size row </summary>
+    ''' <summary> The article of the row: its description, its unit and what the files read from it; a sized article gets its size row </summary>
     Public Overridable Function AfterColUpdate_CORPO_ec_codart(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
         GetMemDttArti(NTSCStr(e.ProposedValue))
         If dttArti.Rows.Count = 0 Then Return False
         Dim dtrArt As DataRow = dttArti.Rows(0)
-        If NTSCStr(e.Row("ec_descr")) = "" Then e.Row("ec_descr") = dtrArt("ar_descr")
+        e.Row("ec_descr") = dtrArt("ar_descr")
         e.Row("ec_unmis") = dtrArt("ar_unmis")
         e.Row("xxo_codtagl") = NTSCInt(dtrArt("ar_codtagl"))
         e.Row("xxo_gescomm") = If(NTSCStr(dtrArt("ar_gescomm")).Trim = "", "N", NTSCStr(dtrArt("ar_gescomm")))

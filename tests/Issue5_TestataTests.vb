@@ -141,4 +141,36 @@ Public Class Issue5_TestataTests
         Assert.Equal({5001}, oEnt.dttContrattiCliente.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("cc_codice"))))
         Assert.Equal(3, Messaggi.Count)
     End Sub
+
+    <Fact>
+    Public Sub ArticoloCambiatoPortaLaSuaDescrizione()
+        Dim oEnt As CLEORGSOR = OrdineAperto("R")
+        oEnt.dttEC.Rows(0)("ec_codart") = "ART2"
+        Assert.Equal("Articolo due", CStr(oEnt.dttEC.Rows(0)("ec_descr")))
+    End Sub
+
+    <Fact>
+    Public Sub ValoreTroppoLungoRifiutatoENonSalvato()
+        Dim oEnt As CLEORGSOR = OrdineAperto("R")
+        oEnt.dttEC.Rows(0)("ec_serieor") = "ABCDE"
+        Assert.Contains("troppo lungo", Messaggi.Single)
+        Assert.Equal("", CStr(oEnt.dttEC.Rows(0)("ec_serieor")))
+        Assert.True(oEnt.SalvaOrdine("U"), String.Join("; ", Messaggi))
+    End Sub
+
+    <Fact>
+    Public Sub OrdineRiapertoHaLeDescrizioniDeiContrattiEDellaPersona()
+        Dim oEnt As CLEORGSOR = NuovaEntity()
+        NuovoOrdine(oEnt, "R", 1001)
+        oEnt.dttET.Rows(0)("et_codtes") = 5001
+        oEnt.dttET.Rows(0)("et_codtes6") = 5004
+        oEnt.dttET.Rows(0)("et_organig") = 5001
+        AggiungiRiga(oEnt, "ART1", 1, 10)
+        Assert.True(oEnt.SalvaOrdine("N"), String.Join("; ", Messaggi))
+
+        Assert.True(Apri(oEnt, "R", Numero(oEnt)))
+        With oEnt.dttET.Rows(0)
+            Assert.Equal({"Contratto annuale", "", "Promozione mattino", "Anna Verdi"}, {CStr(.Item("xx_codtes")), CStr(.Item("xx_codtes2")), CStr(.Item("xx_codtes6")), CStr(.Item("xx_organig"))})
+        End With
+    End Sub
 End Class

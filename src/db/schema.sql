@@ -13,7 +13,7 @@ create table testord (
     td_numord integer not null,
     td_abi integer default 0,
     td_acuradi char(1) default ' ',
-    td_alfpar varchar(3) default ' ',
+    td_alfpar varchar(10) default ' ', -- series references are wider than a series: TestSerieMaxLen cuts them
     td_annpar integer default 0,
     td_aperto char(1) default 'N',
     td_aspetto varchar(255) default '',
@@ -205,14 +205,14 @@ create table movord (
     mo_oaqtapdis numeric(18,6) default 0,
     mo_oariga integer default 0,
     mo_oasalcon char(1) default 'C',
-    mo_oaserie varchar(3) default '',
+    mo_oaserie varchar(10) default '', -- as td_alfpar
     mo_oatipo char(1) default '',
     mo_oavaldis numeric(18,6) default 0,
     mo_oqanno integer default 0,
     mo_oqnum integer default 0,
     mo_oqriga integer default 0,
     mo_oqsalcon char(1) default 'C',
-    mo_oqserie varchar(3) default '',
+    mo_oqserie varchar(10) default '', -- as td_alfpar
     mo_oqtipo char(1) default '',
     mo_oqvers integer default 0,
     mo_perqta numeric(18,6) default 1,
