@@ -668,12 +668,13 @@ Public Class CLEMGDOCU
     End Sub
 
     Public Overridable Sub AlertSottoCosto()
-        ' the saved rows sold below the article's cost
-        Dim dttArt As New DataTable
-        For Each dtr As DataRow In dttEC.Rows
-            If CType(ocldBase, CLD__BASE).ValCodiceDb(NTSCStr(dtr("ec_codart")), strDittaCorrente, "ARTICO", "S", "", dttArt) AndAlso NTSCDec(dtr("ec_prezzo")) < NTSCDec(dttArt.Rows(0)("ar_costo")) Then
-                ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 0, "Riga |" & NTSCInt(dtr("ec_riga")) & "|: articolo |" & NTSCStr(dtr("ec_codart")) & "| venduto sotto costo")))
-            End If
+        ' the saved rows that the save's under-cost rule finds under cost, told as its warnings ("A"): nothing is asked or blocked
+        For Each drEC As DataRow In dttEC.Select("ec_flkit <> 'A' AND ec_flkit <> 'T' ")
+            TestSottoCostoSTD(NTSCStr(drEC("ec_codart")), NTSCInt(drEC("ec_fase")), NTSCDec(drEC("ec_quant")), NTSCDec(drEC("ec_prezzo")), NTSCDate(dttET.Rows(0)("et_datdoc")),
+                              NTSCInt(dttET.Rows(0)("et_valuta")), NTSCDec(drEC("ec_scont1")), NTSCDec(drEC("ec_scont2")), NTSCDec(drEC("ec_scont3")), NTSCDec(drEC("ec_scont4")),
+                              NTSCDec(drEC("ec_scont5")), NTSCDec(drEC("ec_scont6")), NTSCDec(dttET.Rows(0)("et_scont1")), NTSCDec(dttET.Rows(0)("et_scont2")), NTSCDec(dttET.Rows(0)("et_scopag")),
+                              NTSCStr(drEC("ec_flkit")), strTestSottoPWD, "A", strTestSottoCostoTipo, strTestSottoCostoZero, strTestSottoCostoQuando, False, dTestSottoCostoRicaricoMinimo,
+                              bTestSottoCostoOscuraCosto, NTSCInt(drEC("ec_riga")), NTSCInt(drEC("ec_codtpro")), NTSCStr(drEC("ec_flprznet")))
         Next
     End Sub
 

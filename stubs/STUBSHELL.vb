@@ -23,6 +23,11 @@ Public Module STUBSHELL
             strProgramma = strComando.Substring(0, nFine)
             strArgomenti = strComando.Substring(nFine).Trim
         End If
+        ' A bare program name is looked for first next to the program, in the application's folder where the build
+        ' copies the stand-ins: started as "dotnet host.dll", the running executable's folder is the dotnet program's
+        If IO.Path.GetFileName(strProgramma) = strProgramma AndAlso IO.File.Exists(IO.Path.Combine(AppContext.BaseDirectory, strProgramma)) Then
+            strProgramma = IO.Path.Combine(AppContext.BaseDirectory, strProgramma)
+        End If
         Using oProc As Process = Process.Start(New ProcessStartInfo(strProgramma, strArgomenti) With {.UseShellExecute = False})
             Return oProc.Id
         End Using

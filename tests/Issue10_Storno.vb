@@ -122,13 +122,11 @@ Public Class Issue10_Storno
     Public Sub SiAllaDomandaMostraIlLog()
         Dim strDirPrima As String = Environment.CurrentDirectory
         Dim strDir As String = IO.Directory.CreateTempSubdirectory("i10").FullName
-        Dim strStubs As String = AppContext.BaseDirectory
-        Do Until IO.File.Exists(IO.Path.Combine(strStubs, "stubs", "notepad.exe"))
-            strStubs = IO.Path.GetDirectoryName(strStubs.TrimEnd(IO.Path.DirectorySeparatorChar))
-        Loop
-        ' The viewer found in the working folder: the notepad stand-in, its output kept in a file
-        IO.File.WriteAllText(IO.Path.Combine(strDir, "notepad.exe"), $"#!/bin/sh{vbLf}'{IO.Path.Combine(strStubs, "stubs", "notepad.exe")}' ""$@"" > visto.tmp && mv visto.tmp visto.txt{vbLf}")
-        IO.File.SetUnixFileMode(IO.Path.Combine(strDir, "notepad.exe"), CType(&O755, IO.UnixFileMode))
+        ' The viewer found next to the program: the notepad stand-in the build put there, its output kept in a file of the working folder
+        Dim strViewer As String = IO.Path.Combine(AppContext.BaseDirectory, "notepad.exe")
+        IO.File.Move(strViewer, strViewer & ".orig")
+        IO.File.WriteAllText(strViewer, $"#!/bin/sh{vbLf}'{strViewer}.orig' ""$@"" > visto.tmp && mv visto.tmp visto.txt{vbLf}")
+        IO.File.SetUnixFileMode(strViewer, CType(&O755, IO.UnixFileMode))
         Dim strVisto As String = IO.Path.Combine(strDir, "visto.txt")
         Try
             Environment.CurrentDirectory = strDir
@@ -149,6 +147,7 @@ Public Class Issue10_Storno
         Finally
             Environment.CurrentDirectory = strDirPrima
             IO.Directory.Delete(strDir, True)
+            IO.File.Move(strViewer & ".orig", strViewer, True)
         End Try
     End Sub
 End Class

@@ -124,6 +124,17 @@ Public Class Issue4_SottoCosto
         Assert.False(Prova(oEnt, 5, "", 0, bOscura:=True))
         Assert.EndsWith("è sotto costo", Messaggi.Last)
     End Sub
+
+    <Fact>
+    Public Sub AllarmeDopoIlSalvataggioSulPrezzoNetto()
+        Dim oEnt As CLEORGSOR = Ordine("R", 1001, "ART2", 1, 5, "ART1", 1, 10)
+        oEnt.dttEC.Rows(0)("ec_scont1") = 50
+        oEnt.bGestAlert = True
+        Assert.True(oEnt.SalvaOrdine("N"), String.Join("; ", Messaggi))
+        ' row 2 (ART1 at 10, cost 6) is not under cost
+        Dim strAllarme As String = Assert.Single(Messaggi, Function(m) m.Contains("sotto costo"))
+        Assert.StartsWith("Riga 1: il prezzo netto 2.50 dell'articolo ART2 è sotto costo", strAllarme)
+    End Sub
 End Class
 
 Public Class Issue4_Fido
