@@ -161,7 +161,8 @@ Partial Public Class CLEORGSOR
 
 
         Catch ex As Exception
-            dttEC.Rows(dttEC.Rows.Count - 1).Delete()
+            ' The last row is this call's own only once bInImportRigheOff is set, just before it is added.
+            If bInImportRigheOff Then dttEC.Rows(dttEC.Rows.Count - 1).Delete()
             If GestErrorCallThrow() Then
                 Throw New NTSException(GestError(ex, Me, , oApp.InfoError))
             Else

@@ -77,6 +77,20 @@ INSERT INTO doclock VALUES ('PROVA', 'Q', {A}, ' ', 7102, 0, 'altro', now()) ON 
     End Sub
 
     <Fact>
+    Public Sub RigaOffertaInErroreLasciaLeRigheDellOrdine()
+        Dim oEnt As CLEORGSOR = NuovaEntity()
+        Dim dttMf As New DataTable
+        NuovoOrdine(oEnt, "R", 7001)
+        oEnt.oCldGsor.OpenRecordset("SELECT * FROM movord WHERE codditt = 'PROVA' AND mo_tipork = 'Q' AND mo_numord = 7103", dttMf)
+        dttMf.Rows(0)("mo_anno") = DBNull.Value
+        ' the duplicate-check filter fails before the row is added: the error is reported, the order's rows stay
+        Assert.False(oEnt.ScriviRigaOff(dttMf.Rows(0)))
+        AggiungiRiga(oEnt, "I7_B", 1, 1)
+        Assert.False(oEnt.ScriviRigaOff(dttMf.Rows(0)))
+        Assert.Equal(1, oEnt.dttEC.Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub FiltroOfferteDelContoNellaValuta()
         Dim oEnt As CLEORGSOR = NuovaEntity()
         Assert.Equal("7101,7102,7103", CStr(Db.Valore("SELECT string_agg(td_numord::text, ',' ORDER BY td_numord) FROM testord WHERE " & oEnt.GetWhereHlof(7001, 0) & " AND td_numord BETWEEN 7100 AND 7199")))
