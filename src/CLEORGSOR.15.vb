@@ -48,6 +48,7 @@ Partial Public Class CLEORGSOR
             ' After AcceptChanges every pending row becomes Unchanged, so DemoRipristina can no
             ' longer bring back the earlier values.
             dsDemoShared.Tables("DEMO").AcceptChanges()
+            bDemoHasChanges = False
             DemoSalva = True
         Catch ex As Exception
             If GestErrorCallThrow() = True Then

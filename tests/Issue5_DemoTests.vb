@@ -58,8 +58,10 @@ Public Class Issue5_DemoTests
         Assert.Equal(40D, CDec(dtt.Rows(1)("ec_quant")))
         Assert.False(oEnt.DemoRecordIsChanged)
 
+        dtt.Rows(1)("ec_colli") = 5D
         Assert.True(oEnt.DemoSalva(False))
         Assert.Equal(DataRowState.Unchanged, dtt.Rows(1).RowState)
+        Assert.False(oEnt.DemoRecordIsChanged)
         Assert.False(oEnt.DemoRipristina(5, ""))
     End Sub
 
