@@ -135,9 +135,9 @@ Partial Public Class CLEORGSOR
           ' controllo che il centro di lavoro appartenga al terzista che ha eseguito la lavorazione
           Call oCldGsor.ValCodiceDb(NTSCInt(rowAssris.Item("as_codcent")).ToString, strDittaCorrente, "TABCENT", "N", "", dttSide, "", "", "")
           If dttSide.Rows.Count > 0 Then
-            ' The work centre's subcontractor warehouse must match the commitment warehouse in the
-            ' header.
-            If NTSCInt(dttSide.Rows(0).Item("tb_magterz")) <> NTSCInt(dttET.Rows(0).Item("et_magimp")) Then
+            ' The work centre's warehouse must belong to the subcontractor (tb_conto) of the
+            ' commitment warehouse in the header; the warehouse itself is checked below, by option.
+            If NTSCInt(dsTabmaga.Tables("TABMAGA").Compute("MAX(tb_conto)", "tb_codmaga = " & NTSCInt(dttSide.Rows(0).Item("tb_magterz")))) <> NTSCInt(dsTabmaga.Tables("TABMAGA").Compute("MAX(tb_conto)", "tb_codmaga = " & NTSCInt(dttET.Rows(0).Item("et_magimp")))) Then
               ' This lookup only supplies the article code for the message.
               rowsExists = dttEC.Select("ec_riga = " & NTSCInt(rowAssris.Item("as_riga")))
               Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128527498272860000, "Per la fase |" & NTSCInt(rowAssris.Item("as_fase")).ToString & "| , delle attività associata alla riga |" & NTSCInt(rowAssris.Item("as_riga")).ToString & "| (articolo |" & NTSCStr(rowsExists(0).Item("ec_codart")) & "|) dell'ORDINE DI PRODUZIONE, il centro |" & NTSCInt(rowAssris.Item("as_codcent")).ToString & "| non appartiene al terzista che ha eseguito la lavorazione.")))

@@ -34,6 +34,11 @@ Public Class Issue6_ControlliTests
         Rifiutato(oEnt, "non appartiene al terzista")
         oEnt.dttASSRIS.Rows(0)("as_codcent") = 602
         Assert.True(oEnt.SalvaOrdine("U"), String.Join("; ", Messaggi))
+        ' another warehouse of the same subcontractor: refused only by the warehouse coherence option
+        oEnt.dttASSRIS.Rows(0)("as_codcent") = 604
+        Assert.True(oEnt.SalvaOrdine("U"), String.Join("; ", Messaggi))
+        oEnt.bTestCoerenzaCentriLavMagaz = True
+        Rifiutato(oEnt, "diverso dal 'magazzino impegni'")
     End Sub
 
     <Fact>

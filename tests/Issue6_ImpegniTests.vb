@@ -8,18 +8,18 @@ Public MustInherit Class Issue6_Base
     Protected Sub New(ByVal db As DbFixture)
         MyBase.New(db)
         ' bill I6_DB: 2 I6_COMP1 and 0.5 I6_COMP2 per unit; I6_DBT: 1 sized I6_TAGL; warehouse 601 own,
-        ' 602 and 603 subcontractors', each centre in the warehouse of its number
+        ' 602 and 604 of subcontractor 2001, 603 of 2002, each centre in the warehouse of its number
         Db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_coddb, ar_codtagl) VALUES ('PROVA', 'I6_PADRE', 'Padre', 'PZ', 'I6_DB', 0)," &
                   " ('PROVA', 'I6_PADRET', 'Padre T', 'PZ', 'I6_DBT', 0), ('PROVA', 'I6_COMP1', 'C1', 'PZ', '', 0), ('PROVA', 'I6_COMP2', 'C2', 'KG', '', 0)," &
                   " ('PROVA', 'I6_TAGL', 'CT', 'PZ', '', 1) ON CONFLICT DO NOTHING;" &
                   "INSERT INTO diba VALUES ('PROVA', 'I6_DB', 'I6_COMP1', 2), ('PROVA', 'I6_DB', 'I6_COMP2', 0.5), ('PROVA', 'I6_DBT', 'I6_TAGL', 1) ON CONFLICT DO NOTHING;" &
-                  "INSERT INTO tabmaga (codditt, tb_codmaga, tb_flclavo) VALUES ('PROVA', 601, ' '), ('PROVA', 602, 'T'), ('PROVA', 603, 'T');" &
-                  "INSERT INTO tabcent (codditt, tb_codcent, tb_magterz) VALUES ('PROVA', 601, 601), ('PROVA', 602, 602), ('PROVA', 603, 603) ON CONFLICT DO NOTHING")
+                  "INSERT INTO tabmaga (codditt, tb_codmaga, tb_flclavo, tb_conto) VALUES ('PROVA', 601, ' ', 0), ('PROVA', 602, 'T', 2001), ('PROVA', 603, 'T', 2002), ('PROVA', 604, 'T', 2001);" &
+                  "INSERT INTO tabcent (codditt, tb_codcent, tb_magterz) VALUES ('PROVA', 601, 601), ('PROVA', 602, 602), ('PROVA', 603, 603), ('PROVA', 604, 604) ON CONFLICT DO NOTHING")
     End Sub
 
     ''' <summary> The warehouses go, so that other tests see the sample's only </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Db.Esegui("DELETE FROM tabmaga WHERE codditt = 'PROVA' AND tb_codmaga BETWEEN 601 AND 603")
+        Db.Esegui("DELETE FROM tabmaga WHERE codditt = 'PROVA' AND tb_codmaga BETWEEN 601 AND 604")
     End Sub
 
     ''' <summary> A new H order on warehouse nMagimp, one row of strCodart per quantity, each with its commitments from the bill </summary>
