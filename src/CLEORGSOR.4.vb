@@ -429,12 +429,12 @@ Partial Public Class CLEORGSOR
             ' shows "abc". A "display_info" prefix is removed and the rest is shown as an info
             ' message.
             If strMsgAvviso <> "" Then
-                If strMsgAvviso.Substring(0, 3) = "*N*" Then
+                If strMsgAvviso.StartsWith("*N*") Then
                     strMsgAvviso = strMsgAvviso.Substring(3)
                     Call CambiaNumdoc(dsShared, NTSCInt(dttET.Rows(0).Item("et_numdoc")))
                     ThrowRemoteEvent(New NTSEventArgs("", strMsgAvviso))
                 Else
-                    If strMsgAvviso.Substring(0, 12) = "display_info" Then
+                    If strMsgAvviso.StartsWith("display_info") Then
                         strMsgAvviso = strMsgAvviso.Substring(12)
                         ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", strMsgAvviso))
                     Else
