@@ -186,11 +186,11 @@ Partial Public Class CLEORGSOR
           strMsgConfDett = ""
 
           'Gestione predefiniti in testata
-          If CLN__STD.NTSCInt(drwOff("td_scont1")) <> CLN__STD.NTSCInt(dttET.Rows(0)("et_scont1")) Then
-            strMsgConfDett = strMsgConfDett & oApp.Tr(Me, 128763308649548000, "- Sconto 1 di testata |" & CLN__STD.NTSCInt(drwOff("td_scont1")).ToString(oApp.FormatSconti) & "%|" & vbNewLine)
+          If CLN__STD.NTSCDec(drwOff("td_scont1")) <> CLN__STD.NTSCDec(dttET.Rows(0)("et_scont1")) Then
+            strMsgConfDett = strMsgConfDett & oApp.Tr(Me, 128763308649548000, "- Sconto 1 di testata |" & CLN__STD.NTSCDec(drwOff("td_scont1")).ToString(oApp.FormatSconti) & "%|" & vbNewLine)
           End If
-          If CLN__STD.NTSCInt(drwOff("td_scont2")) <> CLN__STD.NTSCInt(dttET.Rows(0)("et_scont2")) Then
-            strMsgConfDett = strMsgConfDett & oApp.Tr(Me, 128763308705708000, "- Sconto 2 di testata |" & CLN__STD.NTSCInt(drwOff("td_scont2")).ToString(oApp.FormatSconti) & "%|" & vbNewLine)
+          If CLN__STD.NTSCDec(drwOff("td_scont2")) <> CLN__STD.NTSCDec(dttET.Rows(0)("et_scont2")) Then
+            strMsgConfDett = strMsgConfDett & oApp.Tr(Me, 128763308705708000, "- Sconto 2 di testata |" & CLN__STD.NTSCDec(drwOff("td_scont2")).ToString(oApp.FormatSconti) & "%|" & vbNewLine)
           End If
           If CLN__STD.NTSCInt(drwOff("td_codpaga")) <> CLN__STD.NTSCInt(dttET.Rows(0)("et_codpaga")) Then
             ' An empty payment code in the order is filled silently. A conflict is reported only
@@ -206,8 +206,8 @@ Partial Public Class CLEORGSOR
           If CLN__STD.NTSCInt(drwOff("td_tipobf")) <> CLN__STD.NTSCInt(dttET.Rows(0)("et_tipobf")) Then
             strMsgConfDett = strMsgConfDett & oApp.Tr(Me, 128763308821772000, "- Codice tipo Bolla/Fattura |" & CLN__STD.NTSCInt(drwOff("td_tipobf")).ToString & "|" & vbNewLine)
           End If
-          If CLN__STD.NTSCInt(drwOff("td_scopag")) <> CLN__STD.NTSCInt(dttET.Rows(0)("et_scopag")) Then
-            strMsgConfDett = strMsgConfDett & oApp.Tr(Me, 128763308880272000, "- Sconto pagamento |" & CLN__STD.NTSCInt(drwOff("td_scopag")).ToString & "|" & vbNewLine)
+          If CLN__STD.NTSCDec(drwOff("td_scopag")) <> CLN__STD.NTSCDec(dttET.Rows(0)("et_scopag")) Then
+            strMsgConfDett = strMsgConfDett & oApp.Tr(Me, 128763308880272000, "- Sconto pagamento |" & CLN__STD.NTSCDec(drwOff("td_scopag")).ToString(oApp.FormatSconti) & "|" & vbNewLine)
           End If
           If CLN__STD.NTSCInt(drwOff("td_codagen")) <> CLN__STD.NTSCInt(dttET.Rows(0)("et_codagen")) Then
             strMsgConfDett = strMsgConfDett & oApp.Tr(Me, 128581682617187500, "- Codice agente |" & CLN__STD.NTSCInt(drwOff("td_codagen")).ToString & "|" & vbNewLine)

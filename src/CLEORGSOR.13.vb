@@ -223,11 +223,11 @@ Partial Public Class CLEORGSOR
                                 strMsg = oApp.Tr(Me, 128582694885468750, "Attenzione! I seguenti campi dell'|" & strTipoImport & "| serie '|" & dr1.Item("td_serie").ToString() & "|' numero |" & dr1("td_numord").ToString() & "|, differiscono dal documento corrente:" & ControlChars.NewLine & ControlChars.NewLine)
                                 strMsg1 = ""
 
-                                If NTSCInt(dr1.Item("td_scont1")) <> NTSCInt(dttET.Rows(0).Item("et_scont1")) Then _
-                                    strMsg1 &= oApp.Tr(Me, 128581679715156250, "- Sconto 1 di testata |" & NTSCInt(dr1("td_scont1")).ToString(oApp.FormatSconti) & "%|" & ControlChars.NewLine)
+                                If NTSCDec(dr1.Item("td_scont1")) <> NTSCDec(dttET.Rows(0).Item("et_scont1")) Then _
+                                    strMsg1 &= oApp.Tr(Me, 128581679715156250, "- Sconto 1 di testata |" & NTSCDec(dr1("td_scont1")).ToString(oApp.FormatSconti) & "%|" & ControlChars.NewLine)
 
-                                If NTSCInt(dr1.Item("td_scont2")) <> NTSCInt(dttET.Rows(0).Item("et_scont2")) Then _
-                                    strMsg1 &= oApp.Tr(Me, 128581679729687500, "- Sconto 2 di testata |" & NTSCInt(dr1("td_scont2")).ToString(oApp.FormatSconti) & "%|" & ControlChars.NewLine)
+                                If NTSCDec(dr1.Item("td_scont2")) <> NTSCDec(dttET.Rows(0).Item("et_scont2")) Then _
+                                    strMsg1 &= oApp.Tr(Me, 128581679729687500, "- Sconto 2 di testata |" & NTSCDec(dr1("td_scont2")).ToString(oApp.FormatSconti) & "%|" & ControlChars.NewLine)
 
                                 ' If the document has no payment code, the order's code is taken
                                 ' without asking. If the order has no payment code, it is ignored.
@@ -244,8 +244,8 @@ Partial Public Class CLEORGSOR
                                 If NTSCInt(dr1.Item("td_tipobf")) <> NTSCInt(dttET.Rows(0).Item("et_tipobf")) Then _
                                     strMsg1 &= oApp.Tr(Me, 128581681603750000, "- Codice tipo Bolla/Fattura |" & NTSCInt(dr1("td_tipobf")).ToString() & "|" & ControlChars.NewLine)
 
-                                If NTSCInt(dr1.Item("td_scopag")) <> NTSCInt(dttET.Rows(0).Item("et_scopag")) Then _
-                                    strMsg1 &= oApp.Tr(Me, 128581682388593750, "- Sconto pagamento |" & NTSCInt(dr1("td_scopag")).ToString() & "|" & ControlChars.NewLine)
+                                If NTSCDec(dr1.Item("td_scopag")) <> NTSCDec(dttET.Rows(0).Item("et_scopag")) Then _
+                                    strMsg1 &= oApp.Tr(Me, 128581682388593750, "- Sconto pagamento |" & NTSCDec(dr1("td_scopag")).ToString(oApp.FormatSconti) & "|" & ControlChars.NewLine)
 
                                 If NTSCInt(dr1.Item("td_codagen")) <> NTSCInt(dttET.Rows(0).Item("et_codagen")) Then _
                                     strMsg1 &= oApp.Tr(Me, 128763308937212000, "- Codice agente |" & NTSCInt(dr1("td_codagen")).ToString() & "|" & ControlChars.NewLine)
