@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary> The demo grid of CLEORGSOR.15.vb, joined as a caller joins it, and the cast dataset </summary>
+''' <summary> The demo grid of CLEORGSOR.DemoZoomScadenze.vb, joined as a caller joins it, and the cast dataset </summary>
 Public Class Issue5_DemoTests
     Inherits EntityTest
 
