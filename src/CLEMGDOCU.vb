@@ -1023,7 +1023,7 @@ Public Class CLEMGDOCU
         End Try
     End Sub
 
-    ''' <summary> The article of the row: its description, its unit and what the files read from it; a sized article gets its size row </summary>
+    ''' <summary> The article of the row: its description, its unit and what the order's checks read from it; a sized article gets its size row </summary>
     Public Overridable Function AfterColUpdate_CORPO_ec_codart(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
         GetMemDttArti(NTSCStr(e.ProposedValue))
         If dttArti.Rows.Count = 0 Then Return False

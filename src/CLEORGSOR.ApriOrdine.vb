@@ -42,7 +42,7 @@ Partial Public Class CLEORGSOR
 
     ''' <summary>
     ''' Opens the stored order, or with bNuovo a new empty one (number 0 = the next of the register): the
-    ''' first commit's defaults are set on its tables, which become dsShared. A missing order leaves TESTA empty.
+    ''' default values are set on its tables, which become dsShared. A missing order leaves TESTA empty.
     ''' </summary>
     Public Overridable Function ApriOrdine(ByVal strDitta As String, ByVal bNuovo As Boolean, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByRef ds As DataSet) As Boolean
         Dim strLockInfo As String = ""

@@ -1,6 +1,6 @@
 -- SytaVan schema for PostgreSQL 15.
 -- Plain DDL: lower-case unquoted names, primary keys only (no foreign keys, other indexes, triggers
--- or functions). Run on an empty schema. Column inventory: shared/COLUMNS.md.
+-- or functions). Run on an empty schema.
 -- Types: codes/numbers integer; quantities, prices, values, discounts numeric(18,6); flags char(1);
 -- text varchar; dates timestamp (never date), nullable with no default.
 
@@ -659,7 +659,7 @@ create table avlavp (
     primary key (codditt, lce_tipork, lce_anno, lce_serie, lce_numord, lce_progr)
 );
 
--- issue 3
+-- when and by whom the order was created
 alter table testord add column td_datcrea timestamp;
 alter table testord add column td_opcrea varchar(60) default '';
 
@@ -683,7 +683,6 @@ create table rdacoll (
     primary key (codditt, rc_tipork, rc_anno, rc_serie, rc_numord, rc_numrda)
 );
 
--- issue 10
 -- project-management movements on orders (an order that has some can't be recomputed)
 create table movpm (
     codditt varchar(12) not null,
@@ -722,7 +721,6 @@ create table motrans (
     primary key (codditt, mt_ii, mt_tipork, mt_anno, mt_serie, mt_numord, mt_riga)
 );
 
--- issue 4
 -- costs of an article for the under-cost test: ar_costo standard, ar_ultcos last, ar_cosmed average
 alter table artico add column ar_ultcos numeric(18,6) default 0;
 alter table artico add column ar_cosmed numeric(18,6) default 0;
@@ -737,7 +735,6 @@ create table scaden (
     primary key (codditt, sc_progr)
 );
 
--- issue 5
 -- customer contracts and promotions (the header's et_codtes..et_codtes6); a promotion also has a time
 -- band, cc_oraini..cc_orafin (their time of day)
 create table contrcli (
@@ -752,7 +749,6 @@ create table contrcli (
     primary key (codditt, cc_codice)
 );
 
--- issue 9
 -- CA fiscal years; tb_flca2 'S': the year is kept in CA2 (dual analytic accounting)
 create table tabesca (
     codditt varchar(12) not null,
@@ -779,7 +775,6 @@ alter table pecx add column if not exists tb_covespeimb integer default 0;
 -- the header's division, CA dimension of the footer expenses
 alter table testord add column if not exists td_coddivi integer default 0;
 
--- issue 6
 -- bill of materials: the components of bill db_coddb (artico.ar_coddb), db_quant of each per unit made.
 -- tabmaga.tb_flclavo tells whose the warehouse is: ' ' own, 'C' customers' goods worked in house,
 -- 'T' a subcontractor's; tabcent.tb_magterz is the warehouse of the work centre.
@@ -791,7 +786,6 @@ create table diba (
     primary key (codditt, db_coddb, db_codcomp)
 );
 
--- issue 7
 -- calls (a quote's td_codchia)
 create table nnchiam (
     codditt varchar(12) not null,
@@ -805,7 +799,6 @@ create table nnchiam (
 -- released value of a source line (mo_quaeva/mo_coleva hold its released quantity and packages)
 alter table movord add column mo_valeva numeric(18,6) default 0;
 
--- issue 8
 -- price lists (et_listino) and the price of each article in them
 create table tablist (
     codditt varchar(12) not null,
