@@ -1,6 +1,6 @@
 Imports Xunit
 
-Public Class Issue3_OrdineTests
+Public Class OrdineTests
     Inherits EntityTest
 
     Public Sub New(ByVal db As DbFixture)

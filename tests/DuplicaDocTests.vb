@@ -1,17 +1,17 @@
 Imports Xunit
 
-Public Class Issue8_DuplicaDocTests
+Public Class DuplicaDocTests
     Inherits EntityTest
 
     Public Sub New(ByVal db As DbFixture)
         MyBase.New(db)
-        db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_clascon, ar_geslotti) VALUES ('PROVA', 'I8_A', 'A listino', 'PZ', 81, ' ')," &
-                  " ('PROVA', 'I8_L', 'A lotti', 'PZ', 0, 'S') ON CONFLICT DO NOTHING;" &
+        db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_clascon, ar_geslotti) VALUES ('PROVA', 'DUP_A', 'A listino', 'PZ', 81, ' ')," &
+                  " ('PROVA', 'DUP_L', 'A lotti', 'PZ', 0, 'S') ON CONFLICT DO NOTHING;" &
                   "INSERT INTO tablist VALUES ('PROVA', 8001, 'Listino 8') ON CONFLICT DO NOTHING;" &
-                  "INSERT INTO listini VALUES ('PROVA', 8001, 'I8_A', 12.5) ON CONFLICT DO NOTHING;" &
+                  "INSERT INTO listini VALUES ('PROVA', 8001, 'DUP_A', 12.5) ON CONFLICT DO NOTHING;" &
                   "INSERT INTO sconti (codditt, sc_clscan, sc_clascon, sc_scont1) VALUES ('PROVA', 0, 81, 10) ON CONFLICT DO NOTHING;" &
                   "INSERT INTO tabciva VALUES ('PROVA', 8, 'Esente art. 8') ON CONFLICT DO NOTHING;" &
-                  "INSERT INTO codarfo VALUES ('PROVA', 'I8_A', 2001, 'F-8A') ON CONFLICT DO NOTHING")
+                  "INSERT INTO codarfo VALUES ('PROVA', 'DUP_A', 2001, 'F-8A') ON CONFLICT DO NOTHING")
     End Sub
 
     ''' <summary> Saves a new order of the type for the account with the rows (article, quantity, price): its number </summary>
@@ -109,7 +109,7 @@ Public Class Issue8_DuplicaDocTests
     Public Sub TestataPortaControparteEsenzioneListinoSulleRighe()
         Dim oEnt As CLEORGSOR = NuovaEntity()
         NuovoOrdine(oEnt, "R", 1001)
-        Dim dtr As DataRow = AggiungiRiga(oEnt, "I8_A", 4, 100)
+        Dim dtr As DataRow = AggiungiRiga(oEnt, "DUP_A", 4, 100)
         With oEnt.dttET.Rows(0)
             .Item("et_listino") = 8001
             Assert.Equal(12.5D, CDec(dtr("ec_prezzo")))
@@ -129,7 +129,7 @@ Public Class Issue8_DuplicaDocTests
 
     <Fact>
     Public Sub RaOConAltroFornitoreRiprezzaEAzzeraProvvigioni()
-        Dim lNum As Integer = Salvato("R", 1001, "I8_A", 4, 100, "I8_L", 1, 3)
+        Dim lNum As Integer = Salvato("R", 1001, "DUP_A", 4, 100, "DUP_L", 1, 3)
         Db.Esegui("UPDATE movord SET mo_provv = 5, mo_lotto = 7 WHERE mo_tipork = 'R' AND mo_numord = " & lNum & ";" &
                   "UPDATE testord SET td_listino = 8001, td_controp = 2, td_note = 'nota' WHERE td_tipork = 'R' AND td_numord = " & lNum & ";" &
                   "INSERT INTO testord (codditt, td_tipork, td_anno, td_serie, td_numord, td_conto) VALUES ('PROVA', 'O', " & Today.Year & ", ' ', " & Libero("O") & ", 2001)")
@@ -187,16 +187,16 @@ Public Class Issue8_DuplicaDocTests
 
     <Fact>
     Public Sub RaHEsplodeLaDistintaNegliImpegni()
-        Db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_coddb) VALUES ('PROVA', 'I8_P', 'Prodotto', 'PZ', 'I8_P') ON CONFLICT DO NOTHING;" &
-                  "INSERT INTO diba VALUES ('PROVA', 'I8_P', 'ART2', 3) ON CONFLICT DO NOTHING")
-        Dim lNum As Integer = Salvato("R", 1001, "I8_P", 2, 50, "ART1", 1, 10)
+        Db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_coddb) VALUES ('PROVA', 'DUP_P', 'Prodotto', 'PZ', 'DUP_P') ON CONFLICT DO NOTHING;" &
+                  "INSERT INTO diba VALUES ('PROVA', 'DUP_P', 'ART2', 3) ON CONFLICT DO NOTHING")
+        Dim lNum As Integer = Salvato("R", 1001, "DUP_P", 2, 50, "ART1", 1, 10)
         Db.Esegui("UPDATE movord SET mo_flevapre = 'S' WHERE mo_tipork = 'R' AND mo_numord = " & lNum & " AND mo_riga = 2;" &
                   "UPDATE testord SET td_magimp = 1 WHERE td_tipork = 'R' AND td_numord = " & lNum)
         Dim oEnt As CLEORGSOR = Riapri("R", lNum)
         oEnt.bDuplicaR2HSoloNonPrenot = True
         Assert.True(oEnt.DuplicaDoc("H", Today.Year, " ", Libero("H"), 0, 1), String.Join("; ", Messaggi))
         ' the reserved row is left out; the product's component, 2 x 3, is committed for its row
-        Assert.Equal("I8_P", CStr(oEnt.dttEC.Rows.Cast(Of DataRow).Single()("ec_codart")))
+        Assert.Equal("DUP_P", CStr(oEnt.dttEC.Rows.Cast(Of DataRow).Single()("ec_codart")))
         With oEnt.dttECIMP.Rows.Cast(Of DataRow).Single()
             Assert.Equal("ART2", CStr(.Item("ec_codart")))
             Assert.Equal(6D, CDec(.Item("ec_quant")))

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary> Importing rows of open orders (V) into an order, and the quantities the order releases from them </summary>
-Public Class Issue7_OrdiniApertiTests
+Public Class OrdiniApertiTests
     Inherits EntityTest
 
     Private ReadOnly A As Integer = Today.Year
@@ -9,8 +9,8 @@ Public Class Issue7_OrdiniApertiTests
     Public Sub New(ByVal db As DbFixture)
         MyBase.New(db)
         Db.Esegui($"INSERT INTO anagra (codditt, an_conto, an_descr1, an_tipo) VALUES ('PROVA', 7001, 'Cliente 7', 'C') ON CONFLICT DO NOTHING;
-INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_unmis2, ar_conver) VALUES ('PROVA', 'I7_A', 'A', 'PZ', 'CF', 10), ('PROVA', 'I7_B', 'B', 'KG', '', 0) ON CONFLICT DO NOTHING;
-INSERT INTO artico (codditt, ar_codart, ar_codtagl) VALUES ('PROVA', 'I7_T', 1) ON CONFLICT DO NOTHING;
+INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_unmis2, ar_conver) VALUES ('PROVA', 'IMP_A', 'A', 'PZ', 'CF', 10), ('PROVA', 'IMP_B', 'B', 'KG', '', 0) ON CONFLICT DO NOTHING;
+INSERT INTO artico (codditt, ar_codart, ar_codtagl) VALUES ('PROVA', 'IMP_T', 1) ON CONFLICT DO NOTHING;
 INSERT INTO testord (codditt, td_tipork, td_anno, td_serie, td_numord, td_conto, td_valuta, td_datord, td_tipobf, td_magaz) VALUES
  ('PROVA', 'V', {A}, ' ', 7207, 7001, 1, NULL, 1, 1), ('PROVA', 'R', {A}, ' ', 7302, 7001, 0, now(), 1, 1) ON CONFLICT DO NOTHING;
 INSERT INTO movordtc (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_quant01, mo_quaeva01, mo_qtadis01) VALUES
@@ -23,17 +23,17 @@ INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, m
  FROM testord WHERE codditt = 'PROVA' AND td_numord BETWEEN 7203 AND 7206 ON CONFLICT DO NOTHING;
 INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_codart, mo_unmis, mo_quant, mo_colli, mo_quaeva, mo_coleva, mo_prezzo, mo_scont1,
  mo_valore, mo_valeva, mo_flevas, mo_oatipo, mo_oaanno, mo_oaserie, mo_oanum, mo_oariga, mo_oasalcon, mo_oaqtadis, mo_oavaldis) VALUES
- ('PROVA', 'V', {A}, ' ', 7201, 1, 'I7_B', 'KG', 8, 8, 0, 0, 10, 10, 72, 0, 'C', '', 0, '', 0, 0, 'C', 0, 0),
- ('PROVA', 'V', {A}, ' ', 7201, 2, 'I7_A', 'PZ', 30, 3, 10, 1, 2, 0, 60, 20, 'C', '', 0, '', 0, 0, 'C', 0, 0),
- ('PROVA', 'V', {A}, ' ', 7201, 3, 'I7_B', 'CF', 5, 5, 0, 0, 1, 0, 5, 0, 'C', '', 0, '', 0, 0, 'C', 0, 0),
- ('PROVA', 'V', {A}, ' ', 7202, 1, 'I7_A', 'PZ', 20, 0, 12, 0, 10, 0, 200, 120, 'S', '', 0, '', 0, 0, 'C', 0, 0),
- ('PROVA', 'V', {A}, ' ', 7202, 2, 'I7_A', 'PZ', 5, 0, 0, 0, 10, 0, 50, 0, 'C', '', 0, '', 0, 0, 'C', 0, 0),
- ('PROVA', 'R', {A}, ' ', 7301, 1, 'I7_A', 'PZ', 7, 0, 0, 0, 10, 0, 70, 0, 'C', 'V', {A}, ' ', 7202, 1, 'C', 7, 70),
- ('PROVA', 'R', {A}, ' ', 7301, 2, 'I7_A', 'PZ', 4, 0, 0, 0, 10, 0, 40, 0, 'C', 'V', {A}, ' ', 7202, 1, 'S', 5, 50),
- ('PROVA', 'R', {A}, ' ', 7301, 3, 'I7_A', 'PZ', 2, 0, 0, 0, 10, 0, 20, 0, 'C', 'V', {A}, ' ', 7202, 2, 'S', 2, 20),
- ('PROVA', 'V', {A}, ' ', 7207, 1, 'I7_T', 'PZ', 10, 0, 6, 0, 1, 0, 10, 0, 'C', '', 0, '', 0, 0, 'C', 0, 0),
- ('PROVA', 'R', {A}, ' ', 7302, 1, 'I7_T', 'PZ', 3, 0, 0, 0, 1, 0, 3, 0, 'C', 'V', {A}, ' ', 7207, 1, 'C', 3, 3),
- ('PROVA', 'R', {A}, ' ', 7302, 2, 'I7_T', 'PZ', 5, 0, 0, 0, 1, 0, 5, 0, 'C', 'V', {A}, ' ', 7207, 1, 'S', 1, 1) ON CONFLICT DO NOTHING")
+ ('PROVA', 'V', {A}, ' ', 7201, 1, 'IMP_B', 'KG', 8, 8, 0, 0, 10, 10, 72, 0, 'C', '', 0, '', 0, 0, 'C', 0, 0),
+ ('PROVA', 'V', {A}, ' ', 7201, 2, 'IMP_A', 'PZ', 30, 3, 10, 1, 2, 0, 60, 20, 'C', '', 0, '', 0, 0, 'C', 0, 0),
+ ('PROVA', 'V', {A}, ' ', 7201, 3, 'IMP_B', 'CF', 5, 5, 0, 0, 1, 0, 5, 0, 'C', '', 0, '', 0, 0, 'C', 0, 0),
+ ('PROVA', 'V', {A}, ' ', 7202, 1, 'IMP_A', 'PZ', 20, 0, 12, 0, 10, 0, 200, 120, 'S', '', 0, '', 0, 0, 'C', 0, 0),
+ ('PROVA', 'V', {A}, ' ', 7202, 2, 'IMP_A', 'PZ', 5, 0, 0, 0, 10, 0, 50, 0, 'C', '', 0, '', 0, 0, 'C', 0, 0),
+ ('PROVA', 'R', {A}, ' ', 7301, 1, 'IMP_A', 'PZ', 7, 0, 0, 0, 10, 0, 70, 0, 'C', 'V', {A}, ' ', 7202, 1, 'C', 7, 70),
+ ('PROVA', 'R', {A}, ' ', 7301, 2, 'IMP_A', 'PZ', 4, 0, 0, 0, 10, 0, 40, 0, 'C', 'V', {A}, ' ', 7202, 1, 'S', 5, 50),
+ ('PROVA', 'R', {A}, ' ', 7301, 3, 'IMP_A', 'PZ', 2, 0, 0, 0, 10, 0, 20, 0, 'C', 'V', {A}, ' ', 7202, 2, 'S', 2, 20),
+ ('PROVA', 'V', {A}, ' ', 7207, 1, 'IMP_T', 'PZ', 10, 0, 6, 0, 1, 0, 10, 0, 'C', '', 0, '', 0, 0, 'C', 0, 0),
+ ('PROVA', 'R', {A}, ' ', 7302, 1, 'IMP_T', 'PZ', 3, 0, 0, 0, 1, 0, 3, 0, 'C', 'V', {A}, ' ', 7207, 1, 'C', 3, 3),
+ ('PROVA', 'R', {A}, ' ', 7302, 2, 'IMP_T', 'PZ', 5, 0, 0, 0, 1, 0, 5, 0, 'C', 'V', {A}, ' ', 7207, 1, 'S', 1, 1) ON CONFLICT DO NOTHING")
     End Sub
 
     Private Sub OrdinaModo(ByVal nModo As Integer)
@@ -50,11 +50,11 @@ INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, m
         oEnt.oCldGsor.OpenRecordset("SELECT movord.*, CASE mo_riga WHEN 1 THEN 8 WHEN 2 THEN 10 ELSE 2 END AS xx_quadaeva, 'C'::varchar AS xx_flevasdaeva FROM movord WHERE " &
                                     oEnt.GetWhereHlmoOfa(False) & " AND mo_numord = 7201", dttRighe)
         Assert.True(oEnt.ImportaOrdini(dttRighe))
-        Assert.Contains(Messaggi, Function(m) m.Contains("CF non prevista per l'articolo I7_B"))
+        Assert.Contains(Messaggi, Function(m) m.Contains("CF non prevista per l'articolo IMP_B"))
         Assert.Equal(2, oEnt.dttEC.Rows.Count)
         ' by article code; the part taken converted to packages (10 PZ = 1 CF); values less the header's 5%
         With oEnt.dttEC.Rows(0)
-            Assert.Equal("I7_A", CStr(.Item("ec_codart")))
+            Assert.Equal("IMP_A", CStr(.Item("ec_codart")))
             Assert.Equal(1D, CDec(.Item("ec_colli")))
             Assert.Equal("C", CStr(.Item("ec_oasalcon")))
             Assert.Equal(19D, CDec(.Item("ec_valore")))
@@ -84,7 +84,7 @@ INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, m
     <Fact>
     Public Sub ClassePersonalizzataSostituisceLImport()
         Dim oEnt As CLEORGSOR = NuovaEntity()
-        Dim oCustom As New Issue7_ImportaPersonalizzato
+        Dim oCustom As New ImportaPersonalizzato
         OrdinaModo(2)
         NuovoOrdine(oEnt, "R", 7001)
         oEnt.CustomClass = oCustom
@@ -136,7 +136,7 @@ INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, m
 End Class
 
 ''' <summary> A custom class that handles the import of open-order rows itself </summary>
-Public Class Issue7_ImportaPersonalizzato
+Public Class ImportaPersonalizzato
     Public strOrdine As String = ""
 
     Public Function ImportaOrdini(ByRef dttRighe As DataTable, ByVal strSort As String) As Boolean

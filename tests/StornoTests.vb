@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary> OrdStornaImportExport: the recompute of an order from the orders imported from it, with its log </summary>
-Public Class Issue10_Storno
+Public Class StornoTests
     Inherits EntityTest
 
     Public Sub New(ByVal db As DbFixture)

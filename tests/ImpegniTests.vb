@@ -1,18 +1,18 @@
 Imports Xunit
 
-''' <summary> Production orders (H) of issue 6: master data and a saved H order opened again </summary>
-Public MustInherit Class Issue6_Base
+''' <summary> Production orders (H): master data and a saved H order opened again </summary>
+Public MustInherit Class ProduzioneBase
     Inherits EntityTest
     Implements IDisposable
 
     Protected Sub New(ByVal db As DbFixture)
         MyBase.New(db)
-        ' bill I6_DB: 2 I6_COMP1 and 0.5 I6_COMP2 per unit; I6_DBT: 1 sized I6_TAGL; warehouse 601 own,
+        ' bill PROD_DB: 2 PROD_COMP1 and 0.5 PROD_COMP2 per unit; PROD_DBT: 1 sized PROD_TAGL; warehouse 601 own,
         ' 602 and 604 of subcontractor 2001, 603 of 2002, each centre in the warehouse of its number
-        Db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_coddb, ar_codtagl) VALUES ('PROVA', 'I6_PADRE', 'Padre', 'PZ', 'I6_DB', 0)," &
-                  " ('PROVA', 'I6_PADRET', 'Padre T', 'PZ', 'I6_DBT', 0), ('PROVA', 'I6_COMP1', 'C1', 'PZ', '', 0), ('PROVA', 'I6_COMP2', 'C2', 'KG', '', 0)," &
-                  " ('PROVA', 'I6_TAGL', 'CT', 'PZ', '', 1) ON CONFLICT DO NOTHING;" &
-                  "INSERT INTO diba VALUES ('PROVA', 'I6_DB', 'I6_COMP1', 2), ('PROVA', 'I6_DB', 'I6_COMP2', 0.5), ('PROVA', 'I6_DBT', 'I6_TAGL', 1) ON CONFLICT DO NOTHING;" &
+        Db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_coddb, ar_codtagl) VALUES ('PROVA', 'PROD_PADRE', 'Padre', 'PZ', 'PROD_DB', 0)," &
+                  " ('PROVA', 'PROD_PADRET', 'Padre T', 'PZ', 'PROD_DBT', 0), ('PROVA', 'PROD_COMP1', 'C1', 'PZ', '', 0), ('PROVA', 'PROD_COMP2', 'C2', 'KG', '', 0)," &
+                  " ('PROVA', 'PROD_TAGL', 'CT', 'PZ', '', 1) ON CONFLICT DO NOTHING;" &
+                  "INSERT INTO diba VALUES ('PROVA', 'PROD_DB', 'PROD_COMP1', 2), ('PROVA', 'PROD_DB', 'PROD_COMP2', 0.5), ('PROVA', 'PROD_DBT', 'PROD_TAGL', 1) ON CONFLICT DO NOTHING;" &
                   "INSERT INTO tabmaga (codditt, tb_codmaga, tb_flclavo, tb_conto) VALUES ('PROVA', 601, ' ', 0), ('PROVA', 602, 'T', 2001), ('PROVA', 603, 'T', 2002), ('PROVA', 604, 'T', 2001);" &
                   "INSERT INTO tabcent (codditt, tb_codcent, tb_magterz) VALUES ('PROVA', 601, 601), ('PROVA', 602, 602), ('PROVA', 603, 603), ('PROVA', 604, 604) ON CONFLICT DO NOTHING")
     End Sub
@@ -63,8 +63,8 @@ Public MustInherit Class Issue6_Base
     End Function
 End Class
 
-Public Class Issue6_ImpegniTests
-    Inherits Issue6_Base
+Public Class ImpegniTests
+    Inherits ProduzioneBase
 
     Public Sub New(ByVal db As DbFixture)
         MyBase.New(db)
@@ -72,10 +72,10 @@ Public Class Issue6_ImpegniTests
 
     <Fact>
     Public Sub SalvaERiapreConGliImpegni()
-        Dim oEnt As CLEORGSOR = HAperto(601, "I6_PADRE", 10, 4)
+        Dim oEnt As CLEORGSOR = HAperto(601, "PROD_PADRE", 10, 4)
         Assert.Equal({20D, 5D}, Impegni(oEnt, 1).Select(Function(r) CDec(r("ec_quant"))))
         ' written again for row 1: the commitments it wrote before are replaced
-        oEnt.ScriviRigheDaDiba(oEnt.dttEC.Rows(0), "I6_PADRE", 0, 3, 1001, 7, "S", 5, Today, "F", 1, " ", "PZ", " ", 0, False)
+        oEnt.ScriviRigheDaDiba(oEnt.dttEC.Rows(0), "PROD_PADRE", 0, 3, 1001, 7, "S", 5, Today, "F", 1, " ", "PZ", " ", 0, False)
         ' the stamp of the Y document taken at the open lets the save through
         Assert.True(oEnt.SalvaOrdine("U"), String.Join("; ", Messaggi))
 
@@ -83,7 +83,7 @@ Public Class Issue6_ImpegniTests
         Assert.True(Apri(oAperto, "H", Numero(oEnt)))
         Assert.Equal(4, oAperto.dttECIMP.Rows.Count)
         Dim dtrImp As DataRow() = Impegni(oAperto, 1)
-        Assert.Equal({"I6_COMP1", "I6_COMP2"}, dtrImp.Select(Function(r) CStr(r("ec_codart"))))
+        Assert.Equal({"PROD_COMP1", "PROD_COMP2"}, dtrImp.Select(Function(r) CStr(r("ec_codart"))))
         Assert.Equal({6D, 1.5D}, dtrImp.Select(Function(r) CDec(r("ec_quant"))))
         Assert.Equal("KG", CStr(dtrImp(1)("ec_unmis")))
         Assert.Equal({601, 7, 5}, {CInt(dtrImp(1)("ec_magaz")), CInt(dtrImp(1)("ec_commeca")), CInt(dtrImp(1)("ec_codcena"))})
@@ -93,7 +93,7 @@ Public Class Issue6_ImpegniTests
 
     <Fact>
     Public Sub DataConsegnaSpostaGliImpegniDellaRiga()
-        Dim oEnt As CLEORGSOR = HAperto(601, "I6_PADRE", 10, 4)
+        Dim oEnt As CLEORGSOR = HAperto(601, "PROD_PADRE", 10, 4)
         oEnt.dttEC.Rows(0)("ec_datcons") = Today.AddDays(5)
         Assert.True(oEnt.RecordSalva(0, False, Nothing))
         Assert.All(Impegni(oEnt, 1), Sub(r) Assert.Equal(Today.AddDays(5), CDate(r("ec_datcons"))))
@@ -106,7 +106,7 @@ Public Class Issue6_ImpegniTests
 
     <Fact>
     Public Sub FaseConQuantitaDiversaRifiutataFinoAValorizzaProduzione()
-        Dim oEnt As CLEORGSOR = HAperto(601, "I6_PADRE", 10)
+        Dim oEnt As CLEORGSOR = HAperto(601, "PROD_PADRE", 10)
         Dim dtrAtt As DataRow = oEnt.dttATTIVIT.NewRow
         dtrAtt("at_riga") = 1
         dtrAtt("at_fase") = 1

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary> The header and row field handlers, changed on an opened order as a form changes them </summary>
-Public Class Issue5_TestataTests
+Public Class TestataTests
     Inherits EntityTest
 
     Public Sub New(ByVal db As DbFixture)

@@ -1,7 +1,7 @@
 Imports Xunit
 
-''' <summary> Issue 4's master data, and a new order of the type for the account, with rows (article, quantity, price) </summary>
-Public MustInherit Class Issue4_Base
+''' <summary> Master data of the save's checks, and a new order of the type for the account, with rows (article, quantity, price) </summary>
+Public MustInherit Class ControlliSalvataggioBase
     Inherits EntityTest
 
     Protected Sub New(ByVal db As DbFixture)
@@ -9,8 +9,8 @@ Public MustInherit Class Issue4_Base
         db.Esegui("INSERT INTO anagra (codditt, an_conto, an_descr1, an_tipo, an_blocco, an_fido) VALUES ('PROVA', 4001, 'Insolvente', 'C', 'I', 0)," &
                   " ('PROVA', 4002, 'Con fido', 'C', 'N', 100) ON CONFLICT DO NOTHING;" &
                   "INSERT INTO artico (codditt, ar_codart, ar_unmis, ar_tipo, ar_stainv, ar_gescomm, ar_costo, ar_ultcos, ar_cosmed) VALUES" &
-                  " ('PROVA', 'I4_COMM', 'PZ', ' ', ' ', 'S', 0, 0, 0), ('PROVA', 'I4_A', 'PZ', 'A', 'S', ' ', 0, 0, 0)," &
-                  " ('PROVA', 'I4_B', 'PZ', 'B', 'S', ' ', 0, 0, 0), ('PROVA', 'I4_C', 'PZ', ' ', ' ', ' ', 6, 8, 0) ON CONFLICT DO NOTHING;" &
+                  " ('PROVA', 'CTR_COMM', 'PZ', ' ', ' ', 'S', 0, 0, 0), ('PROVA', 'CTR_A', 'PZ', 'A', 'S', ' ', 0, 0, 0)," &
+                  " ('PROVA', 'CTR_B', 'PZ', 'B', 'S', ' ', 0, 0, 0), ('PROVA', 'CTR_C', 'PZ', ' ', ' ', ' ', 6, 8, 0) ON CONFLICT DO NOTHING;" &
                   "INSERT INTO tabcove (codditt, tb_codcove, tb_concove, tb_concova) VALUES ('PROVA', 40, 4100, 0), ('PROVA', 41, 4300, 4200) ON CONFLICT DO NOTHING;" &
                   "INSERT INTO anagca (codditt, ac_conto, ac_accperi) VALUES ('PROVA', 4100, 'S'), ('PROVA', 4200, 'S'), ('PROVA', 4300, 'N') ON CONFLICT DO NOTHING;" &
                   "INSERT INTO scaden (codditt, sc_progr, sc_conto, sc_impsca, sc_flsaldato) VALUES ('PROVA', 4001, 4002, 30, 'N'), ('PROVA', 4002, 4002, 500, 'S') ON CONFLICT DO NOTHING")
@@ -37,8 +37,8 @@ Public MustInherit Class Issue4_Base
     End Sub
 End Class
 
-Public Class Issue4_ControlliTestata
-    Inherits Issue4_Base
+Public Class ControlliTestataTests
+    Inherits ControlliSalvataggioBase
     Public Sub New(ByVal db As DbFixture)
         MyBase.New(db)
     End Sub
@@ -69,8 +69,8 @@ Public Class Issue4_ControlliTestata
     End Sub
 End Class
 
-Public Class Issue4_SottoCosto
-    Inherits Issue4_Base
+Public Class SottoCostoTests
+    Inherits ControlliSalvataggioBase
     Public Sub New(ByVal db As DbFixture)
         MyBase.New(db)
     End Sub
@@ -96,7 +96,7 @@ Public Class Issue4_SottoCosto
     Private Function Prova(ByVal oEnt As CLEORGSOR, ByVal dPrezzo As Decimal, ByVal strTipo As String, ByVal dRicarico As Decimal, Optional ByVal dScoRiga As Decimal = 0,
                            Optional ByVal dScoTesta As Decimal = 0, Optional ByVal strNetto As String = "N", Optional ByVal strZero As String = "N",
                            Optional ByVal bOscura As Boolean = False, Optional ByVal strCampo As String = "B") As Boolean
-        Return oEnt.TestSottoCostoSTD("I4_C", 0, 1, dPrezzo, Today, 0, dScoRiga, 0, 0, 0, 0, 0, dScoTesta, 0, dScoTesta, " ", "NTS", strCampo, strTipo, strZero, "B",
+        Return oEnt.TestSottoCostoSTD("CTR_C", 0, 1, dPrezzo, Today, 0, dScoRiga, 0, 0, 0, 0, 0, dScoTesta, 0, dScoTesta, " ", "NTS", strCampo, strTipo, strZero, "B",
                                       False, dRicarico, bOscura, 1, 0, strNetto)
     End Function
 
@@ -137,8 +137,8 @@ Public Class Issue4_SottoCosto
     End Sub
 End Class
 
-Public Class Issue4_Fido
-    Inherits Issue4_Base
+Public Class FidoTests
+    Inherits ControlliSalvataggioBase
     Public Sub New(ByVal db As DbFixture)
         MyBase.New(db)
     End Sub
@@ -190,16 +190,16 @@ Public Class Issue4_Fido
     End Sub
 End Class
 
-Public Class Issue4_ControlliRighe
-    Inherits Issue4_Base
+Public Class ControlliRigheTests
+    Inherits ControlliSalvataggioBase
     Public Sub New(ByVal db As DbFixture)
         MyBase.New(db)
     End Sub
 
     <Fact>
     Public Sub ArticoloACommessaSenzaCommessa()
-        Dim oEnt As CLEORGSOR = Ordine("R", 1001, "ART1", 1, 10, "I4_COMM", 1, 10)
-        Rifiutato(oEnt, "L'articolo I4_COMM nella riga 2 è gestito a commessa")
+        Dim oEnt As CLEORGSOR = Ordine("R", 1001, "ART1", 1, 10, "CTR_COMM", 1, 10)
+        Rifiutato(oEnt, "L'articolo CTR_COMM nella riga 2 è gestito a commessa")
         oEnt.dttEC.Rows(1)("ec_commeca") = 7
         Assert.True(oEnt.TestPreSalvaTestord(), String.Join("; ", Messaggi))
     End Sub
@@ -228,7 +228,7 @@ Public Class Issue4_ControlliRighe
 
     <Fact>
     Public Sub TipiArticoloDiversiTrannePagamentoContanti()
-        Dim oEnt As CLEORGSOR = Ordine("R", 1001, "I4_A", 1, 10, "ART1", 1, 10, "I4_B", 1, 10)
+        Dim oEnt As CLEORGSOR = Ordine("R", 1001, "CTR_A", 1, 10, "ART1", 1, 10, "CTR_B", 1, 10)
         oEnt.dttET.Rows(0)("et_codpaga") = 2
         oEnt.strDataInibisciArticoliDiversi = "01/01/2000"
         oEnt.nInibisciTipiArticoliDiversi = 1

@@ -1,8 +1,8 @@
 Imports Xunit
 
-''' <summary> Production orders (H) of issue 13: saved twice, the header date push, a new subcontracting order </summary>
-Public Class Issue13_ProduzioneTests
-    Inherits Issue6_Base
+''' <summary> Production orders (H): saved twice, the header date push, a new subcontracting order </summary>
+Public Class ProduzioneTests
+    Inherits ProduzioneBase
 
     Public Sub New(ByVal db As DbFixture)
         MyBase.New(db)
@@ -10,7 +10,7 @@ Public Class Issue13_ProduzioneTests
 
     <Fact>
     Public Sub SalvatoDueVolteSenzaRiaprireFinchéNessunAltroCambiaGliImpegni()
-        Dim oEnt As CLEORGSOR = HAperto(601, "I6_PADRE", 10)
+        Dim oEnt As CLEORGSOR = HAperto(601, "PROD_PADRE", 10)
         oEnt.dttEC.Rows(0)("ec_descr") = "Prima modifica"
         Assert.True(oEnt.SalvaOrdine("U"), String.Join("; ", Messaggi))
         oEnt.dttEC.Rows(0)("ec_descr") = "Seconda modifica"
@@ -24,7 +24,7 @@ Public Class Issue13_ProduzioneTests
 
     <Fact>
     Public Sub DataDiTestataSpostaGliImpegniUnaVoltaSola()
-        Dim oEnt As CLEORGSOR = HAperto(601, "I6_PADRE", 10, 4)
+        Dim oEnt As CLEORGSOR = HAperto(601, "PROD_PADRE", 10, 4)
         ' the push is answered YES: rows and commitments take the date
         oEnt.dttET.Rows(0)("et_datcons") = Today.AddDays(20)
         Assert.True(oEnt.RecordSalva(0, False, Nothing))
@@ -38,7 +38,7 @@ Public Class Issue13_ProduzioneTests
 
     <Fact>
     Public Sub NuovoOrdineDiTerzistaLavoraSuiSuoiCentri()
-        Dim oEnt As CLEORGSOR = NuovoH(602, "I6_PADRE", 10)
+        Dim oEnt As CLEORGSOR = NuovoH(602, "PROD_PADRE", 10)
         Fase(oEnt, 1, 1, 602)
         Assert.True(oEnt.SalvaOrdine("N"), String.Join("; ", Messaggi))
     End Sub

@@ -1,8 +1,8 @@
 Imports Xunit
 
 ''' <summary> The save's production checks on an opened H order </summary>
-Public Class Issue6_ControlliTests
-    Inherits Issue6_Base
+Public Class ControlliProduzioneTests
+    Inherits ProduzioneBase
 
     Public Sub New(ByVal db As DbFixture)
         MyBase.New(db)
@@ -15,14 +15,14 @@ Public Class Issue6_ControlliTests
 
     <Fact>
     Public Sub CentroZeroRifiutato()
-        Dim oEnt As CLEORGSOR = HAperto(601, "I6_PADRE", 10)
+        Dim oEnt As CLEORGSOR = HAperto(601, "PROD_PADRE", 10)
         Fase(oEnt, 1, 1, 0)
         Rifiutato(oEnt, "Codice centro pari a 0")
     End Sub
 
     <Fact>
     Public Sub TerzistaUnaLavorazionePerRigaSuiSuoiCentri()
-        Dim oEnt As CLEORGSOR = HAperto(602, "I6_PADRE", 10)
+        Dim oEnt As CLEORGSOR = HAperto(602, "PROD_PADRE", 10)
         oEnt.bTerzista = CType(oEnt.oCleComm, CLELBMENU).IsTerzista("PROVA", 602)
         Fase(oEnt, 1, 1, 602)
         Fase(oEnt, 1, 2, 602)
@@ -43,7 +43,7 @@ Public Class Issue6_ControlliTests
 
     <Fact>
     Public Sub InternoSuCentroDiTerzistaRifiutato()
-        Dim oEnt As CLEORGSOR = HAperto(601, "I6_PADRE", 10)
+        Dim oEnt As CLEORGSOR = HAperto(601, "PROD_PADRE", 10)
         oEnt.bTerzista = CType(oEnt.oCleComm, CLELBMENU).IsTerzista("PROVA", 601)
         Fase(oEnt, 1, 1, 602)
         Rifiutato(oEnt, "appartiene a un magazzino terzista")
@@ -53,7 +53,7 @@ Public Class Issue6_ControlliTests
 
     <Fact>
     Public Sub ImpegniATaglieDevonoTornareEQuantitaZeroChiesta()
-        Dim oEnt As CLEORGSOR = HAperto(601, "I6_PADRET", 10, 0)
+        Dim oEnt As CLEORGSOR = HAperto(601, "PROD_PADRET", 10, 0)
         oEnt.bModTCO = True
         Dim dtrTC As DataRow = oEnt.dttECIMPTC.NewRow
         dtrTC("ec_riga") = Impegni(oEnt, 1)(0)("ec_riga")
@@ -70,16 +70,16 @@ Public Class Issue6_ControlliTests
 
     <Fact>
     Public Sub ImpegnoApertoSottoPadreEvasoRifiutato()
-        Dim oEnt As CLEORGSOR = HAperto(601, "I6_PADRE", 10)
+        Dim oEnt As CLEORGSOR = HAperto(601, "PROD_PADRE", 10)
         oEnt.dttEC.Rows(0)("ec_flevas") = "S"
         Rifiutato(oEnt, "deve essere evasa a saldo")
     End Sub
 
     <Fact>
     Public Sub LavorazioneAvviataSuRigaCancellataRifiutata()
-        Dim oEnt As CLEORGSOR = HAperto(601, "I6_PADRE", 10, 4)
+        Dim oEnt As CLEORGSOR = HAperto(601, "PROD_PADRE", 10, 4)
         Db.Esegui("INSERT INTO avlavp (codditt, lce_tipork, lce_anno, lce_serie, lce_numord, lce_progr, lce_orriga, lce_codart) VALUES ('PROVA', 'H', " &
-                  Today.Year & ", ' ', " & Numero(oEnt) & ", 1, 2, 'I6_PADRE')")
+                  Today.Year & ", ' ', " & Numero(oEnt) & ", 1, 2, 'PROD_PADRE')")
         oEnt.dttEC.Rows.RemoveAt(1)
         Rifiutato(oEnt, "non possono essere cancellate")
     End Sub

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary> ZoomSeor, the order search, with RitornaCodcageAccdito; ScriviMotransPerCreaNota, the transit rows </summary>
-Public Class Issue10_Zoom
+Public Class ZoomTests
     Inherits EntityTest
 
     Public Sub New(ByVal db As DbFixture)

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary> The demo grid of CLEORGSOR.DemoZoomScadenze.vb, joined as a caller joins it, and the cast dataset </summary>
-Public Class Issue5_DemoTests
+Public Class DemoTests
     Inherits EntityTest
 
     Public Sub New(ByVal db As DbFixture)

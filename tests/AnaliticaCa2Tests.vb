@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary> The save's dual analytic-accounting (CA2) checks on stored R and H orders of series "9" </summary>
-Public Class Issue9_AnaliticaCa2
+Public Class AnaliticaCa2Tests
     Inherits EntityTest
 
     ' CA accounts 9101 (free), 9102 ('giro'), 9111..9116 each requiring one dimension, 9121 period, 9122 none
@@ -20,15 +20,15 @@ Public Class Issue9_AnaliticaCa2
         "insert into anagca (codditt, ac_conto, ac_accperi) values ('PROVA', 9002, 'S');" &
         "insert into tabcena (codditt, tb_codcena, tb_tipcena) values ('PROVA', 91, 'P'), ('PROVA', 92, 'A');" &
         "insert into tabcaca (codditt, tb_codcaca, tb_dval, tb_dqtapr) values ('PROVA', 91, 'S', 'S'), ('PROVA', 92, 'N', 'N'), ('PROVA', 93, 'N', 'S');" &
-        "insert into artico (codditt, ar_codart, ar_unmis, ar_gescomm) values ('PROVA', 'I9_A', 'PZ', 'N');" &
+        "insert into artico (codditt, ar_codart, ar_unmis, ar_gescomm) values ('PROVA', 'CA_A', 'PZ', 'N');" &
         "insert into testord (codditt, td_tipork, td_anno, td_serie, td_numord, td_conto, td_codcli, td_datord, td_datcons, td_tipobf, td_magaz, td_magimp) values" &
         " ('PROVA', 'R', 2026, '9', 1, 1001, 1001, '2026-03-17', '2026-03-17', 91, 1, 1), ('PROVA', 'R', 2026, '9', 2, 1001, 1001, '2026-03-17', '2026-03-17', 91, 1, 1), ('PROVA', 'H', 2026, '9', 1, 1001, 1001, '2026-03-17', '2026-03-17', 91, 1, 1);" &
         "insert into movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_codart, mo_unmis, mo_quant, mo_valore, mo_controp, mo_contocontr, mo_magaz, mo_datcons, mo_datini, mo_datfin) values" &
-        " ('PROVA', 'R', 2026, '9', 1, 1, 'I9_A', 'PZ', 1, 10, 91, 9101, 1, '2026-03-17', '2026-03-17', '2026-03-31'), ('PROVA', 'R', 2026, '9', 2, 1, 'I9_A', 'PZ', 1, 10, 91, 9101, 1, '2026-03-17', '2026-03-17', '2026-03-31'), ('PROVA', 'H', 2026, '9', 1, 1, 'I9_A', 'PZ', 1, 10, 91, 9101, 1, '2026-03-17', '2026-03-17', '2026-03-31');" &
+        " ('PROVA', 'R', 2026, '9', 1, 1, 'CA_A', 'PZ', 1, 10, 91, 9101, 1, '2026-03-17', '2026-03-17', '2026-03-31'), ('PROVA', 'R', 2026, '9', 2, 1, 'CA_A', 'PZ', 1, 10, 91, 9101, 1, '2026-03-17', '2026-03-17', '2026-03-31'), ('PROVA', 'H', 2026, '9', 1, 1, 'CA_A', 'PZ', 1, 10, 91, 9101, 1, '2026-03-17', '2026-03-17', '2026-03-31');" &
         "insert into attivit (codditt, at_tipork, at_anno, at_serie, at_numord, at_riga, at_fase, at_qtapr) values ('PROVA', 'H', 2026, '9', 1, 1, 1, 1);" &
         "insert into assris (codditt, as_tipork, as_anno, as_serie, as_numord, as_riga, as_fase, as_progr, as_valore, as_controp, as_contocontr) values ('PROVA', 'H', 2026, '9', 1, 1, 1, 1, 5, 91, 9101);"
     Private Shared bDati As Boolean = False
-    ' the H order's other save checks read its work centres (issue 6): its CA checks run on their own
+    ' the H order's other save checks read its work centres: its CA checks run on their own
     Private bSoloCa2 As Boolean = False
 
     Public Sub New(ByVal db As DbFixture)
