@@ -13,7 +13,7 @@ Partial Public Class CLEORGSOR
 
     Const TACCESSO_ANALITICA As Integer = &H80 ' = 128 ABILITAZIONE ALLA CONTABILITA' ANALITICA
 
-    Dim tmpIndiceCoMov As Integer = 0
+    Dim nCodcacalv As Integer = 0
     Dim nContrIndex As Integer = 0
     Dim nContrConto As Integer = 0
     Dim nContrContro As Integer = 0
@@ -23,10 +23,10 @@ Partial Public Class CLEORGSOR
     Dim drContocont As DataRow() = Nothing
     Dim nContrIndexNew As Integer = 0
     Dim nContrControNew As Integer = 0
-    Dim cCaConto$ = ""
-    Dim nCaConto As Integer = 0
+    Dim strTipcena As String = ""
+    Dim nCausCollegata As Integer = 0
     Dim nCaContr As Integer = 0
-    Dim nCaContrIva As Integer = 0
+    Dim nCausMag2 As Integer = 0
     Dim bAccLibero As Boolean = False
     Dim i As Integer = 0
     Dim k As Integer = 0
@@ -35,8 +35,8 @@ Partial Public Class CLEORGSOR
     Dim sRichcomm As String = " "
     Dim sRichcfam As String = " "
     Dim nCont As Integer = 0
-    Dim nCodCena As Integer = 0
-    Dim xStr As String
+    Dim nCodstab As Integer = 0
+    Dim strRigaCarico As String
     Dim sMsgPreMsg As String = ""
     Dim nCausMag As Integer = 0
     Dim nEsist As Integer = 0
@@ -77,7 +77,7 @@ Partial Public Class CLEORGSOR
         ' If the tipology is not found, both causals stay 0 and every later causal lookup is
         ' skipped.
         nCausMag = CLN__STD.NTSCInt(dtTabelle.Rows(0).Item("tb_tcaumag"))
-        nCaContrIva = CLN__STD.NTSCInt(dtTabelle.Rows(0).Item("tb_tcauscap"))
+        nCausMag2 = CLN__STD.NTSCInt(dtTabelle.Rows(0).Item("tb_tcauscap"))
       End If
       ' dtTabelle is reused for each lookup, so it must be emptied before the next ValCodiceDb
       ' fills it.
@@ -92,20 +92,20 @@ Partial Public Class CLEORGSOR
         nEsist = CLN__STD.NTSCInt(dtTabelle.Rows(0).Item("tb_esist"))
 
         sRichcena = CLN__STD.NTSCStr(dtTabelle.Rows(0).Item("tb_testci"))
-        nCaConto = CLN__STD.NTSCInt(dtTabelle.Rows(0).Item("tb_causec"))
+        nCausCollegata = CLN__STD.NTSCInt(dtTabelle.Rows(0).Item("tb_causec"))
         nCaContr = CLN__STD.NTSCInt(dtTabelle.Rows(0).Item("tb_codcacadd"))
         ' This value is not used by the row checks; it is passed on to
         ' TestPreSalvaTestord_CheckCa2_Lavorazioni.
-        tmpIndiceCoMov = CLN__STD.NTSCInt(dtTabelle.Rows(0).Item("tb_codcacalv"))
+        nCodcacalv = CLN__STD.NTSCInt(dtTabelle.Rows(0).Item("tb_codcacalv"))
 
       End If
 
       dtTabelle.Clear()
 
-      If nCaConto > 0 Then
+      If nCausCollegata > 0 Then
 
         'Cerco la causale collegata
-        oCldGsor.ValCodiceDb(nCaConto.ToString _
+        oCldGsor.ValCodiceDb(nCausCollegata.ToString _
                                  , strDittaCorrente, "TABCAUM", "N", "", dtTabelle, "", "", "")
 
         sRichcomm = CLN__STD.NTSCStr(dtTabelle.Rows(0).Item("tb_testci"))
@@ -116,10 +116,10 @@ Partial Public Class CLEORGSOR
       End If
 
 
-      If nCaContrIva > 0 Then
+      If nCausMag2 > 0 Then
 
         'Cerco la seconda causale della tipologia
-        oCldGsor.ValCodiceDb(nCaContrIva.ToString _
+        oCldGsor.ValCodiceDb(nCausMag2.ToString _
                                  , strDittaCorrente, "TABCAUM", "N", "", dtTabelle, "", "", "")
 
         sRichcfam = CLN__STD.NTSCStr(dtTabelle.Rows(0).Item("tb_testci"))
@@ -162,9 +162,9 @@ Partial Public Class CLEORGSOR
       For i = 0 To drContro.Length - 1
 
         ' Pass k = 1 checks the main causal and its accounts. Pass k = 2 runs only when the
-        ' warehouse causal has a linked causal (nCaConto). It checks the linked side, using
+        ' warehouse causal has a linked causal (nCausCollegata). It checks the linked side, using
         ' tb_concova2 and ec_magaz2.
-        For k = 1 To CLN__STD.NTSCInt(IIf(nCaConto <> 0, 2, 1))
+        For k = 1 To CLN__STD.NTSCInt(IIf(nCausCollegata <> 0, 2, 1))
 
 
           If k = 1 Then
@@ -457,18 +457,18 @@ Partial Public Class CLEORGSOR
           bAccLibero = False
 
           ' The plant is taken from the warehouse of the line through TABMAGA: ec_magaz on pass 1,
-          ' ec_magaz2 on pass 2. nCodCena holds that plant code, and the centre check below reads
+          ' ec_magaz2 on pass 2. nCodstab holds that plant code, and the centre check below reads
           ' it.
           If dtCoanag.Rows(0).Item("ac_richstab").ToString.ToUpper = "S" Or dtCoanagContr.Rows(0).Item("ac_richstab").ToString.ToUpper = "S" Then
-            nCodCena = 0
+            nCodstab = 0
 
             If k = 1 Then
-              nCodCena = CLN__STD.NTSCInt(dsTabmaga.Tables("TABMAGA").Select("tb_codmaga = " & CLN__STD.NTSCInt(drContro(i).Item("ec_magaz")).ToString)(0).Item("tb_codstab"))
+              nCodstab = CLN__STD.NTSCInt(dsTabmaga.Tables("TABMAGA").Select("tb_codmaga = " & CLN__STD.NTSCInt(drContro(i).Item("ec_magaz")).ToString)(0).Item("tb_codstab"))
             Else
-              nCodCena = CLN__STD.NTSCInt(dsTabmaga.Tables("TABMAGA").Select("tb_codmaga = " & CLN__STD.NTSCInt(drContro(i).Item("ec_magaz2")).ToString)(0).Item("tb_codstab"))
+              nCodstab = CLN__STD.NTSCInt(dsTabmaga.Tables("TABMAGA").Select("tb_codmaga = " & CLN__STD.NTSCInt(drContro(i).Item("ec_magaz2")).ToString)(0).Item("tb_codstab"))
             End If
 
-            If nCodCena <> 0 Then bAccLibero = True
+            If nCodstab <> 0 Then bAccLibero = True
 
             If Not bAccLibero Then
               Me.ThrowRemoteEvent(New NTSEventArgs("", sMsgPreMsg & oApp.Tr(Me, 129271328571367187, " dello stabilimento/filiale/negozio ma nella tabella dei magazzini, per i magazzini indicati nella riga in analisi, non è riportato tale dato.")))
@@ -489,17 +489,17 @@ Partial Public Class CLEORGSOR
                   And (dtCoanag.Rows(0).Item("ac_richdivi").ToString.ToUpper <> "N" Or dtCoanagContr.Rows(0).Item("ac_richdivi").ToString.ToUpper <> "N")) _
                Or (CLN__STD.NTSCInt(dttET.Rows(0).Item("et_codcli")) <> 0 _
                   And (dtCoanag.Rows(0).Item("ac_richcli").ToString.ToUpper <> "N" Or dtCoanagContr.Rows(0).Item("ac_richcli").ToString.ToUpper <> "N")) _
-               Or (nCodCena <> 0 _
+               Or (nCodstab <> 0 _
                   And (dtCoanag.Rows(0).Item("ac_richstab").ToString.ToUpper <> "N" Or dtCoanagContr.Rows(0).Item("ac_richstab").ToString.ToUpper <> "N")) _
                Or (dtCoanag.Rows(0).Item("ac_richarti").ToString.ToUpper <> "N" Or dtCoanagContr.Rows(0).Item("ac_richarti").ToString.ToUpper <> "N") Then
 
-              cCaConto = oCldGsor.GetTipcenaCa2(strDittaCorrente, CLN__STD.NTSCInt(drContro(i).Item("ec_codcena")))
+              strTipcena = oCldGsor.GetTipcenaCa2(strDittaCorrente, CLN__STD.NTSCInt(drContro(i).Item("ec_codcena")))
 
-              If cCaConto <> "P" And cCaConto <> "*" Then
-                xStr = oApp.Tr(Me, 129351511824082031, " di scarico collegata alla riga di carico |" & drContro(i).Item("ec_rigaor").ToString & "| ")
+              If strTipcena <> "P" And strTipcena <> "*" Then
+                strRigaCarico = oApp.Tr(Me, 129351511824082031, " di scarico collegata alla riga di carico |" & drContro(i).Item("ec_rigaor").ToString & "| ")
                 sMsgPreMsg = oApp.Tr(Me, 130385101088266703, "se si indica Commessa o Linea/famiglia o Divisione o Stabilimento/filiale/negozio o Cliente o Articolo (e tale dato risulta obbligatorio o facontativo nell'anagrafica del sottoconto di CA|" & dtCoanag.Rows(0).Item("ac_conto").ToString & "| / |" & dtCoanagContr.Rows(0).Item("ac_conto").ToString & "|) l'eventuale centro indicato deve essere di tipo 'Principale'")
-                ' The load-row reference in xStr is added only for "H" documents.
-                Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129351509737929687, "ATTENZIONE: Riga |" & drContro(i).Item("ec_riga").ToString & "|") & IIf(dttET.Rows(0).Item("et_tipork").ToString = "H", xStr, "").ToString & ": " & vbCrLf & sMsgPreMsg))
+                ' The load-row reference in strRigaCarico is added only for "H" documents.
+                Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129351509737929687, "ATTENZIONE: Riga |" & drContro(i).Item("ec_riga").ToString & "|") & IIf(dttET.Rows(0).Item("et_tipork").ToString = "H", strRigaCarico, "").ToString & ": " & vbCrLf & sMsgPreMsg))
                 TestPreSalvaTestord_CheckCa2 = False
                 Exit Try
               End If
@@ -512,7 +512,7 @@ Partial Public Class CLEORGSOR
       Next
 
       'ulteriori test delegati a funzioni esterne
-      If Not TestPreSalvaTestord_CheckCa2_Lavorazioni(nCausMag, nEsist, sRichcena, tmpIndiceCoMov) Then
+      If Not TestPreSalvaTestord_CheckCa2_Lavorazioni(nCausMag, nEsist, sRichcena, nCodcacalv) Then
         TestPreSalvaTestord_CheckCa2 = False
         Exit Try
       End If
@@ -537,7 +537,7 @@ Partial Public Class CLEORGSOR
     Finally
       ' The cached CA account rows are dropped, so the next call starts with an empty cache.
       dtCoanag.Clear()
-      dtCoanag.Clear()
+      dtCoanagContr.Clear()
     End Try
 
   End Function

@@ -17,7 +17,6 @@ Partial Public Class CLEORGSOR
     Dim rowConv() As DataRow = Nothing
     Dim nCodcove As Integer = 0
     Dim rowCov() As DataRow = Nothing
-    Dim nCauso As Integer = 0
     Dim nCauca As Integer = 0
     Dim nContocont As Integer = 0
     Dim nContocontr As Integer = 0
@@ -28,7 +27,7 @@ Partial Public Class CLEORGSOR
     Dim strBuf As String = ""
     Dim rowMov() As DataRow = Nothing
     Dim nCont As Integer = 0
-    Dim strRipcena As String = ""
+    Dim strTipcena As String = ""
 
     Dim rowLav() As DataRow = Nothing
 
@@ -77,7 +76,7 @@ Partial Public Class CLEORGSOR
         Else
 
           'provo a cercare il conto in CA (è lo stesso di quello di magazzino)
-          nCauso = NTSCInt(rowCov(0).Item("tb_concove"))
+          nCont = NTSCInt(rowCov(0).Item("tb_concove"))
 
           'provo a cercare il conto in CA
           nCauca = nCodcacalv
@@ -155,7 +154,7 @@ Partial Public Class CLEORGSOR
             ' counter-entry with "N" on either account blocks the save.
             If NTSCStr(rowCov(0).Item("xx_accperi")).ToUpper <> dttCosrica.Rows(0).Item("ac_accperi").ToString.ToUpper _
                Or NTSCStr(rowCov(0).Item("xx_accperi")).ToUpper <> dttCosricr.Rows(0).Item("ac_accperi").ToString.ToUpper Then
-              ThrowRemoteEvent(New NTSEventArgs("", strBuf + oApp.Tr(Me, 129272899189072265, " del 'RICHIEDI DATE' non è lo stesso sui conti coinvolti (conto CG |" + nCauso.ToString + "|).")))
+              ThrowRemoteEvent(New NTSEventArgs("", strBuf + oApp.Tr(Me, 129272899189072265, " del 'RICHIEDI DATE' non è lo stesso sui conti coinvolti (conto CG |" + nCont.ToString + "|).")))
               Return False
             End If
 
@@ -258,10 +257,10 @@ Partial Public Class CLEORGSOR
                (dttCosrica.Rows(0).Item("ac_richarti").ToString.ToUpper <> "N" Or _
                 dttCosricr.Rows(0).Item("ac_richarti").ToString.ToUpper <> "N") Then
               ' The centre type is read per row for the current company.
-              strRipcena = oCldGsor.GetTipcenaCa2(strDittaCorrente, NTSCInt(rowConv(0).Item("ec_codcena")))
+              strTipcena = oCldGsor.GetTipcenaCa2(strDittaCorrente, NTSCInt(rowConv(0).Item("ec_codcena")))
               ' "*" is accepted alongside "P". Any other type returned for the centre blocks the
               ' save.
-              If strRipcena <> "P" And strRipcena <> "*" Then
+              If strTipcena <> "P" And strTipcena <> "*" Then
                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129350903763222657, "ATTENZIONE: Riga la fase |" + rowLav_rec.Item("as_fase").ToString + "| collegata alla riga di carico |" _
                                    + rowLav_rec.Item("as_riga").ToString + "| per lavorazioni interne (oppure sulla riga della quantità prodotta per lavorazioni esterne):" + Chr(13) + Chr(10) _
                                    + "se si indica Commessa o Linea/famiglia o Divisione o Stabilimento/filiale/negozio o Cliente o Articolo " _
@@ -341,7 +340,7 @@ Partial Public Class CLEORGSOR
           Else
 
             'provo a cercare il conto in CA (è lo stesso di quello di magazzino)
-            nCauso = NTSCInt(rowCov(0).Item("tb_concove"))
+            nCont = NTSCInt(rowCov(0).Item("tb_concove"))
 
             'provo a cercare il conto in CA
             nContocont = NTSCInt(rowCov(0).Item("tb_concova2"))
@@ -440,8 +439,8 @@ Partial Public Class CLEORGSOR
                  (CLN__STD.NTSCInt(dsTabmaga.Tables("TABMAGA").Select("tb_codmaga = " + CLN__STD.NTSCInt(rowMov(i).Item("ec_magaz")).ToString)(0).Item("tb_codstab")) <> 0 And _
                    dttCosricr.Rows(0).Item("ac_richstab").ToString.ToUpper <> "N") Or _
                 (dttCosricr.Rows(0).Item("ac_richarti").ToString.ToUpper <> "N") Then
-                strRipcena = oCldGsor.GetTipcenaCa2(strDittaCorrente, NTSCInt(rowMov(i).Item("ec_codcena")))
-                If strRipcena <> "P" And strRipcena <> "*" Then
+                strTipcena = oCldGsor.GetTipcenaCa2(strDittaCorrente, NTSCInt(rowMov(i).Item("ec_codcena")))
+                If strTipcena <> "P" And strTipcena <> "*" Then
                   ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129351479827119140, "ATTENZIONE (riga |" + rowMov(i).Item("ec_riga").ToString + "| relativa a quantità prodotta): se si indica Commessa o Linea/famiglia o Divisione o Stabilimento/filiale/negozio o Cliente o Articolo " _
                                        + "(e tale dato risulta obbligatorio o facontativo nell'anagrafica del sottoconto di CA|" _
                                        + dttCosricr.Rows(0).Item("ac_conto").ToString _

@@ -20,7 +20,7 @@ Partial Public Class CLEORGSOR
         Dim nCausMag As Integer = 0
         Dim sRichcena As String = " "
         Dim sRichcomm As String = " "
-        Dim nCaConto As Integer = 0
+        Dim nCausCollegata As Integer = 0
         Dim nCaContr As Integer = 0
         Dim nContrControNew As Integer = 0
         Dim nControp As Integer = 0
@@ -29,7 +29,7 @@ Partial Public Class CLEORGSOR
         Dim nContrConto As Integer = 0
         Dim nContrContro As Integer = 0
         Dim nCodstab As Integer = 0
-        Dim cCaConto As String = ""
+        Dim strTipcena As String = ""
         Dim sMsgPreMsg As String = ""
 
         Try
@@ -40,10 +40,10 @@ Partial Public Class CLEORGSOR
             If dtTabelle.Rows.Count > 0 Then nCausMag = NTSCInt(dtTabelle.Rows(0).Item("tb_tcaumag"))
             If nCausMag > 0 AndAlso oCldGsor.ValCodiceDb(nCausMag.ToString, strDittaCorrente, "TABCAUM", "N", "", dtTabelle) Then
                 sRichcena = NTSCStr(dtTabelle.Rows(0).Item("tb_testci"))
-                nCaConto = NTSCInt(dtTabelle.Rows(0).Item("tb_causec"))
+                nCausCollegata = NTSCInt(dtTabelle.Rows(0).Item("tb_causec"))
                 nCaContr = NTSCInt(dtTabelle.Rows(0).Item("tb_codcacadd"))
             End If
-            If nCaConto > 0 AndAlso oCldGsor.ValCodiceDb(nCaConto.ToString, strDittaCorrente, "TABCAUM", "N", "", dtTabelle) Then
+            If nCausCollegata > 0 AndAlso oCldGsor.ValCodiceDb(nCausCollegata.ToString, strDittaCorrente, "TABCAUM", "N", "", dtTabelle) Then
                 sRichcomm = NTSCStr(dtTabelle.Rows(0).Item("tb_testci"))
                 nContrControNew = NTSCInt(dtTabelle.Rows(0).Item("tb_codcacadd"))
             End If
@@ -55,7 +55,7 @@ Partial Public Class CLEORGSOR
 
                 ' Pass 1 checks the main causal with the counterpart's tb_concova and et_magaz, pass
                 ' 2 (only with a linked causal) the linked one with tb_concova2 and et_magaz2.
-                For k As Integer = 1 To If(nCaConto <> 0, 2, 1)
+                For k As Integer = 1 To If(nCausCollegata <> 0, 2, 1)
 
                     If k = 1 And sRichcena.Trim = "" Then Continue For
                     If k = 2 And sRichcomm.Trim = "" Then Continue For
@@ -178,8 +178,8 @@ Partial Public Class CLEORGSOR
                            Or (nCodstab <> 0 _
                               And (dtCoanag.Rows(0).Item("ac_richstab").ToString.ToUpper <> "N" Or dtCoanagContr.Rows(0).Item("ac_richstab").ToString.ToUpper <> "N")) Then
 
-                            cCaConto = oCldGsor.GetTipcenaCa2(strDittaCorrente, NTSCInt(dtrET.Item("et_codcena")))
-                            If cCaConto <> "P" And cCaConto <> "*" Then
+                            strTipcena = oCldGsor.GetTipcenaCa2(strDittaCorrente, NTSCInt(dtrET.Item("et_codcena")))
+                            If strTipcena <> "P" And strTipcena <> "*" Then
                                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 134418537724823271, "ATTENZIONE: |" & strDescrSpese(i) & "|: " & vbCrLf & "se si indica Commessa o Linea/famiglia o Divisione o Stabilimento/filiale/negozio o Cliente (e tale dato risulta obbligatorio o facoltativo nell'anagrafica del sottoconto di CA |" & dtCoanag.Rows(0).Item("ac_conto").ToString & "| / |" & dtCoanagContr.Rows(0).Item("ac_conto").ToString & "|) il centro indicato in testata deve essere di tipo 'Principale'")))
                                 Return False
                             End If
