@@ -151,7 +151,7 @@ Public Class CLDORGSOR
     End Function
 
     ''' <summary> Fills dttSide with the record of the warehouse of work centre nCodcent (no row when there is none) </summary>
-    Public Overridable Function GetTebmagaTerzFormTabcent(ByVal strDitta As String, ByVal nCodcent As Integer, ByRef dttSide As DataTable) As Boolean
+    Public Overridable Function GetTabmagaTerzFromTabcent(ByVal strDitta As String, ByVal nCodcent As Integer, ByRef dttSide As DataTable) As Boolean
         Return OpenRecordset("SELECT tabmaga.* FROM tabcent INNER JOIN tabmaga ON tabmaga.codditt = tabcent.codditt AND tabmaga.tb_codmaga = tabcent.tb_magterz" &
                              " WHERE tabcent.codditt = @p0 AND tabcent.tb_codcent = @p1", dttSide, strDitta, nCodcent)
     End Function

@@ -158,7 +158,7 @@ Partial Public Class CLEORGSOR
 
         For Each rowAssris As DataRow In dttASSRIS.Rows
           ' controllo che il centro di lavoro non appartenga a un magazzino terzista anche se la lavorazione è interna
-          If Not oCldGsor.GetTebmagaTerzFormTabcent(strDittaCorrente, NTSCInt(rowAssris.Item("as_codcent")), dttSide) Then Return False
+          If Not oCldGsor.GetTabmagaTerzFromTabcent(strDittaCorrente, NTSCInt(rowAssris.Item("as_codcent")), dttSide) Then Return False
           If dttSide.Rows.Count > 0 Then
             ' For in-house work, only a blank or "C" class on the centre's warehouse is accepted.
             If NTSCStr(dttSide.Rows(0).Item("tb_flclavo")) <> " " And NTSCStr(dttSide.Rows(0).Item("tb_flclavo")) <> "C" Then
