@@ -137,7 +137,7 @@ Partial Public Class CLEORGSOR
         Dim bExt As Boolean
         Dim dtt As New DataTable
         Dim strMsg As String = ""
-        Dim strTipYN As String = ""
+        Dim strDescrTipork As String = ""
 
         Try
 
@@ -158,27 +158,27 @@ Partial Public Class CLEORGSOR
             'Formatto la stringa da usarsi nel caso di messaggio di errore per evidenziare la tipologia di documento
             Select Case strTipoRk
                 Case "$"
-                    strTipYN = oApp.Tr(Me, 129381689556875000, "Ordine fornitore aperto")
+                    strDescrTipork = oApp.Tr(Me, 129381689556875000, "Ordine fornitore aperto")
                 Case "H"
-                    strTipYN = oApp.Tr(Me, 129381689782343750, "Ordine di produzione")
+                    strDescrTipork = oApp.Tr(Me, 129381689782343750, "Ordine di produzione")
                 Case "O"
-                    strTipYN = oApp.Tr(Me, 129381689795468750, "Ordine fornitore")
+                    strDescrTipork = oApp.Tr(Me, 129381689795468750, "Ordine fornitore")
                 Case "Q"
-                    strTipYN = oApp.Tr(Me, 129381689803593750, "Preventivo")
+                    strDescrTipork = oApp.Tr(Me, 129381689803593750, "Preventivo")
                 Case "R", "#"
-                    strTipYN = oApp.Tr(Me, 129381689810000000, "Impegno cliente")
+                    strDescrTipork = oApp.Tr(Me, 129381689810000000, "Impegno cliente")
                 Case "V"
-                    strTipYN = oApp.Tr(Me, 129381689818593750, "Impegno cliente aperto")
+                    strDescrTipork = oApp.Tr(Me, 129381689818593750, "Impegno cliente aperto")
                 Case "X"
-                    strTipYN = oApp.Tr(Me, 129381689825625000, "Impegno di trasferimento")
+                    strDescrTipork = oApp.Tr(Me, 129381689825625000, "Impegno di trasferimento")
                 Case "Y"
-                    strTipYN = oApp.Tr(Me, 129381689838281250, "Impegno di produzione")
+                    strDescrTipork = oApp.Tr(Me, 129381689838281250, "Impegno di produzione")
             End Select
 
             strMsg = ""
             'I documenti di produzione non possono essere ricalcolati
             If strTipoRk = "H" Or strTipoRk = "Y" Then
-                strMsg = oApp.Tr(Me, 129381689974062500, "L'ordine/impegno è di tipo '|" & strTipYN & "|' quindi non calcolabile." & vbNewLine & "    Elaborazione non effettuata.")
+                strMsg = oApp.Tr(Me, 129381689974062500, "L'ordine/impegno è di tipo '|" & strDescrTipork & "|' quindi non calcolabile." & vbNewLine & "    Elaborazione non effettuata.")
                 LogWrite(strMsg, True)
                 If bMsg Then ThrowRemoteEvent(New NTSEventArgs("", strMsg))
                 Return False
@@ -206,7 +206,7 @@ Partial Public Class CLEORGSOR
                 If Not oCldGsor.CheckPM(strDitta, strTipoRk, nAnno, strSerie, lNumord, dtt) Then Return False
 
                 If Not NTSCInt(dtt.Rows(0)("Records")) = 0 Then
-                    strMsg = oApp.Tr(Me, 129381692950156250, "Questo ordine/impegno di tipo '|" & strTipYN & "|'" & vbNewLine & "    movimenta attività del Project Management" & vbNewLine & "    pertanto non è possibile effettuare un ricalcolo.")
+                    strMsg = oApp.Tr(Me, 129381692950156250, "Questo ordine/impegno di tipo '|" & strDescrTipork & "|'" & vbNewLine & "    movimenta attività del Project Management" & vbNewLine & "    pertanto non è possibile effettuare un ricalcolo.")
                     LogWrite(strMsg, True)
                     If bMsg Then ThrowRemoteEvent(New NTSEventArgs("", strMsg))
                     Return False
@@ -226,7 +226,7 @@ Partial Public Class CLEORGSOR
 
             'Se non trovo l'ordine esco
             If dttET.Rows.Count = 0 Then
-                strMsg = oApp.Tr(Me, 129381695129687500, "Ordine/impegno di tipo '|" & strTipYN & "|'" & vbNewLine & "    anno: |" & nAnno & "|, numero: |" & NTSCStr(IIf(strSerie <> " ", strSerie & "/", "")) & lNumord & "| inesistente." & vbNewLine & "    Elaborazione non effettuata.")
+                strMsg = oApp.Tr(Me, 129381695129687500, "Ordine/impegno di tipo '|" & strDescrTipork & "|'" & vbNewLine & "    anno: |" & nAnno & "|, numero: |" & NTSCStr(IIf(strSerie <> " ", strSerie & "/", "")) & lNumord & "| inesistente." & vbNewLine & "    Elaborazione non effettuata.")
                 LogWrite(strMsg, True)
                 If bMsg Then ThrowRemoteEvent(New NTSEventArgs("", strMsg))
                 Return False
@@ -234,7 +234,7 @@ Partial Public Class CLEORGSOR
 
             'Se non si ha accesso al corpo esco
             If dttEC.Rows.Count = 0 Then
-                strMsg = oApp.Tr(Me, 129381695715781250, "Questo ordine/impegno di tipo '|" & strTipYN & "|'" & vbNewLine & "    non possiede righe nel corpo." & vbNewLine & "    Elaborazione non effettuata.")
+                strMsg = oApp.Tr(Me, 129381695715781250, "Questo ordine/impegno di tipo '|" & strDescrTipork & "|'" & vbNewLine & "    non possiede righe nel corpo." & vbNewLine & "    Elaborazione non effettuata.")
                 LogWrite(strMsg, True)
                 If bMsg Then ThrowRemoteEvent(New NTSEventArgs("", strMsg))
                 Return False
@@ -249,7 +249,7 @@ Partial Public Class CLEORGSOR
 
             ' A series of a single space is left out of the number: series A, number 15 gives
             ' A/15, while series " " gives 15.
-            strMsg = oApp.Tr(Me, 129381702250937500, "Storno ordine/impegno di tipo '|" & strTipYN & "|'" & vbNewLine & "    anno: |" & nAnno & "|, numero: |" & NTSCStr(IIf(strSerie <> " ", strSerie & "/", "")) & lNumord & vbNewLine & "|    effettuato regolarmente.")
+            strMsg = oApp.Tr(Me, 129381702250937500, "Storno ordine/impegno di tipo '|" & strDescrTipork & "|'" & vbNewLine & "    anno: |" & nAnno & "|, numero: |" & NTSCStr(IIf(strSerie <> " ", strSerie & "/", "")) & lNumord & vbNewLine & "|    effettuato regolarmente.")
 
             If bMsg Then ThrowRemoteEvent(New NTSEventArgs("", strMsg))
             LogWrite(strMsg)
@@ -355,19 +355,19 @@ Partial Public Class CLEORGSOR
     End Function
 
     Public Overridable Function GetWhereHlof(ByVal lContoLead As Integer, ByVal nValuta As Integer) As String
-        Dim objHMan As Object
+        Dim oResult As Object
         Dim aParam As ArrayList
 
         Try
 
-            objHMan = Nothing
+            oResult = Nothing
             ' The order must match the parameters, lContoLead then nValuta, for the custom call.
             aParam = New ArrayList(New Object() {lContoLead, nValuta})
 
             'Controllo se ho una chiamata custom al metodo.
             'CUSTOM CALL
-            If CheckInvokeCustomFunction(CustomClass, Me, MethodBase.GetCurrentMethod, aParam, objHMan) Then
-                Return NTSCStr(objHMan)
+            If CheckInvokeCustomFunction(CustomClass, Me, MethodBase.GetCurrentMethod, aParam, oResult) Then
+                Return NTSCStr(oResult)
             End If
 
             'Chiamo l'metodo base

@@ -194,17 +194,17 @@ Partial Public Class CLEORGSOR
     Public Overridable Function AggDisimpegno() As Boolean
 
         Dim drdett() As DataRow = Nothing
-        Dim i As New Integer
+        Dim i As Integer
         Dim dttTmp1 As New DataTable
         Dim decQuaDiff As Decimal = 0
         Dim decColDiff As Decimal = 0
         Dim decValDiff As Decimal = 0
-        Dim strMovments As String = ""
+        Dim strFlevas As String = ""
         Dim decQuaOFA As Decimal = 0
         Dim decQuaEvasa As Decimal = 0
         Dim decColEvasa As Decimal = 0
         Dim decValEvasa As Decimal = 0
-        Dim sumClient As New CLEGROUPBY
+        Dim oGroup As New CLEGROUPBY
         Dim dttTmpGroupB As New DataTable
 
         Try
@@ -249,19 +249,19 @@ Partial Public Class CLEORGSOR
                 End If
                 ' With no movement row returned, this row keeps its current released values.
                 If dttTmp1.Rows.Count > 0 Then
-                    strMovments = NTSCStr(dttTmp1.Rows(0).Item("mo_flevas")).ToUpper
+                    strFlevas = NTSCStr(dttTmp1.Rows(0).Item("mo_flevas")).ToUpper
                     decQuaDiff = NTSCDec(dttTmp1.Rows(0).Item("QuaDiff"))
                     decColDiff = NTSCDec(dttTmp1.Rows(0).Item("ColDiff"))
                     decValDiff = NTSCDec(dttTmp1.Rows(0).Item("mo_valore"))
                     ' A negative residual, or a movement flagged 'S' in mo_flevas, releases
                     ' nothing.
-                    If decQuaDiff < 0 Or strMovments = "S" Then
+                    If decQuaDiff < 0 Or strFlevas = "S" Then
                         decQuaDiff = 0
                     End If
-                    If decColDiff < 0 Or strMovments = "S" Then
+                    If decColDiff < 0 Or strFlevas = "S" Then
                         decColDiff = 0
                     End If
-                    If decValDiff < 0 Or strMovments = "S" Then
+                    If decValDiff < 0 Or strFlevas = "S" Then
                         decValDiff = 0
                     End If
                     ' A saved document adds back what it has already released itself.
@@ -276,7 +276,7 @@ Partial Public Class CLEORGSOR
                     'CHE è PROPORZIONALE A QUELLA DELL'ET
                     'Controllo che nella group non vi sia altro disimpegnato IN ALTRE RIGHE DI TMPEC
                     dttTmpGroupB.Clear()
-                    If Not sumClient.NTSGroupBy(dttEC, dttTmpGroupB, "Sum(ec_oaqtadis) AS QuaEvasa, Sum(ec_oacoldis) AS ColEvasa, " & _
+                    If Not oGroup.NTSGroupBy(dttEC, dttTmpGroupB, "Sum(ec_oaqtadis) AS QuaEvasa, Sum(ec_oacoldis) AS ColEvasa, " & _
                                                                      "Sum(ec_oavaldis) AS ValEvasa", _
                                                                      "ec_oatipo = " & CStrSQL(drdett(i).Item("ec_oatipo")) & " " & _
                                                                      "AND ec_oaanno = " & drdett(i).Item("ec_oaanno").ToString & " " & _

@@ -205,7 +205,7 @@ Partial Public Class CLEORGSOR
             ' type, account and currency.
             GetWhereHlmoOfa = oCldGsor.GetWhereHlmoOfa(strDittaCorrente, _
                                         dttET.Rows(0)("et_tipork").ToString, _
-                                        IIf(dttET.Rows(0)("et_scorpo").ToString = "S", True, False), _
+                                        dttET.Rows(0)("et_scorpo").ToString = "S", _
                                         fSelContoDiv, _
                                         NTSCInt(dttET.Rows(0)("et_conto")), _
                                         NTSCInt(dttET.Rows(0)("et_valuta")), _

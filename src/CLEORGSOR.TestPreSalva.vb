@@ -19,7 +19,6 @@ Partial Public Class CLEORGSOR
         Dim dttRAGGR As New DataTable
         Dim bRAGGR As Boolean = False
         Dim strPrimoArticoloNonCodicatoDiverso As String = ""
-        Dim strTipoArticolo As String = ""
 
         Try
             If bInUnload Then Return False
@@ -29,7 +28,7 @@ Partial Public Class CLEORGSOR
             ' Skipped when the check is disabled or the document is being created from gnor.
             ' Example: et_anno 2023 with a document date in 2024 blocks the save.
             If Not bDisabilitaCheckAnnoData And Not bInCreaDocDaGnor Then
-                If CInt(NTSCInt(dttET.Rows(0)("et_anno"))) <> NTSCDate(dttET.Rows(0)("et_datdoc")).Year Then
+                If NTSCInt(dttET.Rows(0)("et_anno")) <> NTSCDate(dttET.Rows(0)("et_datdoc")).Year Then
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127791222100000000, "La data del documento non è inclusa nell'anno indicato")))
                     Return False
                 End If
@@ -291,17 +290,17 @@ Partial Public Class CLEORGSOR
                         NTSCStr(dttET.Rows(0)("et_serie")), NTSCInt(dttET.Rows(0)("et_numdoc")), dttAnadita) = False Then Return False
 
                 If dttAnadita.Rows.Count > 0 Then
-                    For Each drANADITAC As DataRow In dttAnadita.Rows
+                    For Each drLavorazione As DataRow In dttAnadita.Rows
                         ' A row with work already started must still exist and keep the same
                         ' article. The article comparison ignores case.
-                        dRigheEC = dttEC.Select("ec_riga = " & NTSCStr(drANADITAC("lce_orriga")))
+                        dRigheEC = dttEC.Select("ec_riga = " & NTSCStr(drLavorazione("lce_orriga")))
                         If dRigheEC.Length = 0 Then
                             ' A started phase whose row is missing means the row was deleted.
-                            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130778189141065745, "ATTENZIONE: una o più lavorazioni contenute nell'ordine sono già state avviate/completate, per cui non possono essere cancellate. Vedi riga |" & NTSCStr(drANADITAC("lce_orriga")) & "|")))
+                            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130778189141065745, "ATTENZIONE: una o più lavorazioni contenute nell'ordine sono già state avviate/completate, per cui non possono essere cancellate. Vedi riga |" & NTSCStr(drLavorazione("lce_orriga")) & "|")))
                             Return False
                         Else
-                            If NTSCStr(dRigheEC(0).Item("ec_codart")).ToUpper <> NTSCStr(drANADITAC("lce_codart")).ToUpper Then
-                                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130778189157236572, "ATTENZIONE: una o più lavorazioni contenute nell'ordine sono già state avviate/completate, per cui l'articolo (o la fase) non può essere cambiato. Vedi riga |" & NTSCStr(drANADITAC("lce_orriga")) & "|")))
+                            If NTSCStr(dRigheEC(0).Item("ec_codart")).ToUpper <> NTSCStr(drLavorazione("lce_codart")).ToUpper Then
+                                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130778189157236572, "ATTENZIONE: una o più lavorazioni contenute nell'ordine sono già state avviate/completate, per cui l'articolo (o la fase) non può essere cambiato. Vedi riga |" & NTSCStr(drLavorazione("lce_orriga")) & "|")))
                                 Return False
                             End If
                         End If

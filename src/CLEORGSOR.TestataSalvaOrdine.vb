@@ -51,13 +51,13 @@ Partial Public Class CLEORGSOR
         BeforeColUpdate_TESTA_et_alfpar = False
 
 
-        Dim strOldVal As String = ""
+        Dim strSerie As String = ""
 
         Try
-            strOldVal = TestSerieMaxLen(NTSCStr(e.ProposedValue))
+            strSerie = TestSerieMaxLen(NTSCStr(e.ProposedValue))
 
-            If strOldVal <> NTSCStr(e.ProposedValue) Then
-                e.ProposedValue = strOldVal
+            If strSerie <> NTSCStr(e.ProposedValue) Then
+                e.ProposedValue = strSerie
             End If
             BeforeColUpdate_TESTA_et_alfpar = True
 
@@ -271,7 +271,6 @@ Partial Public Class CLEORGSOR
     ''' </summary>
     Public Overrides Function RipristinaDocumento() As Boolean
         RipristinaDocumento = False
-        Dim bRes As Boolean = False
 
         Try
             MyBase.RipristinaDocumento()

@@ -215,7 +215,7 @@ Partial Public Class CLEORGSOR
         End Try
     End Function
 
-#Region " which specifico documento "
+#Region " Eventi specifico documento "
 
     Public Overridable Function BeforeColUpdate_CORPO_ec_datcons(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs) As Boolean
 
