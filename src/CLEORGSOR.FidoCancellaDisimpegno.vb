@@ -104,7 +104,6 @@ Partial Public Class CLEORGSOR
     End Function
 
     Public Overridable Function TestPreCancellaTestord(ByRef bSetStatoOrdlist As Boolean) As Boolean
-        Dim drApp() As DataRow = Nothing
         Dim dttTmp As New DataTable
         Dim strTmp As String = ""
         Dim drCanc As DataRow

@@ -28,7 +28,6 @@ Partial Public Class CLEORGSOR
 		Dim dR_Provv2 As Decimal
 		Dim sMsg As String = ""
 		Dim sSalvoConsegnato As String = ""
-		Dim iCampi As Integer = 0
 		'
 		Dim i As Integer
 		'

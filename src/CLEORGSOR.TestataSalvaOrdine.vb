@@ -200,7 +200,7 @@ Partial Public Class CLEORGSOR
 
         Catch ex As Exception
             ' Errors here are only written to the log file and the handler returns False.
-            Dim strTmp As String = GestError(ex, Me, , , oApp.ErrorLogFile, True)
+            GestError(ex, Me, , , oApp.ErrorLogFile, True)
         End Try
     End Function
 
@@ -225,7 +225,7 @@ Partial Public Class CLEORGSOR
             End If
 
         Catch ex As Exception
-            Dim strTmp As String = GestError(ex, Me, , , oApp.ErrorLogFile, True)
+            GestError(ex, Me, , , oApp.ErrorLogFile, True)
         End Try
     End Function
 
@@ -242,7 +242,7 @@ Partial Public Class CLEORGSOR
             End If
 
         Catch ex As Exception
-            Dim strTmp As String = GestError(ex, Me, , , oApp.ErrorLogFile, True)
+            GestError(ex, Me, , , oApp.ErrorLogFile, True)
         Finally
             bNoCambioDataContratto = False
         End Try
@@ -258,7 +258,7 @@ Partial Public Class CLEORGSOR
             End If
 
         Catch ex As Exception
-            Dim strTmp As String = GestError(ex, Me, , , oApp.ErrorLogFile, True)
+            GestError(ex, Me, , , oApp.ErrorLogFile, True)
         Finally
             bNoCambioDataContratto = False
         End Try
